@@ -617,6 +617,7 @@ Public Class SMS
             Res = Req.GetResponse
             Stream = New StreamReader(Res.GetResponseStream)
             Dim ret As String = Stream.ReadToEnd()
+            Res.Close()
             Result = ret
             InetAccess = True
         Catch ex As Exception
@@ -834,9 +835,8 @@ Public Class SMS
         Msg += "MESSAGES" & vbCrLf
         Msg += "." & vbCrLf   'ending of message body mark
 
-        ' sPassword is not updated here. Later requests still send the old password until
-        ' SMSConnect is called with the new one.
         Reply = SMSGatewayAccess(Msg, True)
+        sPassword = NewPassword
         If Reply = errNone Then sLastResponse = "Password is successfully changed."
 
         ChangePassword = Reply
@@ -948,8 +948,8 @@ Public Class SMS
                 TmpMsg += colMessages(CInt(i)).MessageText
 
                 'replace CRLF char since due to protocol
-                TmpMsg = Replace(TmpMsg, vbLf, "\r")
-                TmpMsg = Replace(TmpMsg, vbCr, "\n")
+                TmpMsg = Replace(TmpMsg, vbLf, "\n")
+                TmpMsg = Replace(TmpMsg, vbCr, "\r")
 
                 ' Raw CR and LF were replaced by two-character sequences above. This keeps each
                 ' row on one line, since CRLF ends a row and "." ends the body.

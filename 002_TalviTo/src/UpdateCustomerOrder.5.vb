@@ -11,6 +11,7 @@ Partial Public Class UpdateCustomerOrder
     End Function
 
     Private Function StkUpdateSQL() As Boolean
+        Dim SQ, CSQ As String
         Try
             Dim CsgnWhere As String
             ' The consignment area is the source area when stock moves from one, and the list area

@@ -51,7 +51,7 @@ Public Class UpdateDiscount
     ''' These fields carry state between the steps of one ProcessTransaction call, so one instance
     ''' must not process two transactions at once.
     ''' </summary>
-    Dim velvatixO, stkO() As String
+    Dim velvatixO(), stkO() As String
     Dim DueDateDT, VelvatixDateDT As Date
     Dim CustomerDisc As String
     Dim CRefPrice As Double

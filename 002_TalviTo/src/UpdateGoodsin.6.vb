@@ -4,7 +4,6 @@ Imports System.Data.SqlClient
 Partial Public Class UpdateGoodsin
 
 #Region "Variables"
-    Dim Pbsdb As DAO.Database   ' Database for Peach Microbusiness system
 #End Region
 
     ''' <summary>

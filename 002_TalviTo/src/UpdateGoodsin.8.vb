@@ -10,7 +10,6 @@ Partial Public Class UpdateGoodsin
     ' PO ID reduced to Ord on PO Trans 
     '==========================
 
-    Dim Pbodb As DAO.Database
 
     'Consignment
 

@@ -40,6 +40,7 @@ Partial Public Class UpdateGoodsin
         Dim Nett, PreTax, LastCost As Double
         Dim CAveCost, CurrCsgnQty, NewCsgnQty As Single
         Dim csgCurrTot As Double
+        Dim SelStr, UpdStr, CmdStr As String
 
         ' The consignment area is fixed for the whole run.
         csg = CsgnList

@@ -2,7 +2,6 @@ Imports System.Math
 
 Partial Public Class UpdatePOS
 
-    Dim stkO() As String
 
 
     ''' <summary>

@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Net.Mail
 
 
-Module VELVATIX
+Public Module VELVATIX
 
     ' PEACH QUICK STOCK VELVATIX SYSTEM
     '    MODULE     ....   VELVATIX Module

@@ -1,0 +1,12 @@
+-- Pricing.mdb
+-- Trade price list read through OleDb by GetSCAPartsDX (Online.12).
+CREATE TABLE "Pricing" (
+  "BarCode" TEXT(20) COLLATE NOCASE,
+  "Brand" TEXT(20) COLLATE NOCASE,
+  "Desc" TEXT(50) COLLATE NOCASE,
+  "Part" TEXT(20) COLLATE NOCASE,
+  "Price" DOUBLE DEFAULT 0,
+  "RefPrice" DOUBLE DEFAULT 0,
+  "SPCode" TEXT(20) COLLATE NOCASE,
+  "Supplier" TEXT(50) COLLATE NOCASE
+);
