@@ -91,7 +91,7 @@ Partial Public Class UpdateInvoice
                 VelvatixSet.Fields("SalesMan").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "SalesMan")), VelvatixSet.Fields("SalesMan").Size)
             End If
             If Trim(VELVATIX.getO(velvatixO, 1, "DueDate")) > "" Then
-                VelvatixSet.Fields("DueDate").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "DueDate")), VelvatixSet.Fields("DueDate").Size)
+                VelvatixSet.Fields("DueDate").Value = Trim(VELVATIX.getO(velvatixO, 1, "DueDate"))
             End If
 
             If Trim(VELVATIX.getO(velvatixO, 1, "Courier")) > "" Then
@@ -248,7 +248,7 @@ Partial Public Class UpdateInvoice
                 VelvatixSet.Fields("CheckedBy").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "CheckedBy")), VelvatixSet.Fields("CheckedBy").Size)
             End If
             VelvatixSet.Fields("Items").Value = Items
-            VelvatixSet.Fields("Pbstime").Value = Now.TimeOfDay
+            VelvatixSet.Fields("Pbstime").Value = Now
 
             ' Example: a discount of 11.00 at PrimaryGSTRate 10 shows GST of 11 / 1.1 × 0.1 =
             ' 1.00. Both texts use the CashDiscRate and CashDiscAmount members, not the velvatixO

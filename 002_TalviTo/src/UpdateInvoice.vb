@@ -218,6 +218,7 @@ Partial Public Class UpdateInvoice
             FreightSalesTax = Val(getO(velvatixO, 1, "FreightSalesTax"))
             EntryDateDT = getO(velvatixO, 1, "EntryDate")
             PayDateDT = getO(velvatixO, 1, "PayDate")
+            PayDate = Trim(getO(velvatixO, 1, "PayDate"))
             DueDateDT = getO(velvatixO, 1, "DueDate")
             VELVATIXDateDT = Infoset!VELVATIXDate
             Note = Trim(getO(velvatixO, 1, "Note"))
@@ -383,6 +384,7 @@ Partial Public Class UpdateInvoice
             Note = Trim(getO(velvatixO, 1, "Note"))
             DueDateDT = getO(velvatixO, 1, "DueDate")
             EntryDateDT = getO(velvatixO, 1, "EntryDate")
+            If IsDate(getO(velvatixO, 1, "PayDate")) Then PayDateDT = getO(velvatixO, 1, "PayDate")
             VELVATIXDateDT = InfoDS.Tables(0).Rows(0).Item("VelvatixDate")
 
             COReference = Trim(getO(velvatixO, 1, "COReference"))

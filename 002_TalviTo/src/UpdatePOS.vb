@@ -209,9 +209,9 @@ s000:
                 If Not VELVATIX.StorePostingData(_dbLocation, dbPwd, _dxTransaction, "POS") Then Throw New Exception("Error-Storing PostingData to VELVATIXPost " & VELVATIX.errorMessage)
             Else
                 Businfoset.MoveFirst()
-                If VELVATIX.EditRec(Businfoset) Then Throw New Exception("Error InfoUpdate " & VELVATIX.errorMessage)
+                If Not VELVATIX.EditRec(Businfoset) Then Throw New Exception("Error InfoUpdate " & VELVATIX.errorMessage)
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
-                If VELVATIX.UpdateRec(Businfoset) Then Throw New Exception("Error InfoUpdate " & VELVATIX.errorMessage)
+                If Not VELVATIX.UpdateRec(Businfoset) Then Throw New Exception("Error InfoUpdate " & VELVATIX.errorMessage)
             End If
 
             DBEngine.CommitTrans()

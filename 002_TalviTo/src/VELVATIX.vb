@@ -432,4 +432,48 @@ Public Module VELVATIX
 
     End Function
 
+    ''' <summary>
+    ''' Totals InStkQty for the part across its consignment areas, leaving out areas that match the
+    ''' Like pattern. Shared by UpdateGoodsin and UpdateInvoice (SQL Server path).
+    ''' </summary>
+    Public Function addCsgnSQL(ByVal CGPart As String) As Single
+        Dim DS As New DataSet
+        DS = VELVATIX.getD("Select InStkQty from ProdCsgn  where Part='" & Replace(CGPart, "'", "''") & "' and Area Not Like '*%*'")
+        Dim CGqtyA As Single = 0
+        addCsgnSQL = 0
+        If DS.Tables(0).Rows.Count > 0 Then
+            For CGIdx As Integer = 0 To DS.Tables(0).Rows.Count - 1
+                addCsgnSQL = addCsgnSQL + DS.Tables(0).Rows(CGIdx)("InStkQty")
+            Next CGIdx
+        End If
+    End Function
+    ''' <summary>
+    ''' Queues the change of qty in the ProdLcn row of part, area and location (inserted first when
+    ''' missing). Shared by UpdateGoodsin and UpdateInvoice (SQL Server path).
+    ''' </summary>
+    Public Function updateLcnSQL(ByVal Part As String, ByVal Area As String, ByVal lcn As String, ByVal qty As Single) As Boolean
+        Try
+            If Trim(lcn) = "" Then
+                Return True
+            End If
+
+            ' A missing location row is inserted first so that the update below always finds a row
+            ' to change.
+            If VELVATIX.getD("Select * from ProdLcn where Part ='" & Replace(Part, "'", "''") & "' and CsgnArea ='" & Replace(Area, "'", "''") & "' and Location = '" & Replace(lcn, "'", "''") & "'").Tables(0).Rows.Count = 0 Then
+                Call VELVATIX.putD("Insert into ProdLcn (Part, CsgnArea, Location) Values ('" & Replace(Part, "'", "''") & "','" & Replace(Area, "'", "''") & "','" & Replace(lcn, "'", "''") & "')")
+            End If
+            If qty < 0 Then
+                ' The text of a negative qty already carries its minus sign, so "InStkQty  -5"
+                ' subtracts 5 without a separate operator.
+                Call VELVATIX.putD("Update ProdLcn Set InStkQty = InStkQty  " & qty & ",LastUpdated='" & Now.Date.ToString("dd/MMM/yyyy") & "' where Part ='" & Replace(Part, "'", "''") & "' and CsgnArea ='" & Replace(Area, "'", "''") & "' and Location = '" & Replace(lcn, "'", "''") & "'")
+            Else
+                Call VELVATIX.putD("Update ProdLcn Set InStkQty = InStkQty + " & qty & ",LastUpdated='" & Now.Date.ToString("dd/MMM/yyyy") & "'where Part ='" & Replace(Part, "'", "''") & "' and CsgnArea ='" & Replace(Area, "'", "''") & "' and Location = '" & Replace(lcn, "'", "''") & "'")
+            End If
+            Return True
+        Catch EX As Exception
+            VELVATIX.errorMessage = EX.Message
+            Return False
+        End Try
+    End Function
+
 End Module
