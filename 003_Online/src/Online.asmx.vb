@@ -11,7 +11,12 @@ Partial Public Class Online
 
     Dim CustomerDisc As String
     Dim CRefPrice As Double
-    Dim errorMessage As String = ""
+    ' The message of TalviTo's EditRec/UpdateRec/AddNewRec/DeleteRec (module VELVATIX) that failed last
+    Private ReadOnly Property errorMessage As String
+        Get
+            Return VELVATIX.errorMessage
+        End Get
+    End Property
     Dim CustomerEmail As String = ""
     Dim dbPwd As String = "<database password>"
     Dim dbOpen As Boolean = False

@@ -278,7 +278,7 @@ Partial Public Class Reports
         xS = ""
         For c = 1 To Len(s) Step 2
             v = "1" & Mid$(s, c, 2)
-            xS = xS & Chr$(Val(v) - 60)
+            xS = xS & Chr(Val(v) - 60)
         Next
     End Function
 

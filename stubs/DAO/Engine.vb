@@ -14,17 +14,23 @@ Imports Mono.Data.Sqlite
 
 Namespace DAO
 
-    Public Enum DataTypeEnum
-        dbBoolean = 1
-        dbByte = 2
-        dbInteger = 3
-        dbLong = 4
-        dbCurrency = 5
-        dbSingle = 6
-        dbDouble = 7
-        dbDate = 8
-        dbText = 10
-        dbMemo = 12
+    ''' <summary>DAO field type codes. A class of constants, not an Enum: PDARequest.aspx.vb imports
+    ''' DAO.DataTypeEnum, and an Enum would bring in System.Enum.Format over VB's Format.</summary>
+    Public NotInheritable Class DataTypeEnum
+        Public Const dbBoolean As Integer = 1
+        Public Const dbByte As Integer = 2
+        Public Const dbInteger As Integer = 3
+        Public Const dbLong As Integer = 4
+        Public Const dbCurrency As Integer = 5
+        Public Const dbSingle As Integer = 6
+        Public Const dbDouble As Integer = 7
+        Public Const dbDate As Integer = 8
+        Public Const dbText As Integer = 10
+        Public Const dbMemo As Integer = 12
+    End Class
+
+    Public Enum RecordsetTypeEnum
+        dbOpenSnapshot = 4
     End Enum
 
     Public Class DBEngine

@@ -3,7 +3,6 @@
 ' table at once (inside the workspace's transaction if one is open). A table-type recordset (opened from a
 ' table name) reads the table when it moves or seeks, so it sees the rows other recordsets wrote.
 Imports System.Collections.Generic
-Imports System.Globalization
 Imports Microsoft.VisualBasic.CompilerServices
 Imports System.Text.RegularExpressions
 
@@ -13,7 +12,7 @@ Namespace DAO
         Private ReadOnly db As Database
         Private ReadOnly table As String            ' the table rows are written to, or Nothing (read-only)
         Private ReadOnly isTable As Boolean
-        Private ReadOnly sql As String, args As IDictionary(Of String, Object)
+        Private ReadOnly args As IDictionary(Of String, Object)
         Friend ReadOnly Cols As New List(Of Col)
         Private rows As List(Of Object())           ' element 0 is the rowid; Nothing: not read yet
         Private pos As Integer
@@ -60,7 +59,8 @@ Namespace DAO
             For i = 1 To names.Count - 1
                 Dim c As New Col(names(i), decls(i))
                 If c.Type = 0 Then                       ' an expression: the type of its first value
-                    Dim v = rows.Select(Function(r) r(i)).FirstOrDefault(Function(x) Not TypeOf x Is DBNull)
+                    Dim n = i
+                    Dim v = rows.Select(Function(r) r(n)).FirstOrDefault(Function(x) Not TypeOf x Is DBNull)
                     c = New Col(names(i), If(TypeOf v Is Long OrElse TypeOf v Is Integer, "LONG",
                                           If(TypeOf v Is Double OrElse TypeOf v Is Decimal, "DOUBLE", "TEXT")))
                 End If
@@ -75,7 +75,10 @@ Namespace DAO
 
         Private Sub ConvertRow(ByVal r As Object())
             For i = 1 To r.Length - 1
-                r(i) = Jet.ToJet(r(i), Cols(i - 1).Type)
+                Try
+                    r(i) = Jet.ToJet(r(i), Cols(i - 1).Type)
+                Catch ex As Runtime.InteropServices.COMException      ' a stored value of another type stays as it is
+                End Try
             Next
         End Sub
 
@@ -108,7 +111,7 @@ Namespace DAO
             Dim c = Cols(i)
             If table Is Nothing OrElse Not db.File.Columns(table).Contains(c) Then Throw Jet.Err(3164, "Field cannot be updated.")
             v = Jet.ToJet(v, c.Type)
-            If c.Type = 10 AndAlso CStr(v).Length > c.Size AndAlso Not TypeOf v Is DBNull Then
+            If c.Type = 10 AndAlso Not TypeOf v Is DBNull AndAlso CStr(v).Length > c.Size Then
                 Throw Jet.Err(3163, "The field is too small to accept the amount of data you attempted to add.  Try inserting or pasting less data.")
             End If
             buf(i + 1) = v
@@ -166,12 +169,6 @@ Namespace DAO
             End Get
         End Property
 
-        Public ReadOnly Property BOF As Boolean
-            Get
-                Return pos < 0 OrElse Data.Count = 0
-            End Get
-        End Property
-
         Public ReadOnly Property RecordCount As Integer
             Get
                 If isTable Then Return CInt(db.File.Scalar("SELECT COUNT(*) FROM [" & table & "]"))
@@ -196,11 +193,6 @@ Namespace DAO
             mode = 0 : pos += 1
         End Sub
 
-        Public Sub MovePrevious()
-            If BOF Then Throw Jet.Err(3021, "No current record.")
-            mode = 0 : pos -= 1
-        End Sub
-
         Private Function RowArgs(ByVal rid As Object) As Dictionary(Of String, Object)
             Return New Dictionary(Of String, Object) From {{"@rid", rid}}
         End Function
@@ -214,7 +206,7 @@ Namespace DAO
             If fresh.Count = 0 Then Throw Jet.Err(3167, "Record is deleted.")
             ConvertRow(fresh(0))
             For i = 1 To fresh(0).Length - 1
-                If Cols(i - 1).Type = 0 OrElse Not db.File.Columns(table).Contains(Cols(i - 1)) Then fresh(0)(i) = Data(pos)(i)
+                If Not db.File.Columns(table).Contains(Cols(i - 1)) Then fresh(0)(i) = Data(pos)(i)
             Next
             Data(pos) = fresh(0)
             buf = CType(fresh(0).Clone(), Object())
@@ -228,7 +220,6 @@ Namespace DAO
         ''' <summary>A new record with the column defaults; the AutoNumber is given at once.</summary>
         Public Sub AddNew()
             If table Is Nothing Then Throw Jet.Err(3027, "Cannot update. Database or object is read-only.")
-            Dim dummy = Data
             ReDim buf(Cols.Count)
             dirty.Clear()
             For i = 0 To Cols.Count - 1
@@ -269,12 +260,8 @@ Namespace DAO
                 Dim fresh = db.File.Query("SELECT rowid, " & String.Join(", ", Cols.Select(Function(c) BaseCol(c))) &
                                           " FROM [" & table & "] WHERE rowid = @rid", RowArgs(rid), Nothing, Nothing)
                 ConvertRow(fresh(0))
-                Data.Add(fresh(0))
+                If rows IsNot Nothing Then rows.Add(fresh(0))      ' a table not read yet will show it when read
             End If
-            mode = 0 : dirty.Clear()
-        End Sub
-
-        Public Sub CancelUpdate()
             mode = 0 : dirty.Clear()
         End Sub
 

@@ -65,3 +65,28 @@ Public Class GoodsInTests
     End Sub
 
 End Class
+
+' Goods import posting (UpdateGoodsImport), as Online's dxUpdateGIM runs it.
+Public Class GoodsImportTests
+
+    <Fact>
+    Public Sub GoodsImportPostsStockAndSupplier()
+        Dim f As String = GoodsInTests.Folder()
+        Dim gim As New TalviTo.UpdateGoodsImport
+        gim.dbLocation = f
+        gim.dxTransaction = Dx("SuppCode|Reference|OrderNo|DueDate|Total|FOBTotal|Duty|AgentCost|Insurance|Freight|ExRate|BillTo|Name|InvNo|EnterBy|CsgnList|CsgnGI|Recall|BackOrders" & vbLf &
+            "S01|IMP9||15/03/2024|120|100|10|5|3|2|1||Acme Supplies|IMP9|USR|||||1" & vbLf & vbLf &
+            "Part|Desc|Supp|Price|FOB|Duty|Nett|RePrice|OrderNo|Reference|SerialNo|UID|StoredPart" & vbLf &
+            "A100|Widget|10|6|5|1|60|0||IMP9||0|A100")
+        gim.PostingUID = 0
+        gim.ProcessTransaction()
+        Assert.Equal("Completed...", gim.Status)
+        Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
+        Assert.Equal("30.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100';"))
+        Assert.Equal("GI42|GI|GIM|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, EnteredFrom, Supp FROM Stktrans;"))
+        Assert.Equal("GI|GIM", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, EnteredFrom FROM VelvatixTrans;"))
+        Assert.Equal("100.0", Sqlite(f, "VELVATIX.Mdb", "SELECT FOBValMtd FROM Supplier WHERE SuppCode='S01';"))
+        Assert.Equal("GIM", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
+    End Sub
+
+End Class
