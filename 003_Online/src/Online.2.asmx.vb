@@ -57,7 +57,7 @@ Partial Public Class Online
                 Dim MyAdapterCount As New System.Data.SqlServerCe.SqlCeDataAdapter(MyCommand)
                 MyAdapterCount.Fill(ds, "RefParts")
                 reccount = ds.Tables(0).Rows(0).Item(0)
-                ds.Clear()
+                ds.Tables.Clear()
             End If
             MyCommand = New System.Data.SqlServerCe.SqlCeCommand(SrchSQL, MyConnection)
             Dim MyAdapter As New System.Data.SqlServerCe.SqlCeDataAdapter(MyCommand)
