@@ -301,6 +301,7 @@ Public Class UpdateCashOpen
                         discPmt = Disc * (ItemTot / invApply)
                         CashSet.Fields("Discount").Value = Val(CashSet.Fields("Discount").Value & "") + discPmt
                     End If
+                    If VELVATIX.UpdateRec(CashSet) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
 
                     '--------- Create InvPmtSet ---------
                     If VELVATIX.AddNewRec(InvPmtSet) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
@@ -334,12 +335,12 @@ Public Class UpdateCashOpen
                 ' now do the aging of the receipted amt on account
                 ItemBal = Val(CashSet.Fields("UnPaid").Value & "")
                 DueDate = CDate(Trim(CashSet.Fields("DueDate").Value & ""))
-                ' These values are Month * 12 + Year for the due date and the posting date,
+                ' These values are Year * 12 + Month for the due date and the posting date,
                 ' and the bucket tests below compare only them. The tests run in order, so a
                 ' later match overrides an earlier one. An age above the posting value stays
                 ' "F".
-                VelvatixAge = Month(DueDate) * 12 + Year(DueDate)
-                InvAge = Month(InvDate) * 12 + Year(InvDate)
+                VelvatixAge = Year(DueDate) * 12 + Month(DueDate)
+                InvAge = Year(InvDate) * 12 + Month(InvDate)
                 ItemAge = "F" 'place holder
 
                 If VelvatixAge = InvAge Then ItemAge = "C"
@@ -386,6 +387,7 @@ Public Class UpdateCashOpen
 
             ' Accumulate aging values in the Customer
             If invApply <> 0 Then
+                CustSet.Seek("=", VelvatixCustCode)
                 If VELVATIX.EditRec(CustSet) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
 
                 ' These lines overwrite the customer's bucket fields with sums built from the

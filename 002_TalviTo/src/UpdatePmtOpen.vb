@@ -383,7 +383,7 @@ Public Class UpdatePmtOpen
 
 
                 ' Write back to CASHSALE.dbf
-                If UpdateRec(CashSet) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
+                If LineCRV <> 0 AndAlso UpdateRec(CashSet) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
 
                 CashSet.MoveNext()
 
@@ -393,6 +393,7 @@ Public Class UpdatePmtOpen
             'Write Back to the SUPPLIER.dbf
             If Total <> 0 Then
 
+                SuppSet.Seek("=", SuppCode)
                 If EditRec(SuppSet) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
                 ' These buckets are overwritten, not added to, with sums over the listed lines
                 ' only, so stkO must list every open invoice for the supplier, including those
@@ -439,7 +440,7 @@ Public Class UpdatePmtOpen
                     If EditRec(SGrphSet) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
                 Else
                     If AddNewRec(SGrphSet) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
-                    SGrphSet.Fields("CustCode").Value = SuppCode
+                    SGrphSet.Fields("SuppCode").Value = SuppCode
                     SGrphSet.Fields("Year").Value = Yr
                     SGrphSet.Fields("Month").Value = Mth
                 End If
