@@ -89,7 +89,7 @@ Public Class UpdateProduct
         ps = Pbsdb.OpenRecordset(tbl)
         ps.Index = "UID"
         fields = LCase(dataO(0)).Split(splitColumns)
-        values = LCase(dataO(1)).Split(splitColumns)
+        values = dataO(1).Split(splitColumns)
         ' Column 0 is the UID key, so at least one other column is needed.
         If fields.Length >= 2 Then
             ' Val gives 0 for a non-numeric key.
@@ -104,7 +104,7 @@ Public Class UpdateProduct
                         f = fields(i)
                         v = values(i)
                         If ps.Fields(f).Type = DAO.DataTypeEnum.dbBoolean Then
-                            ' Both rows were lowercased, so only "true" or "-1" set True.
+                            ' Only "True", "true" or "-1" set True.
                             If v = "True" Or v = "true" Or v = "-1" Then
                                 ps.Fields(f).Value = True
                             Else
