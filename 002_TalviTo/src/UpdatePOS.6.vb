@@ -35,7 +35,7 @@ Partial Public Class UpdatePOS
                 profit = Val(VELVATIX.getO(stkO, i, "Profit"))
                 price = Val(VELVATIX.getO(stkO, i, "Price"))
                 Nett = Val(VELVATIX.getO(stkO, i, "Nett"))
-                CsgnIE = Trim(VELVATIX.getO(velvatixO, 1, "ShipDate"))
+                CsgnIE = Trim(VELVATIX.getO(velvatixO, 1, "CsgnIE"))
                 ' "PD*" lines are repriced at Retail. Example: Retail 10, cost 6, supplied 3, tax
                 ' 1.5 gives profit 10.5 and Nett 30.
                 If Disc = "PD*" Then
@@ -68,7 +68,7 @@ Partial Public Class UpdatePOS
                                 ' Per-area stock applies unless the industry style is PX; then the
                                 ' product record alone is deducted.
                                 If CsgnYN And UCase(Trim(Pbsinfoset.Fields("IndustryStyle").Value & "")) <> "PX" Then
-                                    ' The area key is taken from the header "ShipDate" field and
+                                    ' The area key is taken from the header "CsgnIE" field and
                                     ' is the same for every line. A missing area record is
                                     ' created.
                                     CsgnSet.Seek("=", [part], CsgnIE)

@@ -49,6 +49,17 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub PosSaleWithAreasPostsToTheHeaderArea()
+        Dim f As String = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=-1;")
+        Dim text As String = Dx(PosHeader & vbLf & "I|C001|Acme Ltd|100|10|110|0|110|1||15/03/2024|0|0|0|AB - Alan||||MAIN|" & vbLf & vbLf & PosLines)
+        Dim status As String = Run(New TalviTo.UpdatePOS, f, text)
+        Assert.False(status.StartsWith("!"), status)
+        Assert.Equal("P1|MAIN|-2.0" & vbLf & "P2|MAIN|-1.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Area, InStkQty FROM ProdCsgn ORDER BY Part;"))
+        Assert.Equal("P1|MAIN|2.0" & vbLf & "P2|MAIN|1.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Area, SalesQty FROM CsgnGrph ORDER BY Part;"))
+    End Sub
+
+    <Fact>
     Public Sub PosOrderGoesToPbo()
         Dim f As String = Folder()
         Dim text As String = Dx(PosHeader & vbLf & "O|C001|Acme Ltd|100|10|110|0|0|9||20/03/2024|0|0|110|AB - Alan|PO-7||||" & vbLf & vbLf &
