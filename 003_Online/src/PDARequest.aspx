@@ -1,0 +1,1 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="PDARequest.aspx.vb" Inherits="Online.PDARequest" %>
