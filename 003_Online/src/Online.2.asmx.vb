@@ -188,7 +188,7 @@ Partial Public Class Online
             Dim narry(t1) As String
             Dim narraySize(t1) As String
             Dim narraySize1(t1) As String
-            Dim narray(3) As String
+            Dim narray(2) As String
             Dim pos As Integer = 0
             Dim field As DAO.Field
             narry(pos) = Trim(Str(reccount))

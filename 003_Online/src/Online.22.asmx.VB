@@ -278,6 +278,7 @@ Partial Public Class Online
         rsTemp.Index = "UID"
         Try
             dbe.BeginTrans()
+            cnt = -1
             rows = dt.Rows.Count - 1
             For c = 0 To rows
                 'if uid still exists....

@@ -188,6 +188,7 @@ Partial Public Class Online
 
                 pArr(Sc) = String.Join("~_", pPart)
             Next
+            pArr(0) = pArr(0).Replace(ItemTotal, "~_")
             dx = String.Join("~|", pArr)
 
             rs.Close()

@@ -115,8 +115,8 @@ Partial Public Class Online
                     If Part > "" Then
                         FSA.Index = "Part"
                         FSA.Seek("=", Part)
+                        If FSA.NoMatch = False Then brecFind = True
                     End If
-                    If FSA.NoMatch = False Then brecFind = True
                 End If
 
                 If brecFind = False Then

@@ -276,7 +276,7 @@ ex:
                 dxCols = dxRows(RowCtr).Split(xTAB)
                 LstCol = dxCols.GetUpperBound(0)
                 newRow = ""
-                For colCtr = 0 To LstCol - 1
+                For colCtr = 0 To LstCol
                     If newRow > "" Then newRow = newRow & ","
                     newRow = newRow & dxCols(colCtr)
                 Next
