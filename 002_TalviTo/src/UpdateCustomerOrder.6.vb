@@ -70,11 +70,11 @@ Partial Public Class UpdateCustomerOrder
             CsgnAreaDS = VELVATIX.getD("Select * from CsgnArea where Area = '" & sSQL & "'")
             If CsgnAreaDS.Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    ' The counter and BatchNo are raised in one statement, then read back, so the
-                    ' returned number is the stored value after the increment.
-                    If QOI = "O" Then VELVATIX.putD("Update CsgnArea set PackSlipNo=PackSlipNo + 1,BatchNo=BatchNo + 1 where Area = '" & sSQL & "'") : NewPackSlip = Val(VELVATIX.getD("Select PackSlipNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("PackSlipNo"))
-                    If QOI = "Q" Then VELVATIX.putD("Update CsgnArea set QuoteNo=QuoteNo + 1,BatchNo=BatchNo + 1 where Area = '" & sSQL & "'") : NewPackSlip = Val(VELVATIX.getD("Select QuoteNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("QuoteNo"))
-                    recBatchNo = Val(VELVATIX.getD("Select BatchNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("BatchNo"))
+                    ' The counter and BatchNo are raised by the script when it runs; the stored values
+                    ' read now are the ones before, so the numbers given are those plus one.
+                    If QOI = "O" Then VELVATIX.putD("Update CsgnArea set PackSlipNo=PackSlipNo + 1,BatchNo=BatchNo + 1 where Area = '" & sSQL & "'") : NewPackSlip = Val(VELVATIX.getD("Select PackSlipNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("PackSlipNo")) + 1
+                    If QOI = "Q" Then VELVATIX.putD("Update CsgnArea set QuoteNo=QuoteNo + 1,BatchNo=BatchNo + 1 where Area = '" & sSQL & "'") : NewPackSlip = Val(VELVATIX.getD("Select QuoteNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("QuoteNo")) + 1
+                    recBatchNo = Val(VELVATIX.getD("Select BatchNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("BatchNo")) + 1
                 Else
                     If QOI = "O" Then NewPackSlip = Val(VELVATIX.getD("Select PackSlipNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("PackSlipNo")) + 1
                     If QOI = "Q" Then NewPackSlip = Val(VELVATIX.getD("Select QuoteNo from CsgnArea where Area = '" & sSQL & "'").Tables(0).Rows(0)("QuoteNo")) + 1
@@ -86,9 +86,9 @@ Partial Public Class UpdateCustomerOrder
             If UpdateCounter = -1 Then
                 ' This update has no WHERE clause, so it changes every Info row, while the reads
                 ' take only the first row.
-                If QOI = "O" Then VELVATIX.putD("Update Info set PackSlipNo=PackSlipNo + 1,RecBatchNo=RecBatchNo + 1") : NewPackSlip = Val(VELVATIX.getD("Select PackSlipNo from Info").Tables(0).Rows(0)("PackSlipNo"))
-                If QOI = "Q" Then VELVATIX.putD("Update Info set QuoteNo=QuoteNo + 1,RecBatchNo=RecBatchNo + 1") : NewPackSlip = Val(VELVATIX.getD("Select QuoteNo from Info").Tables(0).Rows(0)("QuoteNo"))
-                recBatchNo = Val(VELVATIX.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo"))
+                If QOI = "O" Then VELVATIX.putD("Update Info set PackSlipNo=PackSlipNo + 1,RecBatchNo=RecBatchNo + 1") : NewPackSlip = Val(VELVATIX.getD("Select PackSlipNo from Info").Tables(0).Rows(0)("PackSlipNo")) + 1
+                If QOI = "Q" Then VELVATIX.putD("Update Info set QuoteNo=QuoteNo + 1,RecBatchNo=RecBatchNo + 1") : NewPackSlip = Val(VELVATIX.getD("Select QuoteNo from Info").Tables(0).Rows(0)("QuoteNo")) + 1
+                recBatchNo = Val(VELVATIX.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo")) + 1
             Else
                 If QOI = "O" Then NewPackSlip = Val(VELVATIX.getD("Select PackSlipNo from Info").Tables(0).Rows(0)("PackSlipNo")) + 1
                 If QOI = "Q" Then NewPackSlip = Val(VELVATIX.getD("Select QuoteNo from Info").Tables(0).Rows(0)("QuoteNo")) + 1

@@ -321,7 +321,7 @@ Partial Public Class UpdateCustomerOrder
 
             'Get Date
             InfoDS = getD("Select VelvatixDate,CsgnWH,CsgnYN,RoundTo,BOSystem,CutYN,PeriodNo,YearNo,COSupply,AutoKit,KitFromCsgn from Info")
-            PbsinfoDS = getD("Select GSTIncPrice,SupressKitTrn,ActivePartsOnly,EnforceInvoiceSalesperson,GLSalesYN,IndustryStyle,KitCheckStockLvl,TaxRateA,TaxRateB,TaxRateC,TaxRateD,TaxRateE,TaxRateG,TaxRateG,TaxRateH,KitCheckStockLvl from VelvatixInfo")
+            PbsinfoDS = getD("Select GSTIncPrice,SupressKitTrn,ActivePartsOnly,EnforceInvoiceSalesperson,GLSalesYN,IndustryStyle,KitCheckStockLvl,TaxRateA,TaxRateB,TaxRateC,TaxRateD,TaxRateE,TaxRateF,TaxRateG,TaxRateH,KitCheckStockLvl from VelvatixInfo")
             BusinfoDS = getD("Select TrackSerialNumbers,ReCostItem,SyncLocationQty,SalesIncludeUsage,TIUsage,IECOZero,RewardPointsperDollar,CsgnInvoiceNumbers from BusInfo")
             CustomerCode = Trim(getO(velvatixO, 1, "CustCode"))
             ' Quotes are doubled so a code containing ' stays inside the literal. A missing
@@ -394,8 +394,9 @@ Partial Public Class UpdateCustomerOrder
             w.Close()
 
             Dim r As System.IO.StreamReader
-            r = File.OpenText("c:\CustomerOrder_Update.SQL")
+            r = File.OpenText("C:\CustomerOrder_Update.SQL")
             x = 0
+            s = ""
             Do While r.Peek() >= 0
                 ' ReadLine drops line breaks and the lines are joined with no separator, so each
                 ' line must stand on its own when run together.

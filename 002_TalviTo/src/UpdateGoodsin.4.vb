@@ -29,7 +29,7 @@ Partial Public Class UpdateGoodsin
                 VELVATIX.putD("Insert Into VelvatixTrans (ID) Values ('GI" & recBatchNo & "')")
             End If
 
-            s = "Update Pbstrans Set"
+            s = "Update VelvatixTrans Set"
             s &= " ID = 'GI" & Trim(Str(recBatchNo)) & "'"
             s &= ",TrnType = 'GI'"
 
@@ -138,7 +138,7 @@ Partial Public Class UpdateGoodsin
 
             'add entry  for invpmt
             If DelDocket = 0 Then
-                s = "Insert into InvPmt (TrnDate, ApplyDate, CustSupp,Reference,InvNo,GST,Batch,GLCode) Values ("
+                s = "Insert into InvPmt (TrnDate, ApplyDate, CustSupp,Reference,Amount,GST,Batch,GLCode) Values ("
                 s &= "'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 s &= ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 s &= ",'" & SqlText(VELVATIX.getO(velvatixO, 1, "BillTo")) & "'"

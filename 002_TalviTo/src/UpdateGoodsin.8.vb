@@ -344,7 +344,7 @@ Partial Public Class UpdateGoodsin
             If CsgnDS.Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
                     Call VELVATIX.putD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" & Replace(CsgnGI, "'", "''") & "'")
-                    recBatchNo = Val(VELVATIX.getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'").Tables(0).Rows(0)("BatchNo"))
+                    recBatchNo = Val(VELVATIX.getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'").Tables(0).Rows(0)("BatchNo")) + 1
                 Else
                     recBatchNo = Val(VELVATIX.getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'").Tables(0).Rows(0)("BatchNo")) + 1
                 End If
@@ -354,7 +354,7 @@ Partial Public Class UpdateGoodsin
         Else
             If UpdateCounter = -1 Then
                 Call VELVATIX.putD("Update Info set RecBatchNo=RecBatchNo + 1")
-                recBatchNo = Val(VELVATIX.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo"))
+                recBatchNo = Val(VELVATIX.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo")) + 1
             Else
                 recBatchNo = Val(VELVATIX.getD("Select RecBatchNo from Info").Tables(0).Rows(0)("RecBatchNo")) + 1
             End If

@@ -317,8 +317,9 @@ Partial Public Class UpdateGoodsin
             Status = "Finalising Update ..."
             VELVATIX.putD("COMMIT TRAN T1")
             VELVATIX.w.Close()
-            Dim sr As StreamReader = File.OpenText("c:\GoodsIn_Update.SQL")
+            Dim sr As StreamReader = File.OpenText("C:\GoodsIn_Update.SQL")
             Dim asCount As Integer = 0
+            s = ""
             Do While sr.Peek() >= 0
                 ' ReadLine drops line breaks, so the lines are joined with no separator and
                 ' each must still parse once run together.

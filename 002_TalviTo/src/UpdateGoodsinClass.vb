@@ -116,10 +116,10 @@ Partial Public Class UpdateGoodsin
                             If TempDR.Item("ZeroStock") = True Then
                                 ZeroStockVal = ZeroStockVal + Nett - ZASVal
                             End If
-                            UpdStr = UpdStr & ",PurQtyMtd = " & (Supp - ZASQty)
-                            UpdStr = UpdStr & ",PurQtyYtd = " & (Supp - ZASQty)
-                            UpdStr = UpdStr & ",PurValMtd = " & (Nett - ZASVal)
-                            UpdStr = UpdStr & ",PurValYtd = " & (Nett - ZASVal)
+                            UpdStr = UpdStr & ",PurQtyMtd = PurQtyMtd + " & (Supp - ZASQty)
+                            UpdStr = UpdStr & ",PurQtyYtd = PurQtyYtd + " & (Supp - ZASQty)
+                            UpdStr = UpdStr & ",PurValMtd = PurValMtd + " & (Nett - ZASVal)
+                            UpdStr = UpdStr & ",PurValYtd = PurValYtd + " & (Nett - ZASVal)
                         End If
 
                         If Supp > 0 Then UpdStr = UpdStr & ",AllocQty = " & Val(TempDR.Item("LastCost") & "")
@@ -358,7 +358,7 @@ Partial Public Class UpdateGoodsin
                             TempDS3 = New Data.DataSet
                             TempDS3 = VELVATIX.getD("Select * from ProdAlt where SuppProd ='" & EscapeSql(Part) & "' and SuppCode ='" & EscapeSql(SupplierCode) & "'")
                             If TempDS3.Tables(0).Rows.Count = 0 Then
-                                VELVATIX.putD("Insert Into ProdAlt (Part, SuppCode) Values ('" & EscapeSql(Part) & "','" & EscapeSql(SupplierCode) & "')")
+                                VELVATIX.putD("Insert Into ProdAlt (SuppProd, SuppCode) Values ('" & EscapeSql(Part) & "','" & EscapeSql(SupplierCode) & "')")
                             Else
                                 UpdStr = UpdStr & ",AltPart = '" & EscapeSql(Trim(TempDS3.Tables(0).Rows(0).Item("SuppBCode") & "")) & "'"
                             End If

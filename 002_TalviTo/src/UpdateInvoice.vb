@@ -474,8 +474,9 @@ Partial Public Class UpdateInvoice
             Dim intCounter As Integer
             ' The script is read back from the same file it was written to, which must be closed
             ' first.
-            objReader = File.OpenText("c:\Invoice_Update.SQL")
+            objReader = File.OpenText("C:\Invoice_Update.SQL")
             intCounter = 0
+            s = ""
             ' ReadLine drops the line breaks, so the lines are joined end to end. Every statement
             ' written by putD has to parse when run against its neighbours.
             Do While objReader.Peek() >= 0
