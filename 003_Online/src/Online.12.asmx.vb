@@ -165,7 +165,7 @@ Partial Public Class Online
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            ReDim FldList(10)
+            ReDim FldList(9)
             ReDim xRec(MaxRecs)
             FldList(0) = Trim(Str(RecCount))
             FldList(1) = "Part"
@@ -243,7 +243,7 @@ Partial Public Class Online
             Dim TPConnstr As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Pricing.mdb;Jet OLEDB:Database Password=" & dbPwd & ";"
             Dim TPCon As OleDbConnection = New OleDbConnection(TPConnstr)
 
-            sql = "Select Part,Desc,Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
+            sql = "Select Part,[Desc],Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
             sql = sql & "where Part like ? and Brand = ? Order by Part"
             da = New OleDbDataAdapter(sql, TPCon)
             da.SelectCommand.Parameters.AddWithValue("?", Part & "%")
@@ -283,7 +283,7 @@ Partial Public Class Online
                     End If
                 Next
             End If
-            FldList = xRec(0).Split("~")
+            FldList = Split(xRec(0), "~_")
             FldList(0) = Recs
             xRec(0) = String.Join("~_", FldList)
 

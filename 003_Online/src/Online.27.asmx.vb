@@ -350,7 +350,7 @@ Partial Public Class Online
 
             ' Only one table expected
             dtb = DSet.Tables(0)
-            Dim xout(dtb.Rows.Count + 1), xCols(dtb.Columns.Count) As String
+            Dim xout(dtb.Rows.Count + 1), xCols(dtb.Columns.Count - 1) As String
             Dim row, col As Integer
             Dim scolname As String
             Dim sdatatype As String
