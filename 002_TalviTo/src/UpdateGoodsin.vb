@@ -334,6 +334,7 @@ Partial Public Class UpdateGoodsin
             Status = "Completed..."
 
         Catch ex As Exception
+            If VELVATIX.w IsNot Nothing Then VELVATIX.w.Close()
             VELVATIX.CloseConnection()
             Status = "!" & ex.Message
         End Try

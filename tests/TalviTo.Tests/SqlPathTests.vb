@@ -9,6 +9,7 @@ Public Class SqlPathTests
     Private Shared Function Serve(folder As String) As String
         Dim port As Integer = SqlServer.SqlServer.Start(0, folder)
         Directory.CreateDirectory("C:")   ' the code's C:\ (its script files): under Mono a folder C: in the current folder
+        Directory.CreateDirectory("/pbsvb")
         File.WriteAllText("/pbsvb/SQLServer.txt", "Data Source=127.0.0.1," & port & ";Initial Catalog=VELVATIX;User ID=sa;Password=x;" & vbLf)
         Return folder
     End Function
@@ -34,6 +35,21 @@ Public Class SqlPathTests
         Assert.Equal("GI42|110.0|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM VelvatixTrans;"))
         Assert.Equal("GIS01-INV552|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
         Assert.Equal("110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsInScriptRunsWhollyOrNotAtAll()
+        Dim f As String = Serve(GoodsInTests.Folder())
+        Sqlite(f, "VELVATIX.Mdb", "ALTER TABLE InvPmt RENAME TO Gone;")
+        Dim text As String = Dx(GoodsInTests.Header & vbLf & vbLf & GoodsInTests.Lines)
+        Assert.StartsWith("!Error Updating SQL", Run(New TalviTo.UpdateGoodsin, text))
+        Sqlite(f, "VELVATIX.Mdb", "ALTER TABLE SuppGrph RENAME TO Gone2;")
+        Assert.StartsWith("!Error-SuppUpdate", Run(New TalviTo.UpdateGoodsin, text))
+        Assert.StartsWith("!Supplier S02 not found", Run(New TalviTo.UpdateGoodsin, text.Replace("S01~_INV552", "S02~_INV552")))
+        Assert.Equal("41|20.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno, (SELECT InStkQty FROM Product WHERE Part='A100') FROM Info;"))
+        Assert.Equal("0", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM Stktrans;"))
+        Sqlite(f, "VELVATIX.Mdb", "ALTER TABLE Gone RENAME TO InvPmt; ALTER TABLE Gone2 RENAME TO SuppGrph;")
+        Assert.Equal("Completed...", Run(New TalviTo.UpdateGoodsin, text))   ' the failed run's script file was let go
     End Sub
 
     <Fact>
