@@ -12,6 +12,8 @@ mkdir -p "$RUN"
 dotnet build "$APP/Online.vbproj" -nologo -v q
 rm -f "$RUN/fastcgi.sock"
 export MONO_IOMAP=all LANG=en_GB.UTF-8
+# The SQL Server path writes its script files to C:\ which, on Mono, is a folder "C:" in the current folder.
+cd "$RUN" && mkdir -p "C:"
 nohup fastcgi-mono-server4 --applications=/:"$APP" --socket=unix --filename="$RUN/fastcgi.sock" \
     --logfile="$RUN/fastcgi.log" --loglevels=Standard > "$RUN/fastcgi.out" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
