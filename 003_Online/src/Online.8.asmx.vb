@@ -137,6 +137,7 @@ Partial Public Class Online
             RtnStk.Index = "UID"
             rsPsupp.Index = "SuppCode"
             PGraf.Index = "Part"
+            rsUs.Index = "SOPart"
 
             DBS.BeginTrans()
             HaveBegun = -1
@@ -221,7 +222,7 @@ Partial Public Class Online
                                 End If
 
                                 Prod.Fields("SuppOrdQty").Value = Val(Prod.Fields("SuppOrdQty").Value & "") - RecAlloted
-                                Prod.Fields("SuppOrdVal").Value = Val(Prod.Fields("SuppOrdVal").Value & "") - (RecAlloted * Val(Stt.Fields("Price").Value & ""))
+                                Prod.Fields("SuppOrdVal").Value = Val(Prod.Fields("SuppOrdVal").Value & "") - (RecAlloted * Val(rsStk.Fields("Price").Value & ""))
                                 If UpdateRec(Prod) = False Then
                                     Throw New Exception("Error-Update " + Prod.Name + "-" + errorMessage)
                                 End If
@@ -238,9 +239,6 @@ Partial Public Class Online
                                         rsProdC.Fields("Part").Value = OldPart
                                         rsProdC.Fields("Area").Value = Area
                                     End If
-                                    If EditRec(rsProdC) = False Then
-                                        Throw New Exception("Error-Edit " + rsProdC.Name + "-" + errorMessage)
-                                    End If
                                     If Val(rsProdC.Fields("AveCost").Value & "") = 0 And Val(Prod.Fields("AveCost").Value & "") > 0 Then
                                         rsProdC.Fields("AveCost").Value = Val(Prod.Fields("AveCost").Value & "")
                                     End If
@@ -248,7 +246,7 @@ Partial Public Class Online
                                         rsProdC.Fields("LastCost").Value = Val(Prod.Fields("LastCost").Value & "")
                                     End If
                                     rsProdC.Fields("SuppOrdQty").Value = Val(rsProdC.Fields("SuppOrdQty").Value & "") - RecAlloted
-                                    rsProdC.Fields("SuppOrdVal").Value = Val(Prod.Fields("SuppOrdVal").Value & "") - (RecAlloted * Val(Stt.Fields("Price").Value & ""))
+                                    rsProdC.Fields("SuppOrdVal").Value = Val(rsProdC.Fields("SuppOrdVal").Value & "") - (RecAlloted * Val(rsStk.Fields("Price").Value & ""))
 
                                     If UpdateRec(rsProdC) = False Then
                                         Throw New Exception("Error-Update " + rsProdC.Name + "-" + errorMessage)
@@ -450,9 +448,6 @@ Partial Public Class Online
                                 rsProdC.Fields("Part").Value = Part
                                 rsProdC.Fields("Area").Value = Area
                             End If
-                            If EditRec(rsProdC) = False Then
-                                Throw New Exception("Error-Edit " + rsProdC.Name + "-" + errorMessage)
-                            End If
                             If Val(rsProdC.Fields("AveCost").Value & "") = 0 And Val(Prod.Fields("AveCost").Value & "") > 0 Then
                                 rsProdC.Fields("AveCost").Value = Val(Prod.Fields("AveCost").Value & "")
                             End If
@@ -460,7 +455,7 @@ Partial Public Class Online
                                 rsProdC.Fields("LastCost").Value = Val(Prod.Fields("LastCost").Value & "")
                             End If
                             rsProdC.Fields("SuppOrdQty").Value = Val(rsProdC.Fields("SuppOrdQty").Value & "") + Val(Stt.Fields("supp").Value & "")
-                            rsProdC.Fields("SuppOrdVal").Value = Val(Prod.Fields("SuppOrdVal").Value & "") + (Val(Stt.Fields("Supp").Value & "") * Val(Stt.Fields("Price").Value & ""))
+                            rsProdC.Fields("SuppOrdVal").Value = Val(rsProdC.Fields("SuppOrdVal").Value & "") + (Val(Stt.Fields("Supp").Value & "") * Val(Stt.Fields("Price").Value & ""))
 
                             If UpdateRec(rsProdC) = False Then
                                 Throw New Exception("Error-Update " + rsProdC.Name + "-" + errorMessage)
@@ -503,7 +498,8 @@ Partial Public Class Online
 
                 If Val(dtOrderDetail.Rows(Jpat).Item("UID")) > 0 And Val(dtOrderHeader.Rows(0).Item("OrderNo")) > 0 Then
                     RtnStk.Seek("=", Val(dtOrderDetail.Rows(Jpat).Item("UID")))
-                    If RtnStk.NoMatch Then
+                    rsUs.Seek("=", SuppCode, Trim$(Str$(ROrdNumber)), Part)
+                    If RtnStk.NoMatch Or rsUs.NoMatch Then
                         AddNewRec(rsUs)
                     Else
                         EditRec(rsUs)

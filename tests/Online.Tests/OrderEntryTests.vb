@@ -1,0 +1,77 @@
+Imports System.IO
+Imports Xunit
+
+' Order and invoice entry (Online.8, 9, 11, 25, POL), called as the web service calls them.
+Public Class OrderEntryTests
+
+    Private Const HeadCols As String = "UID|CustCode|BillTo|Name|Address1|Address2|Address3|DelName|DelAd1|DelAd2|DelAd3|PackSlip|OrderNo|DueDate|Reference|SalesMan|Courier|ConNote|Cartons|Weight|Message|SubTotal|Freight|GST|Total|Area|Status|UserID|Paid|PmtMethod|Tendered|Change|InvoicedBy|PackedBy|CheckedBy|CashDiscRate|CashDiscAmount|CommRate|CommAmount|PayDays|PayDate|DeptCode|GLCode|Email"
+    Private Const LineCols As String = "RecordCount|Part|RefPart|Description|Status|Ord|Supp|RefPrice|Disc|Price|Total|UID"
+
+    ' A header row with the given "Name=Value" cells, the rest blank; code is "CustCode" or "SuppCode".
+    Friend Shared Function Head(code As String, ParamArray cells() As String) As String
+        Dim names = HeadCols.Replace("CustCode", code).Split("|"c)
+        Dim vals(names.Length - 1) As String
+        For i = 0 To names.Length - 1 : vals(i) = "" : Next
+        vals(0) = "0"
+        For Each c In cells
+            vals(Array.IndexOf(names, c.Split("="c)(0))) = c.Split("="c)(1)
+        Next
+        Return String.Join("|", names) & vbLf & String.Join("|", vals)
+    End Function
+
+    Friend Shared Function Order(code As String, head() As String, ParamArray lines() As String) As String
+        Return Dx(OrderEntryTests.Head(code, head) & vbLf & vbLf & LineCols & vbLf & String.Join(vbLf, lines))
+    End Function
+
+    Private Shared Function Folder() As String
+        Dim f = NewDataFolder()
+        Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Supplier(SuppCode,Name) VALUES('S1','Supplies Ltd');" &
+               "INSERT INTO Customer(CustCode,Name,PriceLvl) VALUES('C1','Buyer','B');" &
+               "INSERT INTO Product(Part,Descr,Price1,Price2,AveCost,InStkQty,TaxCode) VALUES('A1','Widget',10,9,5,20,'G');")
+        Directory.CreateDirectory(Path.Combine(f, "Store"))
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub SupplierOrderIsEntered()
+        Dim f = Folder()
+        Dim r = New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "UserID=U1"},
+                                                                "0|A1| |Widget|0|2|2|5| |5|10|0"), f)
+        Assert.Equal("1001", r)
+        Assert.Equal("SO1001|S1|SO|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,SuppCode,TrnType,Parts FROM VelvatixTrans"))
+        Assert.Equal("SO1001|A1|2.0|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
+        Assert.Equal("2.0|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
+        Assert.Equal("1001|A1|2.0|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,Part,QtyOrdered,QtySupplied FROM SOInv"))
+        Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
+        Assert.True(File.Exists(Path.Combine(f, "Store", "S1.XSO")))
+    End Sub
+
+    <Fact>
+    Public Sub EditedSupplierOrderReversesItsOwnLines()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f)
+        o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|3|3|7| |7|21|0"), f)
+        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='SO1002'")
+        Assert.Equal("1002", o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=1002", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|1|1|7| |7|7|" & uid), f))
+        Assert.Equal("3.0|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
+        Assert.Equal("1001|2.0|5.0" & vbLf & "1002|1.0|7.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,QtySupplied,PriceSupplied FROM SOInv ORDER BY OrderNumber"))
+        Assert.Equal("SO1002|1.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Supp FROM Stktrans WHERE ID='SO1002'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderWithConsignmentMakesTheAreaRow()
+        Dim f = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=-1,CsgnWH='WH1'")
+        Assert.Equal("1001", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "Area=WH1"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f))
+        Assert.Equal("A1|WH1|2.0|10.0|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,SuppOrdQty,SuppOrdVal,AveCost FROM ProdCsgn"))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownSupplierIsRefused()
+        Dim f = Folder()
+        Assert.Equal("Error - No Matching Supplier - S9", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S9", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f))
+        Assert.Equal("1000", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
+    End Sub
+
+End Class
