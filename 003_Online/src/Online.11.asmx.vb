@@ -160,7 +160,7 @@ Partial Public Class Online
             'If doing only partials slip should be incremented by the app , ie for web shop maybe use Get slipnumber
             CustCode = DtHeader.Rows(0)("CustCode")
             PSSlip = Val(DtHeader.Rows(0)("PackSlip"))
-            TrStatus = Val(DtHeader.Rows(0)("Status"))
+            TrStatus = DtHeader.Rows(0)("Status")
 
             Area = DtHeader.Rows(0)("Area")
 

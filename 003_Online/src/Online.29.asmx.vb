@@ -127,20 +127,24 @@ Partial Public Class Online
     End Function
 
     ''' <summary>
-    ''' A sold kit (UpdateCustomerInvoiceDX and UpdateDX, when Info.AutoKit and CsgnYN are on): each
-    ''' component of the Kit table (KitCode = the line's Part) leaves the area, KitQty per kit sold,
-    ''' and is counted as used. Manual kits (Product.KitManual) are left alone.
+    ''' A sold kit (UpdateCustomerInvoiceDX, every line, and UpdateDX, when CsgnYN is on): when
+    ''' Info.AutoKit is on (as TalviTo's kit builds), each component of the Kit table (KitCode = the
+    ''' line's Part) leaves the area, KitQty per kit sold, and is counted as used. Manual kits
+    ''' (Product.KitManual) are left alone.
     ''' </summary>
     Private Function UpdateProductKits(ByVal Area As String, ByVal db As DAO.Database, ByVal rs As DAO.Recordset) As String
-        Dim prod, kit As DAO.Recordset
+        Dim prod, kit, info As DAO.Recordset
         Dim kitQry As DAO.QueryDef
         Try
             Dim part As String = Trim(rs.Fields("Part").Value & "")
             Dim qty As Double = Val(rs.Fields("Supp").Value & "")
+            info = db.OpenRecordset("Info")
+            Dim autoKit As Boolean = info.Fields("AutoKit").Value
+            info.Close()
             prod = db.OpenRecordset("Product")
             prod.Index = "Part"
             prod.Seek("=", part)
-            If prod.NoMatch = False AndAlso prod.Fields("KitManual").Value = False And qty <> 0 Then
+            If autoKit AndAlso prod.NoMatch = False AndAlso prod.Fields("KitManual").Value = False And qty <> 0 Then
                 kitQry = db.CreateQueryDef("", "PARAMETERS pKitCode Text; SELECT * FROM Kit Where KitCode = pKitCode")
                 kitQry.Parameters("pKitCode").Value = part
                 kit = kitQry.OpenRecordset()
@@ -164,7 +168,8 @@ Partial Public Class Online
     ''' <summary>
     ''' Moves the stock of a part in one area (ProdCsgn, the row made when missing) by Qty and adds
     ''' UseQty to its usage; then the product's total is the sum of its areas (addCsgn) and its local
-    ''' quantity the warehouse's (calcLocalQty).
+    ''' quantity the warehouse's (calcLocalQty). With consignment off (Info.CsgnYN) the product's own
+    ''' stock moves instead.
     ''' </summary>
     Private Sub CsgnQtyUpdate(ByVal pbsdb As DAO.Database, ByVal part As String, ByVal Area As String, ByVal Qty As Double, ByVal UseQty As Double)
         Dim info, prod, csgn As DAO.Recordset
@@ -173,6 +178,24 @@ Partial Public Class Online
         prod.Index = "Part"
         csgn = pbsdb.OpenRecordset("ProdCsgn")
         csgn.Index = "Part"
+        If info.Fields("CsgnYN").Value = False Then
+            prod.Seek("=", part)
+            If prod.NoMatch = False Then
+                If EditRec(prod) = False Then Throw New Exception("Error-Edit " & prod.Name & "-" & errorMessage)
+                prod.Fields("InStkQty").Value = Val(prod.Fields("InStkQty").Value & "") + Qty
+                prod.Fields("UseQtyMtd").Value = Val(prod.Fields("UseQtyMtd").Value & "") + UseQty
+                prod.Fields("UseQtyYtd").Value = Val(prod.Fields("UseQtyYtd").Value & "") + UseQty
+                prod.Fields("LocalQty").Value = Val(prod.Fields("InStkQty").Value & "") - Val(prod.Fields("CustOrdQty").Value & "")
+                prod.Fields("InStkVal").Value = Val(prod.Fields("InStkQty").Value & "") * Val(prod.Fields("AveCost").Value & "")
+                prod.Fields("LocalVal").Value = Val(prod.Fields("LocalQty").Value & "") * Val(prod.Fields("AveCost").Value & "")
+                prod.Fields("LastModified").Value = info.Fields("VelvatixDate").Value
+                If UpdateRec(prod) = False Then Throw New Exception("Error-Update " & prod.Name & "-" & errorMessage)
+            End If
+            csgn.Close()
+            prod.Close()
+            info.Close()
+            Return
+        End If
         csgn.Seek("=", part, Area)
         If csgn.NoMatch = False Then
             If EditRec(csgn) = False Then Throw New Exception("Error-Edit " & csgn.Name & "-" & errorMessage)

@@ -74,4 +74,29 @@ Public Class OrderEntryTests
         Assert.Equal("1000", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
     End Sub
 
+    <Fact>
+    Public Sub CustomerInvoiceIsPosted()
+        Dim f = Folder()
+        Dim r = New Online.Online().UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F", "SubTotal=10", "GST=1", "Total=11"},
+                                                                  "0|A1| |Widget|0|1|1|10| |10|10|0"), f)
+        Assert.Equal("1001", r)
+        Assert.Equal("IE1001|C1|F|11.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,CustCode,Status,Total FROM VelvatixTrans"))
+        Assert.Equal("IE1001|A1|1.0|F", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,Part,Supp,Status FROM Stktrans"))
+        Assert.Equal("19.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product"))
+        Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info"))
+        Assert.True(File.Exists(Path.Combine(f, "Store", "C1.XIE")))
+    End Sub
+
+    <Fact>
+    Public Sub SoldKitUsesItsComponentsOnlyWithAutoKit()
+        Dim f = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,InStkQty) VALUES('K1','Kit',5);UPDATE Product SET TaxCode='G';INSERT INTO Kit VALUES('K1','A1',2);")
+        Dim inv = Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"}, "0|K1| |Kit|0|1|1|10| |10|10|0")
+        Assert.Equal("1001", New Online.Online().UpdateCustomerInvoiceDX(inv, f))
+        Assert.Equal("A1|20.0" & vbLf & "K1|4.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,InStkQty FROM Product ORDER BY Part"))
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET AutoKit=-1")
+        Assert.Equal("1002", New Online.Online().UpdateCustomerInvoiceDX(inv, f))
+        Assert.Equal("A1|18.0|2.0" & vbLf & "K1|3.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,InStkQty,UseQtyMtd FROM Product ORDER BY Part"))
+    End Sub
+
 End Class
