@@ -143,6 +143,7 @@ Partial Public Class Online
             StkRs5 = pbo.OpenRecordset("StkTrans")
 
             CsgnRs.Index = "Part"
+            IRs.Index = "COPart"
             CustRs.Index = "CustCode"
             ProdRs.Index = "Part"
             VelvatixRs3.Index = "ID"
@@ -165,7 +166,7 @@ Partial Public Class Online
             'get data from order grid
 
             CustCode = velvatixDs.Rows(0)("CustCode")
-            Pid = Val(velvatixDs.Rows(0)("OrderNo"))
+            Pid = velvatixDs.Rows(0)("OrderNo")
             PackSlip = velvatixDs.Rows(0)("PackSlip")
             Status = velvatixDs.Rows(0)("Status")
             DueDate = velvatixDs.Rows(0)("DueDate")
@@ -678,7 +679,8 @@ Partial Public Class Online
                     End If
                     If (Val(stockDs.Rows(ptsCount)("UID")) > 0 And Val(velvatixDs.Rows(0)("PackSlip")) > 0) Then
                         StkRs5.Seek("=", Val(stockDs.Rows(ptsCount)("UID")))
-                        If StkRs5.NoMatch = True Then
+                        IRs.Seek("=", CustCode, Trim(Str(PackSlipNo)), Trim(stockDs.Rows(ptsCount)("Part")))
+                        If StkRs5.NoMatch = True Or IRs.NoMatch Then
                             AddNewRec(IRs)
                         Else
                             EditRec(IRs)
@@ -691,7 +693,7 @@ Partial Public Class Online
                     End If
 
                     If velvatixDs.Rows(0)("PackSlip") > "" Then
-                        IRs.Fields("PackSlip").Value = velvatixDs.Rows(0)("PackSlip")
+                        IRs.Fields("PackSlip").Value = Trim(Str(PackSlipNo))
                     End If
                     If velvatixDs.Rows(0)("OrderNo") > "" Then
                         IRs.Fields("OrderNumber").Value = velvatixDs.Rows(0)("OrderNo")

@@ -23,6 +23,17 @@ Public Class OrderEntryTests
         Return Dx(OrderEntryTests.Head(code, head) & vbLf & vbLf & LineCols & vbLf & String.Join(vbLf, lines))
     End Function
 
+    ' The order as the DataSet POL builds: tables Pbstrans (header) and Stktrans (lines).
+    Private Shared Function Tables(head As String, ParamArray lines() As String) As DataSet
+        Dim ds As New DataSet("CustomerOrder")
+        For Each t In {head, LineCols & vbLf & String.Join(vbLf, lines)}
+            Dim dt = New Online.Online().fnCreateDataTable(Dx(t))
+            dt.TableName = If(ds.Tables.Count = 0, "Pbstrans", "Stktrans")
+            ds.Tables.Add(dt)
+        Next
+        Return ds
+    End Function
+
     Private Shared Function Folder() As String
         Dim f = NewDataFolder()
         Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Supplier(SuppCode,Name) VALUES('S1','Supplies Ltd');" &
@@ -97,6 +108,54 @@ Public Class OrderEntryTests
         Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET AutoKit=-1")
         Assert.Equal("1002", New Online.Online().UpdateCustomerInvoiceDX(inv, f))
         Assert.Equal("A1|18.0|2.0" & vbLf & "K1|3.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,InStkQty,UseQtyMtd FROM Product ORDER BY Part"))
+    End Sub
+
+    <Fact>
+    Public Sub OnlineCustomerOrderIsEnteredAndExported()
+        Dim f = Folder()
+        Directory.CreateDirectory(Path.Combine(f, "POLData", "History"))
+        Dim r = New Online.Online().UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "OrderNo=PO7", "DueDate=10/Mar/2024", "Status=Final", "Message=Rush"},
+                                                                "0|A1|R1|Widget|ORD|2|2|10| |9|18|0"), f)
+        Assert.Equal("1001", r)
+        Assert.Equal("CO1001|C1|F", Sqlite(f, "PBO.Mdb", "SELECT ID,CustCode,Status FROM VelvatixTrans"))
+        Assert.Equal("CO1001|A1|2.0|18.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
+        Assert.Equal("2.0|18.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("1001|A1|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,Part,QtyOrdered FROM COInv"))
+        Assert.Equal("C1|PO7|1001|A1|2.0", Sqlite(f, "Online.Mdb", "SELECT CustCode,OrderNo,PackSlip,Part,Ord FROM Orders"))
+        Dim csv = "CustCode^Date^OrderNo^PackSlipNo^Part^Qty^Price^Message" & vbLf & "C1^10/03/2024^PO7^1001^A1^2^9^Rush"
+        Assert.Equal(csv, File.ReadAllText(Path.Combine(f, "POLData", "CO_1001.txt")).Replace(vbCr, "").Trim())
+        Assert.Equal(csv, File.ReadAllText(Path.Combine(f, "POLData", "History", "CO_1001.txt")).Replace(vbCr, "").Trim())
+        Assert.True(File.Exists(Path.Combine(f, "Store", "1001.XCO")))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderEditedAsDataSetReplacesItsLines()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f)
+        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans")
+        Dim ds = Tables(Head("CustCode", "CustCode=C1", "PackSlip=1001", "DueDate=10/Mar/2024", "Status=Final"), "0|A1| |Widget|ORD|5|5|10| |9|45|" & uid)
+        Assert.Equal("1001", o.UpdateCustomerOrderDS(ds, f))
+        Assert.Equal("CO1001|5.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Supp FROM Stktrans"))
+        Assert.Equal("5.0|45.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("1001|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,QtyOrdered FROM COInv"))
+        ds.Tables(0).Rows(0)("PackSlip") = "1009"
+        Assert.Equal("!Error - No Matching Packing Slip - 1009", o.UpdateCustomerOrderDS(ds, f))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderFileListsEachPartOnce()
+        Dim x As New Online.Online()
+        Dim ds = Tables(Head("CustCode", "CustCode=C1", "DueDate=10/Mar/2024", "Courier=ROAD", "Email=a@b.example"),
+                        "0|A1|R1|Widget|ORD|2|2|10| |9|18|0", "1|B2|R2|Gadget|DTS|1|1|10| |9|9|0", "2|A1|R1|Widget|ORD|3|3|10| |9|27|0")
+        Directory.CreateDirectory("d:/expdata")    ' the code's d:\expdata, relative on Linux
+        Assert.Equal("1001", x.UpdateCustomerOrderAsFile(ds, "", "1001"))
+        Dim lines = File.ReadAllLines("d:/expdata/00001001.soi")
+        Directory.Delete("d:", True)
+        Assert.Equal(2, lines.Length)
+        Assert.StartsWith("0|1|", lines(0))
+        Assert.EndsWith("|C1|00001001|||||||ROAD|EDI Order||a@b.example||101270", lines(0))
+        Assert.Equal("1|1|R1|A1||5||", lines(1))
     End Sub
 
 End Class
