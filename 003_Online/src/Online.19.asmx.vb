@@ -45,16 +45,16 @@ Partial Public Class Online
                     Throw New Exception("Error-AddNew " & rsp.Name & "-" & errorMessage)
                 End If
                 rsp.Fields("SuppCode").Value = Trim(ps.Fields("Suppcode").Value & "")
-                If IsDBNull(ps.Fields("Name")) = True Then
+                If IsDBNull(ps.Fields("Name").Value) = False Then
                     rsp.Fields("name").Value = Trim(ps.Fields("name").Value & "")
                 End If
-                If IsDBNull(ps.Fields("address1")) = True Then
+                If IsDBNull(ps.Fields("address1").Value) = False Then
                     rsp.Fields("address1").Value = Trim(ps.Fields("address1").Value & "")
                 End If
-                If IsDBNull(ps.Fields("address2")) = True Then
+                If IsDBNull(ps.Fields("address2").Value) = False Then
                     rsp.Fields("address2").Value = Trim(ps.Fields("address2").Value & "")
                 End If
-                If IsDBNull(ps.Fields("address3")) = True Then
+                If IsDBNull(ps.Fields("address3").Value) = False Then
                     rsp.Fields("address3").Value = Trim(ps.Fields("address3").Value & "")
                 End If
                 rsp.Fields("status").Value = StoreCode
