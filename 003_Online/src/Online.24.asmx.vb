@@ -120,13 +120,13 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                         ProdCsgnRs.Fields("InStkVal").Value = Val(ProdCsgnRs.Fields("InStkQty").Value & "") * Val(ProdCsgnRs.Fields("AveCost").Value & "")
                         ProdCsgnRs.Fields("LocalQty").Value = Val(ProdCsgnRs.Fields("InStkQty").Value & "") - Val(ProdRs.Fields("CustOrdQty").Value & "")
                         ProdCsgnRs.Fields("LocalVal").Value = Val(ProdCsgnRs.Fields("LocalQty").Value & "") * Val(ProdRs.Fields("AveCost").Value & "")
-                        ProdRs.Fields("InStkQty").Value = addCsgn(ProdRs.Fields("Part").Value, pdb)
                         If dt.Rows(cntr)("Location") > "." Then
                             ProdCsgnRs.Fields("Location").Value = dt.Rows(cntr).Item("Location")
                         Else
                             ProdCsgnRs.Fields("Location").Value = " "
                         End If
                         UpdateRec(ProdCsgnRs)
+                        ProdRs.Fields("InStkQty").Value = addCsgn(ProdRs.Fields("Part").Value, pdb)
 
                     Else
                         WHQty = Val(ProdRs.Fields("InStkQty").Value & "")

@@ -218,7 +218,7 @@ Partial Public Class Online
                     rsStkTrans.Fields("Price").Value = Val(rsProduct.Fields("AveCost").Value & "")
                     rsStkTrans.Fields("Nett").Value = Val(rsProduct.Fields("AveCost").Value & "") * Val(rsStkTrans.Fields("Supp").Value & "")
                     rsStkTrans.Fields("InStkQty").Value = rsProduct.Fields("InStkQty").Value
-                    rsStkTrans.Fields("WHQty").Value = lngWHQty
+                    rsStkTrans.Fields("WHQty").Value = dblWHQty
                     rsStkTrans.Fields("FromArea").Value = area_in
                     rsStkTrans.Fields("EnteredFrom").Value = "PDA"
                     rsStkTrans.Fields("BatchNo").Value = Val(rsInfo.Fields("RecBatchNo").Value & "")
