@@ -359,7 +359,7 @@ Partial Public Class Online
             If CreateNew Or Not File.Exists(Database) Then
                 FileCopy(db1, Database)
             End If
-            objDe = DBE.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+            objDe = DBE.OpenDatabase(Database, False, False, ";pwd=" & dbPwd)
             RPart = objDe.OpenRecordset("RefPart")
             RPart.Index = "OEM"
 
