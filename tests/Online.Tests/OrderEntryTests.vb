@@ -1,0 +1,161 @@
+Imports System.IO
+Imports Xunit
+
+' Order and invoice entry (Online.8, 9, 11, 25, POL), called as the web service calls them.
+Public Class OrderEntryTests
+
+    Private Const HeadCols As String = "UID|CustCode|BillTo|Name|Address1|Address2|Address3|DelName|DelAd1|DelAd2|DelAd3|PackSlip|OrderNo|DueDate|Reference|SalesMan|Courier|ConNote|Cartons|Weight|Message|SubTotal|Freight|GST|Total|Area|Status|UserID|Paid|PmtMethod|Tendered|Change|InvoicedBy|PackedBy|CheckedBy|CashDiscRate|CashDiscAmount|CommRate|CommAmount|PayDays|PayDate|DeptCode|GLCode|Email"
+    Private Const LineCols As String = "RecordCount|Part|RefPart|Description|Status|Ord|Supp|RefPrice|Disc|Price|Total|UID"
+
+    ' A header row with the given "Name=Value" cells, the rest blank; code is "CustCode" or "SuppCode".
+    Friend Shared Function Head(code As String, ParamArray cells() As String) As String
+        Dim names = HeadCols.Replace("CustCode", code).Split("|"c)
+        Dim vals(names.Length - 1) As String
+        For i = 0 To names.Length - 1 : vals(i) = "" : Next
+        vals(0) = "0"
+        For Each c In cells
+            vals(Array.IndexOf(names, c.Split("="c)(0))) = c.Split("="c)(1)
+        Next
+        Return String.Join("|", names) & vbLf & String.Join("|", vals)
+    End Function
+
+    Friend Shared Function Order(code As String, head() As String, ParamArray lines() As String) As String
+        Return Dx(OrderEntryTests.Head(code, head) & vbLf & vbLf & LineCols & vbLf & String.Join(vbLf, lines))
+    End Function
+
+    ' The order as the DataSet POL builds: tables Pbstrans (header) and Stktrans (lines).
+    Private Shared Function Tables(head As String, ParamArray lines() As String) As DataSet
+        Dim ds As New DataSet("CustomerOrder")
+        For Each t In {head, LineCols & vbLf & String.Join(vbLf, lines)}
+            Dim dt = New Online.Online().fnCreateDataTable(Dx(t))
+            dt.TableName = If(ds.Tables.Count = 0, "Pbstrans", "Stktrans")
+            ds.Tables.Add(dt)
+        Next
+        Return ds
+    End Function
+
+    Private Shared Function Folder() As String
+        Dim f = NewDataFolder()
+        Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Supplier(SuppCode,Name) VALUES('S1','Supplies Ltd');" &
+               "INSERT INTO Customer(CustCode,Name,PriceLvl) VALUES('C1','Buyer','B');" &
+               "INSERT INTO Product(Part,Descr,Price1,Price2,AveCost,InStkQty,TaxCode) VALUES('A1','Widget',10,9,5,20,'G');")
+        Directory.CreateDirectory(Path.Combine(f, "Store"))
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub SupplierOrderIsEntered()
+        Dim f = Folder()
+        Dim r = New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "UserID=U1"},
+                                                                "0|A1| |Widget|0|2|2|5| |5|10|0"), f)
+        Assert.Equal("1001", r)
+        Assert.Equal("SO1001|S1|SO|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,SuppCode,TrnType,Parts FROM VelvatixTrans"))
+        Assert.Equal("SO1001|A1|2.0|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
+        Assert.Equal("2.0|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
+        Assert.Equal("1001|A1|2.0|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,Part,QtyOrdered,QtySupplied FROM SOInv"))
+        Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
+        Assert.True(File.Exists(Path.Combine(f, "Store", "S1.XSO")))
+    End Sub
+
+    <Fact>
+    Public Sub EditedSupplierOrderReversesItsOwnLines()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f)
+        o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|3|3|7| |7|21|0"), f)
+        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='SO1002'")
+        Assert.Equal("1002", o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=1002", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|1|1|7| |7|7|" & uid), f))
+        Assert.Equal("3.0|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
+        Assert.Equal("1001|2.0|5.0" & vbLf & "1002|1.0|7.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,QtySupplied,PriceSupplied FROM SOInv ORDER BY OrderNumber"))
+        Assert.Equal("SO1002|1.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Supp FROM Stktrans WHERE ID='SO1002'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderWithConsignmentMakesTheAreaRow()
+        Dim f = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=-1,CsgnWH='WH1'")
+        Assert.Equal("1001", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "Area=WH1"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f))
+        Assert.Equal("A1|WH1|2.0|10.0|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,SuppOrdQty,SuppOrdVal,AveCost FROM ProdCsgn"))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownSupplierIsRefused()
+        Dim f = Folder()
+        Assert.Equal("Error - No Matching Supplier - S9", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S9", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f))
+        Assert.Equal("1000", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerInvoiceIsPosted()
+        Dim f = Folder()
+        Dim r = New Online.Online().UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F", "SubTotal=10", "GST=1", "Total=11"},
+                                                                  "0|A1| |Widget|0|1|1|10| |10|10|0"), f)
+        Assert.Equal("1001", r)
+        Assert.Equal("IE1001|C1|F|11.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,CustCode,Status,Total FROM VelvatixTrans"))
+        Assert.Equal("IE1001|A1|1.0|F", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,Part,Supp,Status FROM Stktrans"))
+        Assert.Equal("19.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product"))
+        Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info"))
+        Assert.True(File.Exists(Path.Combine(f, "Store", "C1.XIE")))
+    End Sub
+
+    <Fact>
+    Public Sub SoldKitUsesItsComponentsOnlyWithAutoKit()
+        Dim f = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,InStkQty) VALUES('K1','Kit',5);UPDATE Product SET TaxCode='G';INSERT INTO Kit VALUES('K1','A1',2);")
+        Dim inv = Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"}, "0|K1| |Kit|0|1|1|10| |10|10|0")
+        Assert.Equal("1001", New Online.Online().UpdateCustomerInvoiceDX(inv, f))
+        Assert.Equal("A1|20.0" & vbLf & "K1|4.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,InStkQty FROM Product ORDER BY Part"))
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET AutoKit=-1")
+        Assert.Equal("1002", New Online.Online().UpdateCustomerInvoiceDX(inv, f))
+        Assert.Equal("A1|18.0|2.0" & vbLf & "K1|3.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,InStkQty,UseQtyMtd FROM Product ORDER BY Part"))
+    End Sub
+
+    <Fact>
+    Public Sub OnlineCustomerOrderIsEnteredAndExported()
+        Dim f = Folder()
+        Directory.CreateDirectory(Path.Combine(f, "POLData", "History"))
+        Dim r = New Online.Online().UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "OrderNo=PO7", "DueDate=10/Mar/2024", "Status=Final", "Message=Rush"},
+                                                                "0|A1|R1|Widget|ORD|2|2|10| |9|18|0"), f)
+        Assert.Equal("1001", r)
+        Assert.Equal("CO1001|C1|F", Sqlite(f, "PBO.Mdb", "SELECT ID,CustCode,Status FROM VelvatixTrans"))
+        Assert.Equal("CO1001|A1|2.0|18.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
+        Assert.Equal("2.0|18.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("1001|A1|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,Part,QtyOrdered FROM COInv"))
+        Assert.Equal("C1|PO7|1001|A1|2.0", Sqlite(f, "Online.Mdb", "SELECT CustCode,OrderNo,PackSlip,Part,Ord FROM Orders"))
+        Dim csv = "CustCode^Date^OrderNo^PackSlipNo^Part^Qty^Price^Message" & vbLf & "C1^10/03/2024^PO7^1001^A1^2^9^Rush"
+        Assert.Equal(csv, File.ReadAllText(Path.Combine(f, "POLData", "CO_1001.txt")).Replace(vbCr, "").Trim())
+        Assert.Equal(csv, File.ReadAllText(Path.Combine(f, "POLData", "History", "CO_1001.txt")).Replace(vbCr, "").Trim())
+        Assert.True(File.Exists(Path.Combine(f, "Store", "1001.XCO")))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderEditedAsDataSetReplacesItsLines()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f)
+        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans")
+        Dim ds = Tables(Head("CustCode", "CustCode=C1", "PackSlip=1001", "DueDate=10/Mar/2024", "Status=Final"), "0|A1| |Widget|ORD|5|5|10| |9|45|" & uid)
+        Assert.Equal("1001", o.UpdateCustomerOrderDS(ds, f))
+        Assert.Equal("CO1001|5.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Supp FROM Stktrans"))
+        Assert.Equal("5.0|45.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("1001|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,QtyOrdered FROM COInv"))
+        ds.Tables(0).Rows(0)("PackSlip") = "1009"
+        Assert.Equal("!Error - No Matching Packing Slip - 1009", o.UpdateCustomerOrderDS(ds, f))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderFileListsEachPartOnce()
+        Dim x As New Online.Online()
+        Dim ds = Tables(Head("CustCode", "CustCode=C1", "DueDate=10/Mar/2024", "Courier=ROAD", "Email=a@b.example"),
+                        "0|A1|R1|Widget|ORD|2|2|10| |9|18|0", "1|B2|R2|Gadget|DTS|1|1|10| |9|9|0", "2|A1|R1|Widget|ORD|3|3|10| |9|27|0")
+        Directory.CreateDirectory("d:/expdata")    ' the code's d:\expdata, relative on Linux
+        Assert.Equal("1001", x.UpdateCustomerOrderAsFile(ds, "", "1001"))
+        Dim lines = File.ReadAllLines("d:/expdata/00001001.soi")
+        Directory.Delete("d:", True)
+        Assert.Equal(2, lines.Length)
+        Assert.StartsWith("0|1|", lines(0))
+        Assert.EndsWith("|C1|00001001|||||||ROAD|EDI Order||a@b.example||101270", lines(0))
+        Assert.Equal("1|1|R1|A1||5||", lines(1))
+    End Sub
+
+End Class
