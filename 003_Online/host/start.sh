@@ -10,6 +10,8 @@ PORT=${1:-8080}
 RUN=/tmp/online-host-$PORT
 mkdir -p "$RUN"
 dotnet build "$APP/Online.vbproj" -nologo -v q
+# The product imports keep their progress in Progress.mdb beside the application.
+[ -f "$APP/Progress.mdb" ] || sqlite3 "$APP/Progress.mdb" < "$APP/../../002_TalviTo/src/Schema/Progress.mdb.sql"
 rm -f "$RUN/fastcgi.sock"
 export MONO_IOMAP=all LANG=en_GB.UTF-8
 # The SQL Server path writes its script files to C:\ which, on Mono, is a folder "C:" in the current folder.
