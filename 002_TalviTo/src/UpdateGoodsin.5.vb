@@ -285,9 +285,9 @@ Partial Public Class UpdateGoodsin
 
                                 'Update location field for part if Warehouse selected 
                                 If CsgnList = CsgnWH Then
-                                    If Not updateLcnDAO(partToUpdate, Trim(CsgnList), Trim(Prodset.Fields("Location").Value & ""), SuppdAlt - OldInvStkqty) Then Throw New Exception("Error StkUpdate " & VELVATIX.errorMessage) : Exit Function
+                                    If Not updateLcnDAO(Pbsdb, partToUpdate, Trim(CsgnList), Trim(Prodset.Fields("Location").Value & ""), SuppdAlt - OldInvStkqty) Then Throw New Exception("Error StkUpdate " & VELVATIX.errorMessage) : Exit Function
                                 Else
-                                    If Not updateLcnDAO(partToUpdate, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), SuppdAlt - OldInvStkqty) Then Throw New Exception("Error StkUpdate " & VELVATIX.errorMessage) : Exit Function
+                                    If Not updateLcnDAO(Pbsdb, partToUpdate, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), SuppdAlt - OldInvStkqty) Then Throw New Exception("Error StkUpdate " & VELVATIX.errorMessage) : Exit Function
                                 End If
                             End If
 
@@ -304,7 +304,7 @@ Partial Public Class UpdateGoodsin
                             Prodset.Fields("LocalQty").Value = CsgnWh_Instkqty - Val(Prodset.Fields("CustOrdQty").Value & "")
 
                             'Update InstkQty after change quantities in area
-                            Prodset.Fields("InStkQty").Value = addCsgnDAO(partToUpdate)
+                            Prodset.Fields("InStkQty").Value = addCsgnDAO(Pbsdb, partToUpdate)
 
 
                         Else
@@ -312,7 +312,7 @@ Partial Public Class UpdateGoodsin
                                 If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                 '
                                 'Update location field for part if --- NO --- areas are active 
-                                If Not updateLcnDAO(partToUpdate, "", Trim(Prodset.Fields("Location").Value & ""), SuppdAlt - OldInvStkqty) Then Throw New Exception("Error StkUpdate " & VELVATIX.errorMessage) : Exit Function
+                                If Not updateLcnDAO(Pbsdb, partToUpdate, "", Trim(Prodset.Fields("Location").Value & ""), SuppdAlt - OldInvStkqty) Then Throw New Exception("Error StkUpdate " & VELVATIX.errorMessage) : Exit Function
 
                             End If
 

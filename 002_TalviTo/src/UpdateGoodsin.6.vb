@@ -184,9 +184,9 @@ Partial Public Class UpdateGoodsin
                             ' The main warehouse takes its bin from the product record. Other
                             ' warehouses use the consignment record's bin.
                             If WH = CsgnWH Then
-                                rc = updateLcnDAO(prodrecno, WH, Trim(Prodset.Fields("Location").Value & ""), Val(VELVATIX.getO(stkO, j, "Supp")) * amountin)
+                                rc = updateLcnDAO(Pbsdb, prodrecno, WH, Trim(Prodset.Fields("Location").Value & ""), Val(VELVATIX.getO(stkO, j, "Supp")) * amountin)
                             Else
-                                rc = updateLcnDAO(prodrecno, WH, Trim(CsgnSet.Fields("Location").Value & ""), Val(VELVATIX.getO(stkO, j, "Supp")) * amountin)
+                                rc = updateLcnDAO(Pbsdb, prodrecno, WH, Trim(CsgnSet.Fields("Location").Value & ""), Val(VELVATIX.getO(stkO, j, "Supp")) * amountin)
                             End If
                         End If
                         ' Update information in consignment record at branch
@@ -198,7 +198,7 @@ Partial Public Class UpdateGoodsin
                             Throw New Exception("Error CsgnTfrUpdate " & VELVATIX.errorMessage)
                         End If
                         'Update main product record
-                        Prodset.Fields("InStkQty").Value = addCsgnDAO(prodrecno)
+                        Prodset.Fields("InStkQty").Value = addCsgnDAO(Pbsdb, prodrecno)
                         ' Despite its name, this holds the quantity on hand before this receipt,
                         ' not a cost.
                         OldAveCost = Val(Prodset.Fields("InStkQty").Value & "") - Suppamt ' Remove this GRN to get stock level before adjustment

@@ -236,55 +236,6 @@ Partial Public Class UpdateGoodsin
         End Try
     End Function
     ''' <summary>
-    ''' Totals InStkQty for the part across its consignment areas, leaving out areas that match the
-    ''' Like pattern. Returns 0 when there are none.
-    ''' </summary>
-    Public Function addCsgnDAO(ByVal CGPart As String) As Single
-        Dim CGDS As DAO.Recordset
-        CGDS = Pbsdb.CreateSnapshot("Select * from ProdCsgn where Part='" & Replace(CGPart, "'", "''") & "' and Area Not Like '*%*' ")
-        Dim CGqtyA As Single = 0
-        addCsgnDAO = 0
-        If CGDS.RecordCount > 0 Then
-            CGDS.MoveFirst()
-            Do While CGDS.EOF = False
-                addCsgnDAO = addCsgnDAO + Val(CGDS("InStkQty").Value & "")
-                CGDS.MoveNext()
-            Loop
-        End If
-    End Function
-    Public Function updateLcnDAO(ByVal Part As String, ByVal Area As String, ByVal lcn As String, ByVal qty As Single) As Boolean
-        Try
-            ' A blank location means the stock is not tracked by location, so this counts as
-            ' success and nothing is written.
-            If Trim(lcn) = "" Then
-                Return True
-            End If
-            Dim LcnSet As DAO.Recordset
-            LcnSet = Pbsdb.OpenRecordset("ProdLcn")
-            LcnSet.Index = "Part"
-            ' The "Part" index is sought on three values: part, area and location. A new row
-            ' starts with no quantity, so Val of the empty field gives 0 and the row ends up equal
-            ' to qty.
-            LcnSet.Seek("=", Part, Area, lcn)
-            If LcnSet.NoMatch = False Then
-                VELVATIX.EditRec(LcnSet)
-            Else
-                VELVATIX.AddNewRec(LcnSet)
-                LcnSet("Part").Value = Part
-                LcnSet("CsgnArea").Value = Area
-                LcnSet("Location").Value = lcn
-            End If
-            ' qty may be negative to take stock out of the location.
-            LcnSet("InStkQty").Value = Val(LcnSet("InStkQty").Value & "") + qty
-            LcnSet("LastUpdated").Value = Now
-            VELVATIX.UpdateRec(LcnSet)
-            Return True
-        Catch EX As Exception
-            VELVATIX.errorMessage = EX.Message
-            Return False
-        End Try
-    End Function
-    ''' <summary>
     ''' With UpdateCounter = -1 the next number is stored. Any other value only returns what the
     ''' next number would be, without writing it. When CsgnGI is set and CsgnInvoiceNumbers is on,
     ''' numbering is kept per consignment area, and an unknown area returns 0. For example, a stored

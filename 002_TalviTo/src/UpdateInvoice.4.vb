@@ -237,9 +237,9 @@ Partial Public Class UpdateInvoice
                                     ' The warehouse area follows the product's location, and other
                                     ' areas use their own.
                                     If CsgnList = CsgnWH Then
-                                        rc = CInt(updateLcnDAO(Part, Trim(CsgnList), Trim(Prodset.Fields("Location").Value & ""), -(CostVal * I1)))
+                                        rc = CInt(updateLcnDAO(Pbsdb, Part, Trim(CsgnList), Trim(Prodset.Fields("Location").Value & ""), -(CostVal * I1)))
                                     Else
-                                        rc = CInt(updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), -(CostVal * I1)))
+                                        rc = CInt(updateLcnDAO(Pbsdb, Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), -(CostVal * I1)))
                                     End If
                                 End If
 
@@ -254,14 +254,14 @@ Partial Public Class UpdateInvoice
                                 ' because a DAO Seek discards a pending edit. With consignments,
                                 ' PrevQty is the warehouse area's on-hand (0 if it has none), not
                                 ' the product total, so product LocalQty reflects warehouse stock.
-                                Prodset.Fields("InStkQty").Value = addCsgnDAO(Part)
+                                Prodset.Fields("InStkQty").Value = addCsgnDAO(Pbsdb, Part)
 
                             Else
 
 
                                 If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                 If Businfoset.Fields("SyncLocationQty").Value = True Then 'Update the SavedQty
-                                    rc = CInt(updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), -(CostVal * I1)))
+                                    rc = CInt(updateLcnDAO(Pbsdb, Part, "", Trim(Prodset.Fields("Location").Value & ""), -(CostVal * I1)))
                                 End If
                             End If
 

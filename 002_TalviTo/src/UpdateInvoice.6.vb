@@ -99,9 +99,9 @@ Partial Public Class UpdateInvoice
                                 ' This is a stock-out, so the location quantity is negated.
                                 ' IncCsgnNo is always 1 here, so the change equals the invoice
                                 ' quantity.
-                                rc = updateLcnDAO(AreaCode, CsgnFrom, Trim(Prodset.Fields("Location").Value & ""), -(Val(getO(stkO, sc, "Supp")) * IncCsgnNo))
+                                rc = updateLcnDAO(Pbsdb, AreaCode, CsgnFrom, Trim(Prodset.Fields("Location").Value & ""), -(Val(getO(stkO, sc, "Supp")) * IncCsgnNo))
                             Else
-                                rc = updateLcnDAO(AreaCode, CsgnFrom, Trim(CsgnSet.Fields("Location").Value & ""), -(Val(getO(stkO, sc, "Supp")) * IncCsgnNo))
+                                rc = updateLcnDAO(Pbsdb, AreaCode, CsgnFrom, Trim(CsgnSet.Fields("Location").Value & ""), -(Val(getO(stkO, sc, "Supp")) * IncCsgnNo))
                             End If
 
                         End If
@@ -183,9 +183,9 @@ Partial Public Class UpdateInvoice
 
 
                             If ToArea = CsgnWH Then
-                                rc = updateLcnDAO(AreaCode, ToArea, Trim(Prodset.Fields("Location").Value & ""), Val(getO(stkO, sc, "Supp")) * IncCsgnNo)
+                                rc = updateLcnDAO(Pbsdb, AreaCode, ToArea, Trim(Prodset.Fields("Location").Value & ""), Val(getO(stkO, sc, "Supp")) * IncCsgnNo)
                             Else
-                                rc = updateLcnDAO(AreaCode, ToArea, Trim(CsgnSet.Fields("Location").Value & ""), Val(getO(stkO, sc, "Supp")) * IncCsgnNo)
+                                rc = updateLcnDAO(Pbsdb, AreaCode, ToArea, Trim(CsgnSet.Fields("Location").Value & ""), Val(getO(stkO, sc, "Supp")) * IncCsgnNo)
                             End If
 
                         End If
@@ -199,7 +199,7 @@ Partial Public Class UpdateInvoice
                         End If
 
                         'UPDATE STOCK QTYS & Value IN PRODUCT FILE
-                        Prodset.Fields("InStkQty").Value = addCsgnDAO(AreaCode)
+                        Prodset.Fields("InStkQty").Value = addCsgnDAO(Pbsdb, AreaCode)
 
 
                         ' Product LocalQty is based on the source area's new balance, not on the

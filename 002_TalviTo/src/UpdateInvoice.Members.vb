@@ -392,43 +392,6 @@ Partial Public Class UpdateInvoice
 #End Region
 
 #Region " Consignment and locations "
-    ''' <summary>The product's stock: the sum of InStkQty over its consignment areas.</summary>
-    Private Function addCsgnDAO(ByVal CGPart As String) As Single
-        Dim CGDS As DAO.Recordset = Pbsdb.CreateSnapshot("Select * from ProdCsgn where Part='" & Replace(CGPart, "'", "''") & "' and Area Not Like '*%*' ")
-        addCsgnDAO = 0
-        Do While CGDS.RecordCount > 0 And Not CGDS.EOF
-            addCsgnDAO = addCsgnDAO + Val(CGDS.Fields("InStkQty").Value & "")
-            CGDS.MoveNext()
-        Loop
-        CGDS.Close()
-    End Function
-
-    ''' <summary>Adds qty to the ProdLcn row of part, area and location, made if missing.</summary>
-    Private Function updateLcnDAO(ByVal Part As String, ByVal Area As String, ByVal lcn As String, ByVal qty As Single) As Boolean
-        Try
-            If Trim(lcn) = "" Then Return True
-            Dim LcnSet As DAO.Recordset = Pbsdb.OpenRecordset("ProdLcn")
-            LcnSet.Index = "Part"
-            LcnSet.Seek("=", Part, Area, lcn)
-            If LcnSet.NoMatch = False Then
-                If EditRec(LcnSet) = False Then Throw New Exception("Error UpdateLcn " & errorMessage)
-            Else
-                If AddNewRec(LcnSet) = False Then Throw New Exception("Error UpdateLcn " & errorMessage)
-                LcnSet.Fields("Part").Value = Part
-                LcnSet.Fields("CsgnArea").Value = Area
-                LcnSet.Fields("Location").Value = lcn
-            End If
-            LcnSet.Fields("InStkQty").Value = Val(LcnSet.Fields("InStkQty").Value & "") + qty
-            LcnSet.Fields("LastUpdated").Value = Now
-            If UpdateRec(LcnSet) = False Then Throw New Exception("Error UpdateLcn " & errorMessage)
-            LcnSet.Close()
-            Return True
-        Catch ex As Exception
-            errorMessage = ex.Message
-            Return False
-        End Try
-    End Function
-
     ''' <summary>
     ''' A move between two different areas goes through transit; a move into or out of TRNST itself
     ''' does not. The callers then ask the destination's CsgnArea.UseTransitArea.
@@ -558,14 +521,14 @@ Partial Public Class UpdateInvoice
                     CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(CsgnSet.Fields("AveCost").Value & "")
                     If Trim(CsgnSet.Fields("Location").Value & "") = "" Then CsgnSet.Fields("Location").Value = "TBA"
                     If Businfoset.Fields("SyncLocationQty").Value = True Then
-                        If Lcn = CsgnWH Then rc = updateLcnDAO(Part, Lcn, Trim(Prodset.Fields("Location").Value & ""), Move) Else rc = updateLcnDAO(Part, Lcn, Trim(CsgnSet.Fields("Location").Value & ""), Move)
+                        If Lcn = CsgnWH Then rc = updateLcnDAO(Pbsdb, Part, Lcn, Trim(Prodset.Fields("Location").Value & ""), Move) Else rc = updateLcnDAO(Pbsdb, Part, Lcn, Trim(CsgnSet.Fields("Location").Value & ""), Move)
                     End If
                     If UpdateRec(CsgnSet) = False Then Throw New Exception(errorMessage)
                     CsgnSet.Seek("=", Part, CsgnWH)
                     InStock = 0 : If Not CsgnSet.NoMatch Then InStock = Val(CsgnSet.Fields("InStkQty").Value & "")
-                    Prodset.Fields("InStkQty").Value = addCsgnDAO(Part)
+                    Prodset.Fields("InStkQty").Value = addCsgnDAO(Pbsdb, Part)
                 Else
-                    If Businfoset.Fields("SyncLocationQty").Value = True Then rc = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), Move)
+                    If Businfoset.Fields("SyncLocationQty").Value = True Then rc = updateLcnDAO(Pbsdb, Part, "", Trim(Prodset.Fields("Location").Value & ""), Move)
                     Qrec(Prodset, "InStkQty", "", Move)
                     InStock = Val(Prodset.Fields("InStkQty").Value & "")
                 End If
