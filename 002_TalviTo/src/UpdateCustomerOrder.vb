@@ -437,11 +437,11 @@ Partial Public Class UpdateCustomerOrder
         Businfoset = Pbsdb.OpenRecordset("BusInfo")
         Custset = Pbsdb.OpenRecordset("Customer")
         Prodset = Pbsdb.OpenRecordset("Product")
-        VelvatixSet = Pbsdb.OpenRecordset("VelvatixTrans")
+        VelvatixSet = Pbsdb.OpenRecordset("Pbstrans")
         Altset = Pbsdb.OpenRecordset("ProdAlt")
         CsgnSet = Pbsdb.OpenRecordset("ProdCsgn")
         COInvSet = Pbsdb.OpenRecordset("COInv")
-        PboSet = Pbodb.OpenRecordset("VelvatixTrans")
+        PboSet = Pbodb.OpenRecordset("Pbstrans")
         StkOrderSet = Pbodb.OpenRecordset("StkTrans")
 
         ' Index applies only to table-type recordsets, which OpenRecordset returns by default for

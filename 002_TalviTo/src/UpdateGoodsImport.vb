@@ -186,7 +186,7 @@ Public Class UpdateGoodsImport
         Businfoset = Pbsdb.OpenRecordset("BusInfo")
         Suppset = Pbsdb.OpenRecordset("Supplier")
         Prodset = Pbsdb.OpenRecordset("Product")
-        VelvatixSet = Pbsdb.OpenRecordset("VelvatixTrans")
+        VelvatixSet = Pbsdb.OpenRecordset("Pbstrans")
         GIStkSet = Pbsdb.OpenRecordset("Stktrans")
         PGrphSet = Pbsdb.OpenRecordset("ProdGrph")
         CsgnGrphSet = Pbsdb.OpenRecordset("CsgnGrph")
@@ -195,7 +195,7 @@ Public Class UpdateGoodsImport
         CsgnSet = Pbsdb.OpenRecordset("ProdCsgn")
         InvPmtSet = Pbsdb.OpenRecordset("InvPmt")
         SOInvSet = Pbsdb.OpenRecordset("SOInv")
-        PboSet = Pbodb.OpenRecordset("VelvatixTrans")
+        PboSet = Pbodb.OpenRecordset("Pbstrans")
         StkOrderSet = Pbodb.OpenRecordset("StkTrans")
         ' This order-line table is keyed by the UID that SOReduce looks up.
         StkOrderSet.Index = "UID"

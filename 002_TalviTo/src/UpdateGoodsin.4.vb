@@ -19,17 +19,17 @@ Partial Public Class UpdateGoodsin
                 Dim dsL8 As New DataSet
                 ' A recalled entry only needs its row to exist. The update below then finds it by
                 ' UID and overwrites its ID with the GI batch ID.
-                dsL8 = VELVATIX.getD("Select UID, ID, DueDate from VelvatixTrans where UID = " & Val(VELVATIX.getO(velvatixO, 1, "UID")))
+                dsL8 = VELVATIX.getD("Select UID, ID, DueDate from Pbstrans where UID = " & Val(VELVATIX.getO(velvatixO, 1, "UID")))
                 If dsL8.Tables(0).Rows.Count = 0 Then
                     Throw New Exception("Del Dkt not found with UID " & Val(VELVATIX.getO(velvatixO, 1, "UID")))
                 End If
             Else
                 ' A new entry starts as a row holding only its ID. The update below finds that row
                 ' by the same ID and fills in every other column.
-                VELVATIX.putD("Insert Into VelvatixTrans (ID) Values ('GI" & recBatchNo & "')")
+                VELVATIX.putD("Insert Into Pbstrans (ID) Values ('GI" & recBatchNo & "')")
             End If
 
-            s = "Update VelvatixTrans Set"
+            s = "Update Pbstrans Set"
             s &= " ID = 'GI" & Trim(Str(recBatchNo)) & "'"
             s &= ",TrnType = 'GI'"
 

@@ -352,7 +352,7 @@ Partial Public Class UpdateGoodsin
         Businfoset = Pbsdb.OpenRecordset("BusInfo")
         Suppset = Pbsdb.OpenRecordset("Supplier")
         Prodset = Pbsdb.OpenRecordset("Product")
-        VelvatixSet = Pbsdb.OpenRecordset("VelvatixTrans")
+        VelvatixSet = Pbsdb.OpenRecordset("Pbstrans")
         GIStkSet = Pbsdb.OpenRecordset("Stktrans")
         PGrphSet = Pbsdb.OpenRecordset("ProdGrph")
         CsgnGrphSet = Pbsdb.OpenRecordset("CsgnGrph")
@@ -361,7 +361,7 @@ Partial Public Class UpdateGoodsin
         CsgnSet = Pbsdb.OpenRecordset("ProdCsgn")
         InvPmtSet = Pbsdb.OpenRecordset("InvPmt")
         SOInvSet = Pbsdb.OpenRecordset("SOInv")
-        PboSet = Pbodb.OpenRecordset("VelvatixTrans")
+        PboSet = Pbodb.OpenRecordset("Pbstrans")
         StkOrderSet = Pbodb.OpenRecordset("StkTrans")
         ' Index can be set only on table-type recordsets; it chooses the key that later Seek
         ' calls search on.

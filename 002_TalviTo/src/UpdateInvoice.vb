@@ -583,7 +583,7 @@ Partial Public Class UpdateInvoice
         Businfoset = Pbsdb.OpenRecordset("BusInfo")
         Custset = Pbsdb.OpenRecordset("Customer")
         Prodset = Pbsdb.OpenRecordset("Product")
-        VelvatixSet = Pbsdb.OpenRecordset("VelvatixTrans")
+        VelvatixSet = Pbsdb.OpenRecordset("Pbstrans")
         StkSet = Pbsdb.OpenRecordset("Stktrans")
         PGrphSet = Pbsdb.OpenRecordset("ProdGrph")
         CsgnGrphSet = Pbsdb.OpenRecordset("CsgnGrph")
@@ -595,7 +595,7 @@ Partial Public Class UpdateInvoice
         InvPmtSet = Pbsdb.OpenRecordset("InvPmt")
         PrceSet = Pbsdb.OpenRecordset("CustPrce") 'Used For Customer Cost and Special
         COInvSet = Pbsdb.OpenRecordset("COInv") 'Used For Controlled Stock Items
-        PboSet = Pbodb.OpenRecordset("VelvatixTrans")
+        PboSet = Pbodb.OpenRecordset("Pbstrans")
         BOSet = Pbodb.OpenTable("StkTrans")
         KitInvset = Pbsdb.OpenTable("Kit")
 

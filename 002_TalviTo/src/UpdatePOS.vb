@@ -107,11 +107,11 @@ Partial Public Class UpdatePOS
             QOIType = Trim(VELVATIX.getO(velvatixO, 1, "QOIType"))
             ' Invoices post to VELVATIX.Mdb. Orders, packing slips and quotes post to PBO.Mdb.
             If QOIType = "I" Then
-                VelvatixSet = Pbsdb.OpenRecordset("VelvatixTrans")
+                VelvatixSet = Pbsdb.OpenRecordset("Pbstrans")
                 StkSet = Pbsdb.OpenTable("Stktrans")
                 StkSet.Index = "UID"
             Else
-                VelvatixSet = Pbodb.OpenRecordset("VelvatixTrans")
+                VelvatixSet = Pbodb.OpenRecordset("Pbstrans")
                 StkSet = Pbodb.OpenTable("Stktrans")
                 StkSet.Index = "UID"
             End If
@@ -250,7 +250,7 @@ s000:
         InvPmtSet = Pbsdb.OpenRecordset("InvPmt")
         PrceSet = Pbsdb.OpenRecordset("CustPrce")
         COInvSet = Pbsdb.OpenRecordset("COInv")
-        PboSet = Pbodb.OpenRecordset("VelvatixTrans")
+        PboSet = Pbodb.OpenRecordset("Pbstrans")
         BOSet = Pbodb.OpenTable("StkTrans")
         KitInvset = Pbsdb.OpenTable("Kit")
         COInvSet.Index = "COPart"

@@ -118,7 +118,7 @@ Public Class UpdateSupplierOrder
         CsgnSet = Pbsdb.OpenRecordset("ProdCsgn")
         SOInvSet = Pbsdb.OpenRecordset("SOInv")
         ' The order header and lines live in PBO.Mdb.
-        VelvatixSet = Pbodb.OpenRecordset("VelvatixTrans")
+        VelvatixSet = Pbodb.OpenRecordset("Pbstrans")
         StkSet = Pbodb.OpenRecordset("StkTrans")
 
         SuppSet.Index = "SuppCode"

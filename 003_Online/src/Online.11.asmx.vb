@@ -115,7 +115,7 @@ Partial Public Class Online
             PageHdr = dbss.OpenRecordset("Info")
             CustomerDet = dbss.OpenRecordset("customer")
             Prod = dbss.OpenRecordset("Product")
-            VelvatixTrans = dbss.OpenRecordset("VelvatixTrans")
+            VelvatixTrans = dbss.OpenRecordset("Pbstrans")
             StkTrans = dbss.OpenRecordset("StkTrans")
             INVStkTr = dbsx.OpenRecordset("StkTrans")
             CustGrph = dbss.OpenRecordset("CustGrph")

@@ -122,7 +122,7 @@ Partial Public Class Online
             Supplier = FromData.OpenRecordset("Supplier")
             Prod = FromData.OpenRecordset("Product")
 
-            rsVelvatix = DaOffice.OpenRecordset("VelvatixTrans")
+            rsVelvatix = DaOffice.OpenRecordset("Pbstrans")
             Stt = DaOffice.OpenRecordset("StkTrans")
             rsPsupp = FromData.OpenRecordset("SupptGrph")
             PGraf = FromData.OpenRecordset("ProdGrph")

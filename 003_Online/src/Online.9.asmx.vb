@@ -134,7 +134,7 @@ Partial Public Class Online
             SSiRs = VELVATIX.OpenRecordset("Info")
             CustRs = VELVATIX.OpenRecordset("customer")
             ProdRs = VELVATIX.OpenRecordset("Product")
-            VelvatixRs3 = pbo.OpenRecordset("VelvatixTrans")
+            VelvatixRs3 = pbo.OpenRecordset("Pbstrans")
             StkRs2 = pbo.OpenRecordset("StkTrans")
             CoRs = VELVATIX.OpenRecordset("CustGrph")
             ProdCsgnRs = VELVATIX.OpenRecordset("ProdGrph")

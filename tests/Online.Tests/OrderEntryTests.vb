@@ -49,7 +49,7 @@ Public Class OrderEntryTests
         Dim r = New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "UserID=U1"},
                                                                 "0|A1| |Widget|0|2|2|5| |5|10|0"), f)
         Assert.Equal("1001", r)
-        Assert.Equal("SO1001|S1|SO|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,SuppCode,TrnType,Parts FROM VelvatixTrans"))
+        Assert.Equal("SO1001|S1|SO|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,SuppCode,TrnType,Parts FROM Pbstrans"))
         Assert.Equal("SO1001|A1|2.0|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
         Assert.Equal("2.0|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
         Assert.Equal("1001|A1|2.0|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,Part,QtyOrdered,QtySupplied FROM SOInv"))
@@ -91,7 +91,7 @@ Public Class OrderEntryTests
         Dim r = New Online.Online().UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F", "SubTotal=10", "GST=1", "Total=11"},
                                                                   "0|A1| |Widget|0|1|1|10| |10|10|0"), f)
         Assert.Equal("1001", r)
-        Assert.Equal("IE1001|C1|F|11.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,CustCode,Status,Total FROM VelvatixTrans"))
+        Assert.Equal("IE1001|C1|F|11.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,CustCode,Status,Total FROM Pbstrans"))
         Assert.Equal("IE1001|A1|1.0|F", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,Part,Supp,Status FROM Stktrans"))
         Assert.Equal("19.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product"))
         Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info"))
@@ -117,7 +117,7 @@ Public Class OrderEntryTests
         Dim r = New Online.Online().UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "OrderNo=PO7", "DueDate=10/Mar/2024", "Status=Final", "Message=Rush"},
                                                                 "0|A1|R1|Widget|ORD|2|2|10| |9|18|0"), f)
         Assert.Equal("1001", r)
-        Assert.Equal("CO1001|C1|F", Sqlite(f, "PBO.Mdb", "SELECT ID,CustCode,Status FROM VelvatixTrans"))
+        Assert.Equal("CO1001|C1|F", Sqlite(f, "PBO.Mdb", "SELECT ID,CustCode,Status FROM Pbstrans"))
         Assert.Equal("CO1001|A1|2.0|18.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
         Assert.Equal("2.0|18.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
         Assert.Equal("1001|A1|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,Part,QtyOrdered FROM COInv"))

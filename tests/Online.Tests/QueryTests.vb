@@ -91,7 +91,7 @@ Public Class QueryTests
         Dim ds = o.GetVELVATIXData(Sql, "Product", d, 0, 1)
         Assert.Equal("dsVELVATIX2", ds.DataSetName)
         Assert.Equal({"A1", 10.5, "Test Company"}, ds.Tables("Product").Rows.Cast(Of DataRow).Single().ItemArray)
-        Assert.Equal("ID", o.GetVELVATIXData("Select ID from VelvatixTrans", "T", d, 1, 5).Tables("T").Columns(0).ColumnName)
+        Assert.Equal("ID", o.GetVELVATIXData("Select ID FROM Pbstrans", "T", d, 1, 5).Tables("T").Columns(0).ColumnName)
         Assert.StartsWith("!", o.GetVELVATIXData("Select Nope from Product", "Product", d, 0, 5).DataSetName)
     End Sub
 

@@ -59,14 +59,14 @@ Public Class ServiceTests
     End Function
 
     <Theory>
-    <InlineData("GI", GI, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100'; SELECT ID FROM VelvatixTrans;", "30.0" & vbLf & "GI42")>
-    <InlineData("IE", IE, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info; SELECT ID, Total FROM VelvatixTrans;", "101" & vbLf & "IE101|33.0")>
-    <InlineData("SO", SO, "PBO.Mdb", "SELECT ID, Total FROM VelvatixTrans; SELECT COUNT(*) FROM Stktrans;", "SO101|43.0" & vbLf & "2")>
-    <InlineData("CO", CO, "PBO.Mdb", "SELECT ID, Total FROM VelvatixTrans;", "CO201|110.0")>
-    <InlineData("POS", POS, "VELVATIX.Mdb", "SELECT InStkQty FROM Product; SELECT ID, Total FROM VelvatixTrans;", "18.0" & vbLf & "4.0" & vbLf & "IE101|110.0")>
+    <InlineData("GI", GI, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100'; SELECT ID FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "30.0" & vbLf & "GI42")>
+    <InlineData("IE", IE, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info; SELECT ID, Total FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "101" & vbLf & "IE101|33.0")>
+    <InlineData("SO", SO, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans; SELECT COUNT(*) FROM Stktrans;", "SO101|43.0" & vbLf & "2")>
+    <InlineData("CO", CO, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;", "CO201|110.0")>
+    <InlineData("POS", POS, "VELVATIX.Mdb", "SELECT InStkQty FROM Product; SELECT ID, Total FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "18.0" & vbLf & "4.0" & vbLf & "IE101|110.0")>
     <InlineData("CR", CR, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info; SELECT ID, TrnType, Received, Apply0 FROM Pbstrans WHERE ID LIKE 'CR%'; SELECT Reference, Amount FROM InvPmt;", "42" & vbLf & "CR42|CR|100.0|100.0" & vbLf & "CRCHQ123|100.0")>
     <InlineData("SP", SP, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info; SELECT ID, TrnType, Received, Apply0 FROM Pbstrans WHERE ID LIKE 'SP%'; SELECT Paid, UnPaid FROM Pbstrans WHERE ID='GI92';", "42" & vbLf & "SPEFT77|CR|200.0|200.0" & vbLf & "200.0|20.0")>
-    <InlineData("GIM", GIM, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100'; SELECT ID, EnteredFrom FROM VelvatixTrans;", "30.0" & vbLf & "GI42|GIM")>
+    <InlineData("GIM", GIM, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100'; SELECT ID, EnteredFrom FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "30.0" & vbLf & "GI42|GIM")>
     Public Sub PostingAnswersSuccessAndChangesTables(job As String, text As String, db As String, sql As String, expected As String)
         Dim f As String = NewDataFolder()
         Sqlite(f, "VELVATIX.Mdb", Seed)

@@ -40,7 +40,7 @@ Public Class GoodsInTests
         Assert.Equal("GI42|GI|A100|10.0" & vbLf & "GI42|GI|B200|5.0",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, Part, Supp FROM Stktrans ORDER BY Lne;"))
         Assert.Equal("Gadget&Co", Sqlite(f, "VELVATIX.Mdb", "SELECT ""Desc"" FROM Stktrans WHERE Part='B200';"))
-        Assert.Equal("GI42|110.0|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM VelvatixTrans;"))
+        Assert.Equal("GI42|110.0|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
         Assert.Equal("GIS01-INV552|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
         Assert.Equal("110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
         Assert.Equal("5.0|50.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchQty, PurchVal FROM ProdGrph WHERE Part='B200';"))
@@ -84,7 +84,7 @@ Public Class GoodsImportTests
         Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
         Assert.Equal("30.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100';"))
         Assert.Equal("GI42|GI|GIM|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, EnteredFrom, Supp FROM Stktrans;"))
-        Assert.Equal("GI|GIM", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, EnteredFrom FROM VelvatixTrans;"))
+        Assert.Equal("GI|GIM", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, EnteredFrom FROM Pbstrans;"))
         Assert.Equal("100.0", Sqlite(f, "VELVATIX.Mdb", "SELECT FOBValMtd FROM Supplier WHERE SuppCode='S01';"))
         Assert.Equal("GIM", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub

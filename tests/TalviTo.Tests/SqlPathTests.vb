@@ -32,7 +32,7 @@ Public Class SqlPathTests
         Assert.Equal("30.0|5.0|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, LastCost, PurQtyMtd FROM Product WHERE Part='A100';"))
         Assert.Equal("GI42|GI|A100|10.0" & vbLf & "GI42|GI|B200|5.0",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, Part, Supp FROM Stktrans ORDER BY Lne;"))
-        Assert.Equal("GI42|110.0|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM VelvatixTrans;"))
+        Assert.Equal("GI42|110.0|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
         Assert.Equal("GIS01-INV552|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
         Assert.Equal("110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
     End Sub

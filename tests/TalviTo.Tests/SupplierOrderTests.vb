@@ -28,7 +28,7 @@ Public Class SupplierOrderTests
         Assert.Equal("101|42", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo, Recbatchno FROM Info;"))
         Assert.Equal("A1|3.0|15.0" & vbLf & "B2|3.0|30.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, SuppOrdQty, SuppOrdVal FROM Product ORDER BY Part;"))
         Assert.Equal("S1|101|A1|2.0" & vbLf & "S1|101|B2|3.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode, OrderNumber, Part, QtyOrdered FROM SOInv ORDER BY Lne;"))
-        Assert.Equal("SO101|SO|43.0|Rush&Urgent", Sqlite(f, "PBO.Mdb", "SELECT ID, TrnType, Total, Message FROM VelvatixTrans;"))
+        Assert.Equal("SO101|SO|43.0|Rush&Urgent", Sqlite(f, "PBO.Mdb", "SELECT ID, TrnType, Total, Message FROM Pbstrans;"))
         Assert.Equal("SO101|A1|2.0" & vbLf & "SO101|B2|3.0", Sqlite(f, "PBO.Mdb", "SELECT ID, Part, Ord FROM Stktrans ORDER BY Lne;"))
         Assert.Equal("SO", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
 
