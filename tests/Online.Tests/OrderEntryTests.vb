@@ -99,6 +99,16 @@ Public Class OrderEntryTests
     End Sub
 
     <Fact>
+    Public Sub InvoicedOrderLeavesPbo()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        Assert.Equal("1001", o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f))
+        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='CO1001'")
+        Assert.Equal("1001", o.UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "PackSlip=1001", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"}, "0|A1| |Widget|0|2|2|10| |9|18|" & uid), f))
+        Assert.Equal("0|0", Sqlite(f, "PBO.Mdb", "SELECT (SELECT COUNT(*) FROM Pbstrans), (SELECT COUNT(*) FROM Stktrans);"))
+    End Sub
+
+    <Fact>
     Public Sub SoldKitUsesItsComponentsOnlyWithAutoKit()
         Dim f = Folder()
         Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,InStkQty) VALUES('K1','Kit',5);UPDATE Product SET TaxCode='G';INSERT INTO Kit VALUES('K1','A1',2);")

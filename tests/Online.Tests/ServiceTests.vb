@@ -75,6 +75,41 @@ Public Class ServiceTests
         Assert.Equal(job, Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub
 
+    ' A receipt and a payment against documents the service itself posted find them in Pbstrans.
+    <Fact>
+    Public Sub ReceiptSettlesTwoPostedInvoices()
+        Dim f As String = NewDataFolder()
+        Sqlite(f, "VELVATIX.Mdb", Seed)
+        Assert.Equal("Success", Post("IE", Dx(IE), f))
+        Assert.Equal("Success", Post("IE", Dx(IE), f))
+        Assert.Equal("Success", Post("CR", Dx(CR.Replace("|100|", "|50|").Replace("IE91|100", "IE101|33" & vbLf & "IE102|17")), f))
+        Assert.Equal("IE101|33.0|0.0" & vbLf & "IE102|17.0|16.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'IE10%';"))
+        Assert.Equal("16.0|16.0" & vbLf & "50.0|60.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Current, Total FROM Customer; SELECT RcptVal, SalesVal FROM CustGrph;"))
+    End Sub
+
+    <Fact>
+    Public Sub PaymentSettlesTwoPostedGoodsIn()
+        Dim f As String = NewDataFolder()
+        Sqlite(f, "VELVATIX.Mdb", Seed)
+        Assert.Equal("Success", Post("GI", Dx(GI), f))
+        Assert.Equal("Success", Post("GI", Dx(GI.Replace("INV552", "INV553")), f))
+        Assert.Equal("Success", Post("SP", Dx(SP.Replace("|200|", "|150|").Replace("GI92|200", "GI42|110" & vbLf & "GI43|40")), f))
+        Assert.Equal("GI42|110.0|0.0" & vbLf & "GI43|40.0|70.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'GI4%';"))
+        Assert.Equal("70.0|70.0" & vbLf & "-150.0|150.0|220.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Current, Total FROM Supplier; SELECT Balance, PaidVal, PurchVal FROM SuppGrph;"))
+    End Sub
+
+    ' Invoicing the whole of an order takes its header and lines out of PBO.
+    <Fact>
+    Public Sub InvoicedOrderLeavesPbo()
+        Dim f As String = NewDataFolder()
+        Sqlite(f, "VELVATIX.Mdb", Seed)
+        Assert.Equal("Success", Post("CO", Dx(CO), f))
+        Assert.Equal("CO201", Sqlite(f, "PBO.Mdb", "SELECT ID FROM Pbstrans;"))
+        Assert.Equal("Success", Post("IE", Dx("CustCode|BillTo|Name|InvType|Recall|PackSlip|AdjustStock|SubTotal|SalesTax|Total|EntryDate|PayDate|DueDate" & vbLf & "C001|C001|Acme Ltd|I|E|201|1|66|6|72|15/03/2024|15/04/2024|15/03/2024" & vbLf & vbLf &
+            "Part|Desc|Supp|Bord|UnitCost|Price|Profit|Nett|SalesTax|TaxCode|UID|StoredPart" & vbLf & "A100|Widget|2|0|4|33|58|66|6|G|0|A100"), f))
+        Assert.Equal("0|0", Sqlite(f, "PBO.Mdb", "SELECT (SELECT COUNT(*) FROM Pbstrans), (SELECT COUNT(*) FROM Stktrans);"))
+    End Sub
+
     <Fact>
     Public Sub EmptyDxIsRefusedByEveryPosting()
         Dim f As String = NewDataFolder()
