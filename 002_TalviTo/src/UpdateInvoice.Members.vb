@@ -18,7 +18,7 @@ Partial Public Class UpdateInvoice
         Try
             If Trim(getO(velvatixO, 1, "PackSlip")) = "BackOrder" Then Return True
             For n = 1 To stkO.Length - 1 : putO(stkO, n, "UID", "0") : Next
-            Myset = Pbodb.CreateDynaset("SELECT * FROM stktrans WHERE ID = '" & Replace(ID, "'", "''") & "' order by lne asc")
+            Myset = OrderQuery("SELECT * FROM stktrans WHERE ID = pRef order by lne asc", ID).OpenRecordset()
             If Myset.RecordCount > 0 Then
                 Myset.MoveFirst()
                 While Not Myset.EOF
@@ -252,6 +252,12 @@ Partial Public Class UpdateInvoice
         Return Replace("CO" & Trim(getO(velvatixO, 1, "PackSlip")), "'", "''")
     End Function
 
+    ' A query on PBO whose pRef is the order's ID (CO plus PackSlip) unless another is given.
+    Private Function OrderQuery(ByVal sql As String, Optional ByVal ID As String = Nothing) As DAO.QueryDef
+        OrderQuery = Pbodb.CreateQueryDef("", "PARAMETERS pRef Text ( 255 ); " & sql)
+        OrderQuery.Parameters("pRef").Value = If(ID, "CO" & Trim(getO(velvatixO, 1, "PackSlip")))
+    End Function
+
     ''' <summary>
     ''' The invoiced order (CO plus PackSlip, in PBO) loses its header once none of its lines has an
     ''' ordered quantity left. A back order keeps it.
@@ -259,8 +265,8 @@ Partial Public Class UpdateInvoice
     Private Function VelvatixDeleteDAO() As Boolean
         Try
             If InvType = "X" Or Trim(getO(velvatixO, 1, "PackSlip")) = "" Then Return True
-            Dim OrdSet As DAO.Recordset = Pbodb.CreateDynaset("Select * from Stktrans where ID ='" & OrderID() & "' and Ord > 0")
-            If OrdSet.RecordCount = 0 Then Pbodb.Execute("Delete * from Pbstrans where ID ='" & OrderID() & "'")
+            Dim OrdSet As DAO.Recordset = OrderQuery("Select * from Stktrans where ID = pRef and Ord > 0").OpenRecordset()
+            If OrdSet.RecordCount = 0 Then OrderQuery("Delete * from Pbstrans where ID = pRef").Execute()
             OrdSet.Close()
             Return True
         Catch ex As Exception
@@ -289,7 +295,7 @@ Partial Public Class UpdateInvoice
         Try
             If InvType = "X" Or Trim(getO(velvatixO, 1, "PackSlip")) = "" Then Return True
             If Businfoset.Fields("IECOZero").Value = True Then Return True
-            Pbodb.Execute("Delete * from Stktrans where ID ='" & OrderID() & "' and Ord <= 0")
+            OrderQuery("Delete * from Stktrans where ID = pRef and Ord <= 0").Execute()
             Return True
         Catch ex As Exception
             errorMessage = ex.Message

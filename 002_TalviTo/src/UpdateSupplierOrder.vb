@@ -304,7 +304,11 @@ Public Class UpdateSupplierOrder
             Next
 
             ' Lines of an edited order that were not sent again are still batch 0.
-            If Not NewOrder Then Pbodb.Execute("Delete * from Stktrans where ID = 'SO" & OrderNo & "' and BatchNo = 0")
+            If Not NewOrder Then
+                Dim qd As DAO.QueryDef = Pbodb.CreateQueryDef("", "PARAMETERS pOrderID Text; Delete * from Stktrans where ID=[pOrderID] and BatchNo = 0")
+                qd.Parameters("pOrderID").Value = "SO" & OrderNo
+                qd.Execute()
+            End If
 
             ' The header. A new order is added; an edited one was found above.
             If NewOrder Then
