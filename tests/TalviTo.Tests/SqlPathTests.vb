@@ -25,7 +25,7 @@ Public Class SqlPathTests
     <Fact>
     Public Sub GoodsInPostsThroughSqlServer()
         Dim f As String = Serve(GoodsInTests.Folder())
-        Sqlite(f, "VELVATIX.Mdb", "UPDATE Product SET PurQtyMtd=7 WHERE Part='A100';")
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Product SET PurQtyMtd=7 WHERE Part='A100'; INSERT INTO ProdAlt (SuppProd, SuppCode) VALUES ('A100','S01');")
         Dim status As String = Run(New TalviTo.UpdateGoodsin, Dx(GoodsInTests.Header & vbLf & vbLf & GoodsInTests.Lines))
         Assert.True(status = "Completed...", status)
         Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))

@@ -374,6 +374,7 @@ CREATE TABLE "Pbstrans" (
 CREATE INDEX "Pbstrans.ID" ON "Pbstrans"("ID");
 CREATE INDEX "Pbstrans.UID" ON "Pbstrans"("UID");
 CREATE TABLE "ProdAlt" (
+  "SuppBCode" TEXT(20) COLLATE NOCASE,
   "SuppCode" TEXT(10) COLLATE NOCASE,
   "SuppCost" DOUBLE DEFAULT 0,
   "SuppDate" DATETIME,
