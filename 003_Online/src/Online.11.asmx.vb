@@ -132,6 +132,7 @@ Partial Public Class Online
             ProdGrph.Index = "Part"
             CsgnGrph.Index = "Part"
             INVStkTr.Index = "UID"
+            Coinv.Index = "COPart"
             ProdCsgn.Index = "Part"
 
             DAOdbs.BeginTrans()
@@ -627,7 +628,8 @@ Partial Public Class Online
 
                         BOSystem = True
                         INVStkTr.Seek("=", Val(DtLines.Rows(l)("UID")))
-                        If INVStkTr.NoMatch Then
+                        Coinv.Seek("=", DtHeader.Rows(0)("CustCode"), Trim(DtHeader.Rows(0)("PackSlip")), Trim(DtLines.Rows(l)("Part")))
+                        If INVStkTr.NoMatch Or Coinv.NoMatch Then
                             AddNewRec(Coinv)
                         Else
                             EditRec(Coinv)

@@ -51,6 +51,7 @@ Partial Public Class Online
         Dim GrossProfit As Double
         Dim Jpat As Integer
         Dim rsPsupp, rsUs, RtnStk As DAO.Recordset
+        Dim OwnLine As Boolean
         Dim FieldSep, RowSep, TableSep, TaxCd As String
         Dim Stt As DAO.Recordset
         Dim NSaleSG As Double
@@ -496,8 +497,10 @@ Partial Public Class Online
                     Throw New Exception("Error-Update " + Stt.Name + "-" + errorMessage)
                 End If
 
+                OwnLine = True
                 If Val(dtOrderDetail.Rows(Jpat).Item("UID")) > 0 And Val(dtOrderHeader.Rows(0).Item("OrderNo")) > 0 Then
                     RtnStk.Seek("=", Val(dtOrderDetail.Rows(Jpat).Item("UID")))
+                    OwnLine = RtnStk.NoMatch
                     rsUs.Seek("=", SuppCode, Trim$(Str$(ROrdNumber)), Part)
                     If RtnStk.NoMatch Or rsUs.NoMatch Then
                         AddNewRec(rsUs)
@@ -517,9 +520,9 @@ Partial Public Class Online
                 If dtOrderDetail.Rows(Jpat).Item("RefPart") > "" Then rsUs.Fields("SupplierPart").Value = dtOrderDetail.Rows(Jpat).Item("RefPart")
 
                 If IsDate(FromDate) Then rsUs.Fields("DateOrdered").Value = FromDate
-                rsUs.Fields("QtyOrdered").Value = Val(RtnStk.Fields("Ord").Value & "")
+                rsUs.Fields("QtyOrdered").Value = If(OwnLine, Val(dtOrderDetail.Rows(Jpat).Item("Supp") & ""), Val(RtnStk.Fields("Ord").Value & ""))
                 rsUs.Fields("QtySupplied").Value = Val(dtOrderDetail.Rows(Jpat).Item("Supp") & "")
-                rsUs.Fields("PriceOrdered").Value = Val(RtnStk.Fields("Price").Value & "")
+                rsUs.Fields("PriceOrdered").Value = If(OwnLine, Val(dtOrderDetail.Rows(Jpat).Item("Price") & ""), Val(RtnStk.Fields("Price").Value & ""))
                 rsUs.Fields("PriceSupplied").Value = Val(dtOrderDetail.Rows(Jpat).Item("Price") & "")
                 rsUs.Fields("Lne").Value = Jpat
                 UpdateRec(rsUs)

@@ -428,7 +428,7 @@ Partial Public Class Online
             PartsH = 0
             TotalNett = 0
             Part = 0
-            PakTax = 0
+            PakTax = If(VelvatixRs.Fields("GSTIncPrice").Value = False, (PakFreight * GSTRate) / 100, (PakFreight / ((100 + GSTRate) / 100) * GSTRate) / 100)
             DeliveryCharge = 0
 
             Profit = 0
@@ -492,13 +492,11 @@ Partial Public Class Online
                         StkRs2.Fields("PreTaxPrice").Value = Val(stockDs.Rows(ptsCount)("Price"))
                         Nett = StkRs2.Fields("Nett").Value
                         TotalNett = TotalNett + Val(StkRs2.Fields("Nett").Value & "")
-                        PakTax = PakTax + ((StkRs2.Fields("Nett").Value * TaxCd) / 100)
                     Else    'amount includes tax
                         StkRs2.Fields("TaxPrice").Value = Val(stockDs.Rows(ptsCount)("Price"))
                         StkRs2.Fields("PreTaxPrice").Value = Val(stockDs.Rows(ptsCount)("Price")) / ((100 + GSTRate) / 100)
                         Nett = StkRs2.Fields("Nett").Value / ((100 + GSTRate) / 100)
                         TotalNett = TotalNett + StkRs2.Fields("Nett").Value / ((100 + GSTRate) / 100)
-                        PakTax = PakTax + ((StkRs2.Fields("Nett").Value / ((100 + TaxCd) / 100)) * TaxCd) / 100
                     End If
                     StkRs2.Fields("DueDate").Value = velvatixDs.Rows(0)("DueDate")
                     StkRs2.Fields("ShipDate").Value = velvatixDs.Rows(0)("DueDate")
@@ -620,9 +618,9 @@ Partial Public Class Online
                     'get the totals and update the final record
                     Profit = Profit + Val(StkRs2.Fields("Profit").Value & "")
                     If VelvatixRs.Fields("GSTIncPrice").Value = False Then
-                        PakTax = PakTax + (PakFreight * TaxCd) / 100
+                        PakTax = PakTax + ((StkRs2.Fields("Nett").Value * TaxCd) / 100)
                     Else
-                        PakTax = PakTax + (PakFreight / ((100 + TaxCd) / 100) * TaxCd) / 100
+                        PakTax = PakTax + ((StkRs2.Fields("Nett").Value / ((100 + TaxCd) / 100)) * TaxCd) / 100
                     End If
 
                     DeliveryCharge = TotalNett + PakTax + PakFreight

@@ -71,6 +71,15 @@ Public Class OrderEntryTests
     End Sub
 
     <Fact>
+    Public Sub NewSupplierOrderLinesKeepTheirOwnOrderedFigures()
+        Dim f = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,TaxCode) VALUES('B2','Gadget','G');")
+        Assert.Equal("1001", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"},
+                                                                             "0|A1| |Widget|0|3|3|6| |6|18|0", "1|B2| |Gadget|0|7|7|8| |8|56|0"), f))
+        Assert.Equal("A1|3.0|6.0" & vbLf & "B2|7.0|8.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,QtyOrdered,PriceOrdered FROM SOInv ORDER BY Part"))
+    End Sub
+
+    <Fact>
     Public Sub SupplierOrderWithConsignmentMakesTheAreaRow()
         Dim f = Folder()
         Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=-1,CsgnWH='WH1'")
@@ -98,13 +107,19 @@ Public Class OrderEntryTests
         Assert.True(File.Exists(Path.Combine(f, "Store", "C1.XIE")))
     End Sub
 
+    ' Two orders invoiced one after the other: each invoice finds its own order's COInv row, and the orders leave PBO.
     <Fact>
-    Public Sub InvoicedOrderLeavesPbo()
+    Public Sub InvoicedOrdersLeavePbo()
         Dim f = Folder()
         Dim o As New Online.Online()
-        Assert.Equal("1001", o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f))
-        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='CO1001'")
-        Assert.Equal("1001", o.UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "PackSlip=1001", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"}, "0|A1| |Widget|0|2|2|10| |9|18|" & uid), f))
+        For Each n In {"1001", "1002"}
+            Assert.Equal(n, o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f))
+        Next
+        For Each n In {"1001", "1002"}
+            Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='CO" & n & "'")
+            Assert.Equal(n, o.UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "PackSlip=" & n, "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"}, "0|A1| |Widget|0|2|2|10| |9|18|" & uid), f))
+        Next
+        Assert.Equal("1001|1001" & vbLf & "1002|1002", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,InvoiceNumber FROM COInv ORDER BY PackSlip"))
         Assert.Equal("0|0", Sqlite(f, "PBO.Mdb", "SELECT (SELECT COUNT(*) FROM Pbstrans), (SELECT COUNT(*) FROM Stktrans);"))
     End Sub
 
@@ -136,6 +151,16 @@ Public Class OrderEntryTests
         Assert.Equal(csv, File.ReadAllText(Path.Combine(f, "POLData", "CO_1001.txt")).Replace(vbCr, "").Trim())
         Assert.Equal(csv, File.ReadAllText(Path.Combine(f, "POLData", "History", "CO_1001.txt")).Replace(vbCr, "").Trim())
         Assert.True(File.Exists(Path.Combine(f, "Store", "1001.XCO")))
+    End Sub
+
+    ' Each line is taxed by its product's tax code (B2 is F, rate 0); the freight once, at the G rate.
+    <Fact>
+    Public Sub CustomerOrderTaxesEachLineByItsCodeAndTheFreightOnce()
+        Dim f = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,TaxCode) VALUES('B2','Gadget','F');")
+        Assert.Equal("1001", New Online.Online().UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final", "Freight=10"},
+                                                                           "0|A1| |Widget|ORD|3|3|10| |10|30|0", "1|B2| |Gadget|ORD|2|2|30| |30|60|0"), f))
+        Assert.Equal("4.0|104.0", Sqlite(f, "PBO.Mdb", "SELECT GST,Total FROM Pbstrans"))
     End Sub
 
     <Fact>
