@@ -354,12 +354,12 @@ Partial Public Class Online
         Try
             Rd = File.OpenText(fle)
 
-            Database = LCase(db)
-            db1 = Database.Replace("velvatix", "pbz")
+            Database = db
+            db1 = Path.Combine(Path.GetDirectoryName(Database), Replace(Path.GetFileName(Database), "velvatix", "pbz", Compare:=CompareMethod.Text))
             If CreateNew Or Not File.Exists(Database) Then
                 FileCopy(db1, Database)
             End If
-            objDe = DBE.OpenDatabase(Database, False, False, ";pwd=" & dbPwd)
+            objDe = DBE.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
             RPart = objDe.OpenRecordset("RefPart")
             RPart.Index = "OEM"
 

@@ -40,14 +40,21 @@ Public Class ImportTests
         Assert.Equal("0", o.DisplayProgress("FileUpdate", False))
     End Sub
 
+    ' Into the database named, in a folder whose path has capitals: kept as it is, or first replaced by the template.
     <Fact>
-    Public Sub DtsProductsAreImportedIntoANewCopyOfTheTemplate()
-        Dim f = NewDataFolder()
-        Sqlite(f, "VELVATIXRef.Mdb", "INSERT INTO RefPart(OEM,Part) VALUES('9300000000009','GONE');")
+    Public Sub DtsProductsAreImportedIntoTheDatabaseNamed()
+        Dim f = Path.Combine(Path.GetTempPath(), "Data-" & Guid.NewGuid().ToString("N"))
+        Directory.Move(NewDataFolder(), f)
         Dim fle = ImportFile(f, "OEM|Part|Desc|Brand|Cost|Price|Valu|Cat|Spare|MfgCode", {"9300000000001|P1|Widget|ACME|1.5|2.5|x|CAT|y|MFG", "123|P2|Short|ACME|1|1|x|CAT|y|MFG"})
-        Assert.Equal("Success", New Online.Online().ImportDTSProducts(f & "\VELVATIXRef.Mdb", fle, True))
-        ' the code copies the template to LCase(db) and imports there (on Linux a file of its own)
-        Assert.Equal("9300000000001|P1|Widget|ACME|DTS|1.5|2.5|CAT|MFG", Sqlite(f, "velvatixref.mdb", "SELECT OEM,Part,Desc,Brand,Status,Cost,PriceA,Category,MfgCode FROM RefPart"))
+        Dim o As New Online.Online()
+        For Each createNew In {False, True}
+            Sqlite(f, "VELVATIXRef.Mdb", "INSERT INTO RefPart(OEM,Part) VALUES('9300000000009','KEPT');")
+            Assert.Equal("Success", o.ImportDTSProducts(f & "\VELVATIXRef.Mdb", fle, createNew))
+            Assert.Equal(If(createNew, "", "KEPT" & vbLf) & "P1", Sqlite(f, "VELVATIXRef.Mdb", "SELECT Part FROM RefPart ORDER BY rowid"))
+        Next
+        Assert.Equal("9300000000001|P1|Widget|ACME|DTS|1.5|2.5|CAT|MFG", Sqlite(f, "VELVATIXRef.Mdb", "SELECT OEM,Part,Desc,Brand,Status,Cost,PriceA,Category,MfgCode FROM RefPart"))
+        Dim hdr = "0|Part|BarCode|Desc|Status|Ord|Supp|Price|Disc|Cost|x|y|z"
+        Assert.Equal(Dx(hdr & vbLf & "1|P1|9300000000001|Widget|DTS|1|1|2.50||1.50|||"), o.GetProductRefStatus(Dx(hdr & vbLf & "1||9300000000001|||1|1||||||"), "", "", f))
     End Sub
 
 End Class

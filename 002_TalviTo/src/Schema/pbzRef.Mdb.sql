@@ -1,5 +1,5 @@
--- pbzref.mdb
--- Empty template that ImportDTSProducts copies to its target (the lower-cased target path with "velvatix" replaced by "pbz").
+-- pbzRef.Mdb
+-- Empty template that ImportDTSProducts copies to its target (the target's file name with "velvatix", in any case, replaced by "pbz").
 CREATE TABLE "Category" (
   "GroupCode" TEXT(20) COLLATE NOCASE,
   "SubCategoryName" TEXT(50) COLLATE NOCASE
