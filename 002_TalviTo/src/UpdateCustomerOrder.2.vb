@@ -159,7 +159,7 @@ Partial Public Class UpdateCustomerOrder
             If Trim(Custset.Fields("Phone").Value & "") > "" Then PboSet.Fields("Ship").Value = Left(Custset.Fields("Phone").Value & "", PboSet.Fields("Ship").Size)
             If Trim(Custset.Fields("Fax").Value & "") > "" Then PboSet.Fields("Arrival").Value = Left(Custset.Fields("Fax").Value & "", PboSet.Fields("Arrival").Size)
             If Trim(Custset.Fields("ID").Value & "") > "" Then PboSet.Fields("JobStatus").Value = Left(Custset.Fields("ID").Value & "", PboSet.Fields("JobStatus").Size)
-            PboSet.Fields("Pbstime").Value = Now ' in case time has been edited since original entry
+            PboSet.Fields("VelvatixTime").Value = Now ' in case time has been edited since original entry
             If CsgnList > "" Then PboSet.Fields("Area").Value = CsgnList ' can be the hold reason
 
             If CsgnFrom > "" Then PboSet.Fields("Area").Value = CsgnFrom : PboSet.Fields("ToArea").Value = CsgnList

@@ -248,7 +248,7 @@ Partial Public Class UpdateInvoice
                 VelvatixSet.Fields("CheckedBy").Value = Left(Trim(VELVATIX.getO(velvatixO, 1, "CheckedBy")), VelvatixSet.Fields("CheckedBy").Size)
             End If
             VelvatixSet.Fields("Items").Value = Items
-            VelvatixSet.Fields("Pbstime").Value = Now
+            VelvatixSet.Fields("VelvatixTime").Value = Now
 
             ' Example: a discount of 11.00 at PrimaryGSTRate 10 shows GST of 11 / 1.1 × 0.1 =
             ' 1.00. Both texts use the CashDiscRate and CashDiscAmount members, not the velvatixO

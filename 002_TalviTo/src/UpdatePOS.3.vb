@@ -265,7 +265,7 @@ Partial Public Class UpdatePOS
             If Trim(VELVATIX.getO(velvatixO, 1, "GLCode")) > "" Then VelvatixSet.Fields("GLCode").Value = Trim(VELVATIX.getO(velvatixO, 1, "GLCode"))
             If Trim(VELVATIX.getO(velvatixO, 1, "DeptCode")) > "" Then VelvatixSet.Fields("DeptCode").Value = Trim(VELVATIX.getO(velvatixO, 1, "CurrentDept"))
 
-            VelvatixSet.Fields("Pbstime").Value = Now
+            VelvatixSet.Fields("VelvatixTime").Value = Now
             If CsgnIE > "" Then
                 VelvatixSet.Fields("Area").Value = CsgnIE
             End If

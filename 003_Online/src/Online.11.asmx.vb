@@ -142,7 +142,7 @@ Partial Public Class Online
             TaxRate = Val(InfoCo.Fields("TaxRateG").Value & "")
             GSTIncPrice = InfoCo.Fields("GSTIncPrice").Value
             PageHdr.MoveFirst()
-            VelvatixDate = PageHdr.Fields("Pbsdate").Value
+            VelvatixDate = PageHdr.Fields("VelvatixDate").Value
             DueDate = DtHeader.Rows(0)("DueDate")
             TDueDate = DtHeader.Rows(0)("PayDate")
 

@@ -231,7 +231,7 @@ Partial Public Class Online
             transOpen = -1
 
             rsInfo.MoveFirst()
-            VELVATIXDate = Format(rsInfo.Fields("Pbsdate").Value, "dd/MM/yyyy")
+            VELVATIXDate = Format(rsInfo.Fields("VelvatixDate").Value, "dd/MM/yyyy")
 
             stkQtyFld = 1
             MinQtyFld = 2

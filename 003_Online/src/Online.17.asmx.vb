@@ -104,7 +104,7 @@ Partial Public Class Online
             DBEng.BeginTrans()
             InTrans = -1
             countpbs.MoveFirst()
-            Pbsdate = Format(countpbs.Fields("Pbsdate").Value, "dd/MM/yyyy")
+            Pbsdate = Format(countpbs.Fields("VelvatixDate").Value, "dd/MM/yyyy")
             delim = Chr(149)
             delim1 = Chr(151)
             delim2 = Chr(155)

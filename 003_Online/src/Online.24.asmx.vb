@@ -172,7 +172,7 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                     StkTransRs.Fields("Nett").Value = (InStkQty - WHQty) * Val(ProdRs.Fields("AveCost").Value & "")
                     StkTransRs.Fields("TrnType").Value = "ST"
                     If Trim(WHArea) > "" Then StkTransRs.Fields("FromArea").Value = Left(WHArea, 10)
-                    StkTransRs.Fields("DueDate").Value = InfoRs.Fields("Pbsdate").Value
+                    StkTransRs.Fields("DueDate").Value = InfoRs.Fields("VelvatixDate").Value
                     StkTransRs.Fields("RefNote").Value = "PDA"
                     StkTransRs.Fields("BatchNo").Value = InfoRs.Fields("RecBatchNo").Value
                     StkTransRs.Fields("Instkqty").Value = Val(ProdRs.Fields("instkqty").Value & "")

@@ -157,7 +157,7 @@ Partial Public Class Online
             Area = dtOrderHeader.Rows(0).Item("Area")
 
             Pbsinfo.MoveFirst()
-            VelvatixDate = Pbsinfo.Fields("Pbsdate").Value
+            VelvatixDate = Pbsinfo.Fields("VelvatixDate").Value
 
             Doubt = Trim$(Pbsinfo.Fields("CsgnWH").Value & "")
             If Pbsinfo.Fields("CsgnYN").Value = False Then Doubt = ""

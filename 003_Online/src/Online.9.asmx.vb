@@ -175,7 +175,7 @@ Partial Public Class Online
 
 
             SSiRs.MoveFirst()
-            velvatixDateB = SSiRs.Fields("Pbsdate").Value
+            velvatixDateB = SSiRs.Fields("VelvatixDate").Value
             AREA1 = Trim(SSiRs.Fields("CsgnWH").Value & "")
             If SSiRs.Fields("CsgnYN").Value = False Then
                 AREA1 = ""

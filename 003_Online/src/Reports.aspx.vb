@@ -67,7 +67,7 @@ Partial Public Class Reports
             rpt = 0
         End If
 
-        SQLStr = "Select name, address1, address2, address3, phone, fax, pricesupp, pbsdate, "
+        SQLStr = "Select name, address1, address2, address3, phone, fax, pricesupp, VelvatixDate, "
         SQLStr = SQLStr & "TradNote1, TradNote2, TradNote3, TradNote4, SuppNote1, SuppNote2,Internet from Info"
         selObject = "Info"
         dsInfo = New DataSet

@@ -57,7 +57,7 @@ Partial Public Class Online
         CondDate = False
 
         ' Rules are checked against the stored business date, not the system clock.
-        TodayDate = (Infoset("pbsdate").Value)
+        TodayDate = (Infoset("VelvatixDate").Value)
         If custprceset.RecordCount > 0 Then
             custprceset.MoveFirst()
 

@@ -70,7 +70,7 @@ Namespace DAO
                     Case 5 : Return CDec(v)
                     Case 6 : Return CSng(v)
                     Case 7 : Return CDbl(v)
-                    Case 8 : Return If(TypeOf v Is String, ParseDate(CStr(v)), CDate(v))
+                    Case 8 : Return If(TypeOf v Is String, ParseDate(CStr(v)), If(IsNumeric(v), Date.FromOADate(CDbl(v)), CDate(v)))
                     Case 10, 12 : Return CStr(v)
                     Case Else : Return v
                 End Select

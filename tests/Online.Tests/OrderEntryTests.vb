@@ -163,6 +163,16 @@ Public Class OrderEntryTests
         Assert.Equal("4.0|104.0", Sqlite(f, "PBO.Mdb", "SELECT GST,Total FROM Pbstrans"))
     End Sub
 
+    ' The business date, moved by UpdateUID, dates the next order.
+    <Fact>
+    Public Sub OrderTakesTheBusinessDateMovedByUpdateUID()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        Assert.Equal("Success", o.UpdateUID("1", "VELVATIX.Mdb", "Info", f, "VelvatixDate", CStr(New Date(2024, 3, 15).ToOADate())))
+        Assert.Equal("1001", o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=20/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f))
+        Assert.Equal("2024-03-15 00:00:00", Sqlite(f, "PBO.Mdb", "SELECT Date FROM Pbstrans"))
+    End Sub
+
     <Fact>
     Public Sub CustomerOrderEditedAsDataSetReplacesItsLines()
         Dim f = Folder()

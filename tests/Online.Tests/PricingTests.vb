@@ -5,7 +5,7 @@ Imports Xunit
 ' price rules under them (CalcPrice, SpecPrice, TaxPC, Rounding), on a fresh data folder.
 Public Class PricingTests
 
-    ' Info.Pbsdate is 01/01/2024. Product A1 is in price group G1; customer C1 takes the level given.
+    ' Info.VelvatixDate is 01/01/2024. Product A1 is in price group G1; customer C1 takes the level given.
     Private Shared Function Seed(level As String, Optional more As String = "") As String
         Dim d = NewDataFolder()
         Sqlite(d, "VELVATIX.Mdb",

@@ -5,7 +5,7 @@ Public Class StocktakeTests
 
     Private Shared Function Folder() As String
         Dim f = NewDataFolder()
-        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnWH='WH1',Pbsdate='2024-03-01 00:00:00',VelvatixDate='2024-03-01 00:00:00';UPDATE BusInfo SET SyncLocationQty=-1;" &
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnWH='WH1',VelvatixDate='2024-03-01 00:00:00';UPDATE BusInfo SET SyncLocationQty=-1;" &
                "INSERT INTO Product(UID,Part,Descr,InStkQty,MinLvlQty,MaxLvlQty,Location,AveCost,Price1) VALUES(1,'P1','Widget',10,2,20,'A1',4.5,10);" &
                "INSERT INTO ProdCsgn(Part,Area,InStkQty) VALUES('P1','WH1',7);INSERT INTO ProdCsgn(Part,Area,InStkQty) VALUES('P1','NSW',3);INSERT INTO CsgnArea(Area) VALUES('NSW');")
         Return f

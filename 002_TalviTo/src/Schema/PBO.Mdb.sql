@@ -91,7 +91,6 @@ CREATE TABLE "Pbstrans" (
   "Parts" DOUBLE DEFAULT 0,
   "PayDate" DATETIME,
   "PayDays" LONG DEFAULT 0,
-  "Pbstime" DATETIME,
   "Period" LONG DEFAULT 0,
   "Picked" BIT DEFAULT 0,
   "PmtBatch" LONG DEFAULT 0,

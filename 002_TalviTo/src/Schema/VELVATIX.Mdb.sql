@@ -170,6 +170,7 @@ CREATE TABLE "Group" (
 );
 CREATE INDEX "Group.Code" ON "Group"("Code");
 CREATE TABLE "Info" (
+  "UID" COUNTER,
   "Address1" TEXT(50) COLLATE NOCASE,
   "Address2" TEXT(50) COLLATE NOCASE,
   "Address3" TEXT(50) COLLATE NOCASE,
@@ -191,7 +192,6 @@ CREATE TABLE "Info" (
   "Name" TEXT(50) COLLATE NOCASE,
   "OrderNo" LONG DEFAULT 0,
   "PackSlipNo" LONG DEFAULT 0,
-  "Pbsdate" DATETIME,
   "PeriodNo" LONG DEFAULT 0,
   "Phone" TEXT(20) COLLATE NOCASE,
   "PriceLvl" BIT DEFAULT 0,
@@ -212,6 +212,7 @@ CREATE TABLE "Info" (
   "VelvatixDate" DATETIME,
   "YearNo" LONG DEFAULT 0
 );
+CREATE INDEX "Info.UID" ON "Info"("UID");
 CREATE TABLE "InvPmt" (
   "Amount" DOUBLE DEFAULT 0,
   "ApplyDate" DATETIME,
@@ -326,7 +327,6 @@ CREATE TABLE "Pbstrans" (
   "Parts" DOUBLE DEFAULT 0,
   "PayDate" DATETIME,
   "PayDays" LONG DEFAULT 0,
-  "Pbstime" DATETIME,
   "Period" LONG DEFAULT 0,
   "Picked" BIT DEFAULT 0,
   "PmtBatch" LONG DEFAULT 0,
@@ -741,5 +741,5 @@ CREATE TABLE "VELVATIXInfo" (
 );
 INSERT INTO "BusInfo" DEFAULT VALUES;
 INSERT INTO "GLInfo"("GLDate") VALUES('2024-01-01 00:00:00');
-INSERT INTO "Info"("Name","VelvatixDate","Pbsdate","InvoiceNo","CreditNo","PackSlipNo","QuoteNo","OrderNo","TransferNo","JrnlNo","Recbatchno","PeriodNo","YearNo") VALUES('Test Company','2024-01-01 00:00:00','2024-01-01 00:00:00',1000,1000,1000,1000,1000,1000,1000,1000,1,2024);
+INSERT INTO "Info"("UID","Name","VelvatixDate","InvoiceNo","CreditNo","PackSlipNo","QuoteNo","OrderNo","TransferNo","JrnlNo","Recbatchno","PeriodNo","YearNo") VALUES(1,'Test Company','2024-01-01 00:00:00',1000,1000,1000,1000,1000,1000,1000,1000,1,2024);
 INSERT INTO "VELVATIXInfo"("TaxRateG") VALUES(10);
