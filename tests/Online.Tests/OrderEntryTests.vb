@@ -49,9 +49,9 @@ Public Class OrderEntryTests
         Dim r = New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "UserID=U1"},
                                                                 "0|A1| |Widget|0|2|2|5| |5|10|0"), f)
         Assert.Equal("1001", r)
-        Assert.Equal("SO1001|S1|SO|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,SuppCode,TrnType,Parts FROM Pbstrans"))
-        Assert.Equal("SO1001|A1|2.0|10.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
-        Assert.Equal("2.0|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
+        Assert.Equal("SO1001|S1|SO|10", Sqlite(f, "PBO.Mdb", "SELECT ID,SuppCode,TrnType,Parts FROM Pbstrans"))
+        Assert.Equal("SO1001|A1|2.0|10", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
+        Assert.Equal("2.0|10", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
         Assert.Equal("1001|A1|2.0|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,Part,QtyOrdered,QtySupplied FROM SOInv"))
         Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
         Assert.True(File.Exists(Path.Combine(f, "Store", "S1.XSO")))
@@ -65,8 +65,8 @@ Public Class OrderEntryTests
         o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|3|3|7| |7|21|0"), f)
         Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='SO1002'")
         Assert.Equal("1002", o.UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=1002", "DueDate=24/Aug/2024", "Status=F"}, "0|A1| |Widget|0|1|1|7| |7|7|" & uid), f))
-        Assert.Equal("3.0|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
-        Assert.Equal("1001|2.0|5.0" & vbLf & "1002|1.0|7.0", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,QtySupplied,PriceSupplied FROM SOInv ORDER BY OrderNumber"))
+        Assert.Equal("3.0|17", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty,SuppOrdVal FROM Product"))
+        Assert.Equal("1001|2.0|5" & vbLf & "1002|1.0|7", Sqlite(f, "VELVATIX.Mdb", "SELECT OrderNumber,QtySupplied,PriceSupplied FROM SOInv ORDER BY OrderNumber"))
         Assert.Equal("SO1002|1.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Supp FROM Stktrans WHERE ID='SO1002'"))
     End Sub
 
@@ -75,7 +75,7 @@ Public Class OrderEntryTests
         Dim f = Folder()
         Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=-1,CsgnWH='WH1'")
         Assert.Equal("1001", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F", "Area=WH1"}, "0|A1| |Widget|0|2|2|5| |5|10|0"), f))
-        Assert.Equal("A1|WH1|2.0|10.0|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,SuppOrdQty,SuppOrdVal,AveCost FROM ProdCsgn"))
+        Assert.Equal("A1|WH1|2.0|10|5", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,SuppOrdQty,SuppOrdVal,AveCost FROM ProdCsgn"))
     End Sub
 
     <Fact>
@@ -91,7 +91,7 @@ Public Class OrderEntryTests
         Dim r = New Online.Online().UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F", "SubTotal=10", "GST=1", "Total=11"},
                                                                   "0|A1| |Widget|0|1|1|10| |10|10|0"), f)
         Assert.Equal("1001", r)
-        Assert.Equal("IE1001|C1|F|11.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,CustCode,Status,Total FROM Pbstrans"))
+        Assert.Equal("IE1001|C1|F|11", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,CustCode,Status,Total FROM Pbstrans"))
         Assert.Equal("IE1001|A1|1.0|F", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,Part,Supp,Status FROM Stktrans"))
         Assert.Equal("19.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product"))
         Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info"))
@@ -128,8 +128,8 @@ Public Class OrderEntryTests
                                                                 "0|A1|R1|Widget|ORD|2|2|10| |9|18|0"), f)
         Assert.Equal("1001", r)
         Assert.Equal("CO1001|C1|F", Sqlite(f, "PBO.Mdb", "SELECT ID,CustCode,Status FROM Pbstrans"))
-        Assert.Equal("CO1001|A1|2.0|18.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
-        Assert.Equal("2.0|18.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("CO1001|A1|2.0|18", Sqlite(f, "PBO.Mdb", "SELECT ID,Part,Supp,Nett FROM Stktrans"))
+        Assert.Equal("2.0|18", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
         Assert.Equal("1001|A1|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,Part,QtyOrdered FROM COInv"))
         Assert.Equal("C1|PO7|1001|A1|2.0", Sqlite(f, "Online.Mdb", "SELECT CustCode,OrderNo,PackSlip,Part,Ord FROM Orders"))
         Dim csv = "CustCode^Date^OrderNo^PackSlipNo^Part^Qty^Price^Message" & vbLf & "C1^10/03/2024^PO7^1001^A1^2^9^Rush"
@@ -147,7 +147,7 @@ Public Class OrderEntryTests
         Dim ds = Tables(Head("CustCode", "CustCode=C1", "PackSlip=1001", "DueDate=10/Mar/2024", "Status=Final"), "0|A1| |Widget|ORD|5|5|10| |9|45|" & uid)
         Assert.Equal("1001", o.UpdateCustomerOrderDS(ds, f))
         Assert.Equal("CO1001|5.0", Sqlite(f, "PBO.Mdb", "SELECT ID,Supp FROM Stktrans"))
-        Assert.Equal("5.0|45.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("5.0|45", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
         Assert.Equal("1001|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,QtyOrdered FROM COInv"))
         ds.Tables(0).Rows(0)("PackSlip") = "1009"
         Assert.Equal("!Error - No Matching Packing Slip - 1009", o.UpdateCustomerOrderDS(ds, f))

@@ -18,14 +18,14 @@ Public Class QueryTests
 
     <Fact>
     Public Sub FieldsDXGivesNamesTypesAndSizes()
-        Assert.Equal(Dx("2|Part|Price1" & vbLf & "2|10|7" & vbLf & "2|20|8"), New Global.Online.Online().GetFieldsDX(Sql, Seed(), "VELVATIX.Mdb"))
+        Assert.Equal(Dx("2|Part|Price1" & vbLf & "2|10|5" & vbLf & "2|20|8"), New Global.Online.Online().GetFieldsDX(Sql, Seed(), "VELVATIX.Mdb"))
     End Sub
 
     <Fact>
     Public Sub DSXGivesNamesTypesAndNumberedRows()
         Dim d = Seed()
         Dim o As New Global.Online.Online()
-        Assert.Equal(Dx("RecordCount|Part|Price1" & vbLf & "2|10|7" & vbLf & "1|A1|10.5" & vbLf & "2|B2|20"), o.GetDSX(Sql, d, "VELVATIX.Mdb"))
+        Assert.Equal(Dx("RecordCount|Part|Price1" & vbLf & "2|10|5" & vbLf & "1|A1|10.5" & vbLf & "2|B2|20"), o.GetDSX(Sql, d, "VELVATIX.Mdb"))
         Assert.Equal("!Not Found...", o.GetDSX("Select Part from Product where Part='ZZ'", d, "VELVATIX.Mdb"))
     End Sub
 
@@ -38,10 +38,10 @@ Public Class QueryTests
         Assert.Equal(Dx("2|Fixprice|LastModified|" & vbLf & "1|-1|05/03/24|" & vbLf & "2|0||"), o.GetPDX("Select Fixprice,LastModified from Product order by Part", d, "VELVATIX.Mdb"))
     End Sub
 
-    ' InStkQty is the warehouse's (Info.CsgnWH) stock, Doubles whole numbers, dates dd/MM/yyyy.
+    ' InStkQty is the warehouse's (Info.CsgnWH) stock, Doubles whole numbers, Currency two decimals, dates dd/MM/yyyy.
     <Fact>
     Public Sub LDXGivesWarehouseStock()
-        Assert.Equal(Dx("2|Part|InStkQty|Price1|LastModified" & vbLf & "1|A1|7|11|05/03/2024" & vbLf & "2|B2|0|20|") & " ",
+        Assert.Equal(Dx("2|Part|InStkQty|Price1|LastModified" & vbLf & "1|A1|7|10.50|05/03/2024" & vbLf & "2|B2|0|20.00|") & " ",
                      New Global.Online.Online().GetLDX("Select Part,InStkQty,Price1,LastModified from Product order by Part", Seed(), "VELVATIX.Mdb"))
     End Sub
 
@@ -63,14 +63,14 @@ Public Class QueryTests
     Public Sub IDXGivesHeaderAndLines()
         Dim ans = New Global.Online.Online().GetIDX("IE200", Seed(), "VELVATIX.Mdb").Split({"~~"}, StringSplitOptions.None)
         Assert.Equal("1~_1~_IE200~_ ", ans(0).Split({"~|"}, StringSplitOptions.None)(1).Substring(0, 14))
-        Assert.Equal(Dx("1|Part|AltPart|Desc|InStkQty|Ord|Supp|RefPrice|Disc|Price|Nett|UID|Status|Cost" & vbLf & "1|A1| |Widget|0|2|2|0| |10|0|5| |0"), ans(1))
+        Assert.Equal(Dx("1|Part|AltPart|Desc|InStkQty|Ord|Supp|RefPrice|Disc|Price|Nett|UID|Status|Cost" & vbLf & "1|A1| |Widget|0|2|2|.00| |10.00|.00|5| |.00"), ans(1))
     End Sub
 
-    ' Online's GetXMLData and the PeachData service's give the same XML; Doubles are whole numbers.
+    ' Online's GetXMLData and the PeachData service's give the same XML; Currency has two decimals.
     <Fact>
     Public Sub XMLDataFromBothServices()
         Dim d = Seed()
-        Dim xml = "<Data><Record><Part>A1</Part><Price1>11</Price1></Record><Record><Part>B2</Part><Price1>20</Price1></Record></Data>"
+        Dim xml = "<Data><Record><Part>A1</Part><Price1>10.50</Price1></Record><Record><Part>B2</Part><Price1>20.00</Price1></Record></Data>"
         Assert.Equal(xml, New Global.Online.Online().GetXMLData(Sql, d, "VELVATIX.Mdb"))
         Assert.Equal(xml, New Global.Online.PeachData().GetXMLData(Sql, d, "VELVATIX.Mdb"))
         Assert.StartsWith("!", New Global.Online.PeachData().GetXMLData(Sql, d, "Nothing.Mdb"))

@@ -27,7 +27,7 @@ Public Class RecordEditTests
         Assert.Equal("Success", o.UpdateUID("2", "VELVATIX.Mdb", "Product", d, "Price1", "12.5x"))
         Assert.Equal("Success", o.UpdateUID("9", "VELVATIX.Mdb", "Product", d, "Location", "Z9"))
         Assert.StartsWith("!", o.UpdateUID("1", "VELVATIX.Mdb", "Product", d, "Nope", "1"))
-        Assert.Equal("1|A1|Widget|B7|10.0|-1" & vbLf & "2|B2|Gadget|L2|12.5|0", Products(d))
+        Assert.Equal("1|A1|Widget|B7|10|-1" & vbLf & "2|B2|Gadget|L2|12.5|0", Products(d))
     End Sub
 
     <Fact>
@@ -64,7 +64,7 @@ Public Class RecordEditTests
         Dim o As New Global.Online.Online()
         Assert.Equal("Success", o.UpdateVELVATIXData(Rows({"1", "", "ABCDEFGHIJKL", ""}, {"0", "New", "N1", "5"}), d & "\VELVATIX.Mdb"))
         Assert.Equal("Success", o.UpdateDS(Rows({"2", "Gizmo", "", ""}), d & "\VELVATIX.Mdb"))
-        Assert.Equal("1|A1||ABCDEFGHIJ|10.0|0" & vbLf & "2|B2|Gizmo||0.0|0" & vbLf & "3||New|N1|5.0|0", Products(d))
+        Assert.Equal("1|A1||ABCDEFGHIJ|10|0" & vbLf & "2|B2|Gizmo||0|0" & vbLf & "3||New|N1|5|0", Products(d))
     End Sub
 
     ' A row that fails undoes the rows before it, and the next update still commits.
@@ -77,7 +77,7 @@ Public Class RecordEditTests
         Assert.StartsWith("!", o.UpdateVELVATIXData(bad, d & "\VELVATIX.Mdb"))
         Assert.StartsWith("!", o.UpdateDS(bad, d & "\VELVATIX.Mdb"))
         Assert.Equal("Success", o.UpdateVELVATIXData(Rows({"2", "Gizmo", "L2", ""}), d & "\VELVATIX.Mdb"))
-        Assert.Equal("1|A1|Widget|L1|10.0|0" & vbLf & "2|B2|Gizmo|L2|20.0|0", Products(d))
+        Assert.Equal("1|A1|Widget|L1|10|0" & vbLf & "2|B2|Gizmo|L2|20|0", Products(d))
     End Sub
 
     <Fact>

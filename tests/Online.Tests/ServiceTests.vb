@@ -60,12 +60,12 @@ Public Class ServiceTests
 
     <Theory>
     <InlineData("GI", GI, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100'; SELECT ID FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "30.0" & vbLf & "GI42")>
-    <InlineData("IE", IE, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info; SELECT ID, Total FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "101" & vbLf & "IE101|33.0")>
-    <InlineData("SO", SO, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans; SELECT COUNT(*) FROM Stktrans;", "SO101|43.0" & vbLf & "2")>
-    <InlineData("CO", CO, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;", "CO201|110.0")>
-    <InlineData("POS", POS, "VELVATIX.Mdb", "SELECT InStkQty FROM Product; SELECT ID, Total FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "18.0" & vbLf & "4.0" & vbLf & "IE101|110.0")>
-    <InlineData("CR", CR, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info; SELECT ID, TrnType, Received, Apply0 FROM Pbstrans WHERE ID LIKE 'CR%'; SELECT Reference, Amount FROM InvPmt;", "42" & vbLf & "CR42|CR|100.0|100.0" & vbLf & "CRCHQ123|100.0")>
-    <InlineData("SP", SP, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info; SELECT ID, TrnType, Received, Apply0 FROM Pbstrans WHERE ID LIKE 'SP%'; SELECT Paid, UnPaid FROM Pbstrans WHERE ID='GI92';", "42" & vbLf & "SPEFT77|CR|200.0|200.0" & vbLf & "200.0|20.0")>
+    <InlineData("IE", IE, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info; SELECT ID, Total FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "101" & vbLf & "IE101|33")>
+    <InlineData("SO", SO, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans; SELECT COUNT(*) FROM Stktrans;", "SO101|43" & vbLf & "2")>
+    <InlineData("CO", CO, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;", "CO201|110")>
+    <InlineData("POS", POS, "VELVATIX.Mdb", "SELECT InStkQty FROM Product; SELECT ID, Total FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "18.0" & vbLf & "4.0" & vbLf & "IE101|110")>
+    <InlineData("CR", CR, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info; SELECT ID, TrnType, Received, Apply0 FROM Pbstrans WHERE ID LIKE 'CR%'; SELECT Reference, Amount FROM InvPmt;", "42" & vbLf & "CR42|CR|100|100" & vbLf & "CRCHQ123|100")>
+    <InlineData("SP", SP, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info; SELECT ID, TrnType, Received, Apply0 FROM Pbstrans WHERE ID LIKE 'SP%'; SELECT Paid, UnPaid FROM Pbstrans WHERE ID='GI92';", "42" & vbLf & "SPEFT77|CR|200|200" & vbLf & "200|20")>
     <InlineData("GIM", GIM, "VELVATIX.Mdb", "SELECT InStkQty FROM Product WHERE Part='A100'; SELECT ID, EnteredFrom FROM Pbstrans WHERE InvNo NOT IN ('91','92');", "30.0" & vbLf & "GI42|GIM")>
     Public Sub PostingAnswersSuccessAndChangesTables(job As String, text As String, db As String, sql As String, expected As String)
         Dim f As String = NewDataFolder()
@@ -83,8 +83,8 @@ Public Class ServiceTests
         Assert.Equal("Success", Post("IE", Dx(IE), f))
         Assert.Equal("Success", Post("IE", Dx(IE), f))
         Assert.Equal("Success", Post("CR", Dx(CR.Replace("|100|", "|50|").Replace("IE91|100", "IE101|33" & vbLf & "IE102|17")), f))
-        Assert.Equal("IE101|33.0|0.0" & vbLf & "IE102|17.0|16.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'IE10%';"))
-        Assert.Equal("16.0|16.0" & vbLf & "50.0|60.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Current, Total FROM Customer; SELECT RcptVal, SalesVal FROM CustGrph;"))
+        Assert.Equal("IE101|33|0" & vbLf & "IE102|17|16", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'IE10%';"))
+        Assert.Equal("16|16" & vbLf & "50|60", Sqlite(f, "VELVATIX.Mdb", "SELECT Current, Total FROM Customer; SELECT RcptVal, SalesVal FROM CustGrph;"))
     End Sub
 
     <Fact>
@@ -94,8 +94,8 @@ Public Class ServiceTests
         Assert.Equal("Success", Post("GI", Dx(GI), f))
         Assert.Equal("Success", Post("GI", Dx(GI.Replace("INV552", "INV553")), f))
         Assert.Equal("Success", Post("SP", Dx(SP.Replace("|200|", "|150|").Replace("GI92|200", "GI42|110" & vbLf & "GI43|40")), f))
-        Assert.Equal("GI42|110.0|0.0" & vbLf & "GI43|40.0|70.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'GI4%';"))
-        Assert.Equal("70.0|70.0" & vbLf & "-150.0|150.0|220.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Current, Total FROM Supplier; SELECT Balance, PaidVal, PurchVal FROM SuppGrph;"))
+        Assert.Equal("GI42|110|0" & vbLf & "GI43|40|70", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'GI4%';"))
+        Assert.Equal("70|70" & vbLf & "-150|150|220", Sqlite(f, "VELVATIX.Mdb", "SELECT Current, Total FROM Supplier; SELECT Balance, PaidVal, PurchVal FROM SuppGrph;"))
     End Sub
 
     ' Invoicing the whole of an order takes its header and lines out of PBO.

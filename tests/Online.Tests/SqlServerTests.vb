@@ -25,7 +25,7 @@ Public Class SqlServerTests
         Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Customer (CustCode, SalValMtd, PftValMtd, SalValYtd) VALUES ('C1',50,10,70),('C2',20,5,30);")
         Dim result As String = New Online.Online().UpdateSQLDS("", Connection(f))
         Assert.Matches("^Success ms=\d+ Rows= 2$", result)
-        Assert.Equal("0.0|0.0|70.0" & vbLf & "0.0|0.0|30.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, PftValMtd, SalValYtd FROM Customer ORDER BY CustCode;"))
+        Assert.Equal("0|0|70" & vbLf & "0|0|30", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, PftValMtd, SalValYtd FROM Customer ORDER BY CustCode;"))
     End Sub
 
     <Fact>

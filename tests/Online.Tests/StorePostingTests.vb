@@ -27,12 +27,12 @@ Public Class StorePostingTests
         Dim o As New Online.Online()
         Const cols As String = "Row|Reference|CustSupp|Invno|Amount|TrnDate|ApplyDate|Batch" & vbLf
         Assert.Equal("Success", o.UpdateDX(Dx(cols & "1|CR77|C1|500|40|01/01/2024|01/01/2024|3" & vbLf & "2|CR78|C1|999|5|01/01/2024|01/01/2024|3"), "InvPmt", "Reference", 1, "NSW", f))
-        Assert.Equal("40.0|60.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Paid,UnPaid FROM Pbstrans WHERE ID='IE500'"))
-        Assert.Equal("60.0|60.0|40.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Current,Total,RecMtd FROM Customer"))
-        Assert.Equal("C1|2024|1|40.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Year,Month,RcptVal FROM CustGrph"))
+        Assert.Equal("40|60", Sqlite(f, "VELVATIX.Mdb", "SELECT Paid,UnPaid FROM Pbstrans WHERE ID='IE500'"))
+        Assert.Equal("60|60|40", Sqlite(f, "VELVATIX.Mdb", "SELECT Current,Total,RecMtd FROM Customer"))
+        Assert.Equal("C1|2024|1|40", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Year,Month,RcptVal FROM CustGrph"))
         Assert.Equal("Success", o.UpdateDX(Dx(cols & "1|SP12|S1|INV9|30|01/01/2024|01/12/2023|4"), "InvPmt", "Reference", 1, "NSW", f))
-        Assert.Equal("30.0|50.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Paid,UnPaid FROM Pbstrans WHERE ID='GI600'"))
-        Assert.Equal("80.0|-30.0|50.0|30.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Current,ThirtyDays,Total,PaidMtd FROM Supplier"))
+        Assert.Equal("30|50", Sqlite(f, "VELVATIX.Mdb", "SELECT Paid,UnPaid FROM Pbstrans WHERE ID='GI600'"))
+        Assert.Equal("80|-30|50|30", Sqlite(f, "VELVATIX.Mdb", "SELECT Current,ThirtyDays,Total,PaidMtd FROM Supplier"))
         Assert.Equal("CR77" & vbLf & "SP12", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference FROM InvPmt ORDER BY Reference"))
     End Sub
 
@@ -41,12 +41,12 @@ Public Class StorePostingTests
         Dim f = Folder(True)
         Dim o As New Online.Online()
         Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|TrnType|Source|CustCode|Name|SubTotal|Profit|UnPaid|DueDate" & vbLf & "1|IE900|IE|STAT|C2|New Buyer|50|20|55|15/01/2024"), "Pbstrans", "ID", 1, "NSW", f))
-        Assert.Equal("C2|New Buyer|NSW|50.0|20.0|55.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Name,Area,SalValMtd,PftValMtd,Total FROM Customer WHERE CustCode='C2'"))
-        Assert.Equal("C2|2024|1|50.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Year,Month,SalesVal FROM CustGrph"))
+        Assert.Equal("C2|New Buyer|NSW|50|20|55", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Name,Area,SalValMtd,PftValMtd,Total FROM Customer WHERE CustCode='C2'"))
+        Assert.Equal("C2|2024|1|50", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Year,Month,SalesVal FROM CustGrph"))
         Assert.Equal("IE900|NSW|NSW", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,Source,Area FROM Pbstrans WHERE ID='IE900'"))
         Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|Lne|TrnType|Source|PartsLabour|Part|Supp|Nett|DueDate" & vbLf & "1|IE900|1|IE|STAT|P|A1|2|30|15/01/2024"), "Stktrans", "IDLine", 2, "NSW", f))
         Assert.Equal("A1|NSW|3.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,InStkQty FROM ProdCsgn WHERE Area='NSW'"))
-        Assert.Equal("18.0|30.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,SalValMtd FROM Product"))
+        Assert.Equal("18.0|30", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,SalValMtd FROM Product"))
     End Sub
 
     <Fact>
@@ -54,11 +54,11 @@ Public Class StorePostingTests
         Dim f = Folder(True)
         Dim o As New Online.Online()
         Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|TrnType|Source|SuppCode|Name|SubTotal|UnPaid|DueDate" & vbLf & "1|GI700|GI|STAT|S1||40|44|15/01/2024" & vbLf & "2|GI701|GI|STAT|S2|Parts Co|10|11|15/01/2024"), "Pbstrans", "ID", 1, "NSW", f))
-        Assert.Equal("S1|Supplies|40.0|124.0" & vbLf & "S2|Parts Co|10.0|11.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode,Name,PurValMtd,Total FROM Supplier ORDER BY SuppCode"))
-        Assert.Equal("S1|2024|1|40.0" & vbLf & "S2|2024|1|10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode,Year,Month,PurchVal FROM SuppGrph ORDER BY SuppCode"))
+        Assert.Equal("S1|Supplies|40|124" & vbLf & "S2|Parts Co|10|11", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode,Name,PurValMtd,Total FROM Supplier ORDER BY SuppCode"))
+        Assert.Equal("S1|2024|1|40" & vbLf & "S2|2024|1|10", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode,Year,Month,PurchVal FROM SuppGrph ORDER BY SuppCode"))
         Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|Lne|TrnType|Source|PartsLabour|Part|Supp|Nett|Cost|DueDate" & vbLf & "1|GI700|1|GI|STAT|P|A1|4|40|10|15/01/2024"), "Stktrans", "IDLine", 2, "NSW", f))
         Assert.Equal("9.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area='NSW'"))
-        Assert.Equal("24.0|40.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,PurValMtd FROM Product"))
+        Assert.Equal("24.0|40", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,PurValMtd FROM Product"))
     End Sub
 
     <Fact>

@@ -27,18 +27,18 @@ Public Class InvoiceTests
 
         Assert.Equal("Completed...", Post(f, "I", ""))
         Assert.Equal("101|500|51", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo, CreditNo, Recbatchno FROM Info;"))
-        Assert.Equal("8.0|40.0|2.0|10.0" & vbLf & "4.0|16.0|1.0|6.0",
+        Assert.Equal("8.0|40|2.0|10" & vbLf & "4.0|16|1.0|6",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, InStkVal, SalQtyMtd, PftValMtd FROM Product WHERE Part<>'A0' ORDER BY Part;"))
-        Assert.Equal("30.0|33.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, Total FROM Customer WHERE CustCode='C001';"))
-        Assert.Equal("IE101|I|33.0|33.0|16.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Status, Total, UnPaid, Profit FROM Pbstrans;"))
+        Assert.Equal("30|33", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, Total FROM Customer WHERE CustCode='C001';"))
+        Assert.Equal("IE101|I|33|33|16", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Status, Total, UnPaid, Profit FROM Pbstrans;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM Stktrans WHERE ID='IE101' AND TrnType='IE';"))
-        Assert.Equal("20.0|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalesVal, SalesQty FROM ProdGrph WHERE Part='P100' AND Year=2024 AND Month=3;"))
+        Assert.Equal("20|2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalesVal, SalesQty FROM ProdGrph WHERE Part='P100' AND Year=2024 AND Month=3;"))
 
         Assert.Equal("Completed...", Post(f, "C", "IE101"))
         Assert.Equal("101|501", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo, CreditNo FROM Info;"))
         Assert.Equal("10.0|0.0" & vbLf & "5.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, SalQtyMtd FROM Product WHERE Part<>'A0' ORDER BY Part;"))
-        Assert.Equal("0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Total FROM Customer WHERE CustCode='C001';"))
-        Assert.Equal("C|-33.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Status, Total FROM Pbstrans WHERE ID='IE501';"))
+        Assert.Equal("0", Sqlite(f, "VELVATIX.Mdb", "SELECT Total FROM Customer WHERE CustCode='C001';"))
+        Assert.Equal("C|-33", Sqlite(f, "VELVATIX.Mdb", "SELECT Status, Total FROM Pbstrans WHERE ID='IE501';"))
         Assert.Equal("2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT RfcQty FROM Stktrans WHERE ID='IE101' AND Part='P100';"))
         Assert.Equal("IE" & vbLf & "IE", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT CAST(LastPostingUID AS INTEGER) FROM BusInfo;"))

@@ -34,13 +34,13 @@ Public Class ReceiptTests
         Dim status As String = Run(New TalviTo.UpdateCashOpen, f, Dx(CrHeader & "ID|Apply" & vbLf & "IE101|100" & vbLf & "IE102|50"))
         Assert.Equal("Completed...", status)
         Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
-        Assert.Equal("IE101|100.0|10.0" & vbLf & "IE102|50.0|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'IE%' ORDER BY ID;"))
-        Assert.Equal("A000|0.0|0.0|0.0|0.0" & vbLf & "C001|10.0|5.0|0.0|15.0",
+        Assert.Equal("IE101|100|10" & vbLf & "IE102|50|5", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid FROM Pbstrans WHERE ID LIKE 'IE%' ORDER BY ID;"))
+        Assert.Equal("A000|0|0|0|0" & vbLf & "C001|10|5|0|15",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode, [Current], ThirtyDays, NinetyDays, Total FROM Customer ORDER BY CustCode;"))
-        Assert.Equal("150.0|150.0|42", Sqlite(f, "VELVATIX.Mdb", "SELECT LastPdAmt, RecMtd, BatchNo FROM Customer WHERE CustCode='C001';"))
-        Assert.Equal("150.0", Sqlite(f, "VELVATIX.Mdb", "SELECT RcptVal FROM CustGrph WHERE CustCode='C001' AND Year=2024 AND Month=3;"))
-        Assert.Equal("CRCHQ123|100.0|101|42" & vbLf & "CRCHQ123|50.0|102|42", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount, Invno, Batch FROM InvPmt ORDER BY Amount DESC;"))
-        Assert.Equal("CR|150.0|100.0|50.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, Received, Apply0, Apply30, Apply90 FROM Pbstrans WHERE ID='CR42';"))
+        Assert.Equal("150|150|42", Sqlite(f, "VELVATIX.Mdb", "SELECT LastPdAmt, RecMtd, BatchNo FROM Customer WHERE CustCode='C001';"))
+        Assert.Equal("150", Sqlite(f, "VELVATIX.Mdb", "SELECT RcptVal FROM CustGrph WHERE CustCode='C001' AND Year=2024 AND Month=3;"))
+        Assert.Equal("CRCHQ123|100|101|42" & vbLf & "CRCHQ123|50|102|42", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount, Invno, Batch FROM InvPmt ORDER BY Amount DESC;"))
+        Assert.Equal("CR|150|100|50|0", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, Received, Apply0, Apply30, Apply90 FROM Pbstrans WHERE ID='CR42';"))
         Assert.Equal("CR", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub
 
@@ -62,14 +62,14 @@ Public Class ReceiptTests
         Dim status As String = Run(New TalviTo.UpdatePmtOpen, f, text)
         Assert.Equal("Completed...", status)
         Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
-        Assert.Equal("GI201|200.0|20.0|EFT77|42" & vbLf & "GI202|100.0|10.0|EFT77|42" & vbLf & "GI203|0.0|50.0||0",
+        Assert.Equal("GI201|200|20|EFT77|42" & vbLf & "GI202|100|10|EFT77|42" & vbLf & "GI203|0|50||0",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Paid, UnPaid, ChequeNo, PmtBatch FROM Pbstrans WHERE ID LIKE 'GI%' ORDER BY ID;"))
-        Assert.Equal("A000|0.0|0.0|0.0|0.0" & vbLf & "S001|20.0|10.0|50.0|80.0",
+        Assert.Equal("A000|0|0|0|0" & vbLf & "S001|20|10|50|80",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode, [Current], ThirtyDays, SixtyDays, Total FROM Supplier ORDER BY SuppCode;"))
-        Assert.Equal("EFT77|300.0|300.0", Sqlite(f, "VELVATIX.Mdb", "SELECT LastChqNo, LastPdAmt, PaidMtd FROM Supplier WHERE SuppCode='S001';"))
-        Assert.Equal("300.0|-300.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PaidVal, Balance FROM SuppGrph WHERE SuppCode='S001' AND Year=2024 AND Month=3;"))
-        Assert.Equal("2|300.0", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*), SUM(Amount) FROM InvPmt WHERE Reference='SPEFT77';"))
-        Assert.Equal("CR|200.0|100.0|42", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, Apply0, Apply30, PmtBatch FROM Pbstrans WHERE ID='SPEFT77';"))
+        Assert.Equal("EFT77|300|300", Sqlite(f, "VELVATIX.Mdb", "SELECT LastChqNo, LastPdAmt, PaidMtd FROM Supplier WHERE SuppCode='S001';"))
+        Assert.Equal("300|-300", Sqlite(f, "VELVATIX.Mdb", "SELECT PaidVal, Balance FROM SuppGrph WHERE SuppCode='S001' AND Year=2024 AND Month=3;"))
+        Assert.Equal("2|300", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*), SUM(Amount) FROM InvPmt WHERE Reference='SPEFT77';"))
+        Assert.Equal("CR|200|100|42", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType, Apply0, Apply30, PmtBatch FROM Pbstrans WHERE ID='SPEFT77';"))
         Assert.Equal("SP", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub
 

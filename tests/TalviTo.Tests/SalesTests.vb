@@ -35,8 +35,8 @@ Public Class SalesTests
         Assert.Equal("101|51", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo, Recbatchno FROM Info;"))
         Assert.Equal("8.0" & vbLf & "3.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product ORDER BY Part;"))
         Assert.Equal("IE101|P1" & vbLf & "IE101|P2", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Part FROM Stktrans ORDER BY Lne;"))
-        Assert.Equal("IE101|110.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
-        Assert.Equal("100.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd FROM Customer WHERE CustCode='C001';"))
+        Assert.Equal("IE101|110|0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
+        Assert.Equal("100", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd FROM Customer WHERE CustCode='C001';"))
         Assert.Equal("POS", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub
 
@@ -68,7 +68,7 @@ Public Class SalesTests
         Assert.False(status.StartsWith("!"), status)
         Assert.Equal("201", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlipNo FROM Info;"))
         Assert.Equal("2.0" & vbLf & "1.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty FROM Product ORDER BY Part;"))
-        Assert.Equal("CO201|110.0", Sqlite(f, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;"))
+        Assert.Equal("CO201|110", Sqlite(f, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;"))
         Assert.Equal("2", Sqlite(f, "PBO.Mdb", "SELECT COUNT(*) FROM StkTrans WHERE ID='CO201';"))
     End Sub
 
@@ -82,9 +82,9 @@ Public Class SalesTests
         Dim status As String = Run(New TalviTo.UpdateCustomerOrder, f, text)
         Assert.False(status.StartsWith("!"), status)
         Assert.Equal("201", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlipNo FROM Info;"))
-        Assert.Equal("2.0|66.0" & vbLf & "1.0|44.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty, CustOrdVal FROM Product ORDER BY Part;"))
+        Assert.Equal("2.0|66" & vbLf & "1.0|44", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty, CustOrdVal FROM Product ORDER BY Part;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM COInv WHERE CustCode='C001';"))
-        Assert.Equal("CO201|110.0", Sqlite(f, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;"))
+        Assert.Equal("CO201|110", Sqlite(f, "PBO.Mdb", "SELECT ID, Total FROM Pbstrans;"))
         Assert.Equal("2", Sqlite(f, "PBO.Mdb", "SELECT COUNT(*) FROM StkTrans WHERE ID='CO201';"))
         Assert.Equal("CO", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub

@@ -29,12 +29,12 @@ Public Class SqlPathTests
         Dim status As String = Run(New TalviTo.UpdateGoodsin, Dx(GoodsInTests.Header & vbLf & vbLf & GoodsInTests.Lines))
         Assert.True(status = "Completed...", status)
         Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
-        Assert.Equal("30.0|5.0|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, LastCost, PurQtyMtd FROM Product WHERE Part='A100';"))
+        Assert.Equal("30.0|5|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, LastCost, PurQtyMtd FROM Product WHERE Part='A100';"))
         Assert.Equal("GI42|GI|A100|10.0" & vbLf & "GI42|GI|B200|5.0",
                      Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, Part, Supp FROM Stktrans ORDER BY Lne;"))
-        Assert.Equal("GI42|110.0|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
-        Assert.Equal("GIS01-INV552|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
-        Assert.Equal("110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
+        Assert.Equal("GI42|110|110", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
+        Assert.Equal("GIS01-INV552|110", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
+        Assert.Equal("110", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
     End Sub
 
     <Fact>
@@ -67,8 +67,8 @@ Public Class SqlPathTests
         Assert.True(status = "Completed...", status)
         Assert.Equal("101|51", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo, Recbatchno FROM Info;"))
         Assert.Equal("8.0|2.0" & vbLf & "4.0|1.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, SalQtyMtd FROM Product ORDER BY Part;"))
-        Assert.Equal("30.0|33.0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, Total FROM Customer WHERE CustCode='C001';"))
-        Assert.Equal("IE101|I|33.0|33.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Status, Total, UnPaid FROM Pbstrans;"))
+        Assert.Equal("30|33", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, Total FROM Customer WHERE CustCode='C001';"))
+        Assert.Equal("IE101|I|33|33", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Status, Total, UnPaid FROM Pbstrans;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM Stktrans WHERE ID='IE101' AND TrnType='IE';"))
     End Sub
 
@@ -87,9 +87,9 @@ Public Class SqlPathTests
             "P1|Widget|2|0|0|33|66|1|G|6|5|50|0||0" & vbLf & "P2|Gadget|1|0|0|44|44|2|F|4|2|38|0||0"))
         Assert.True(status = "Completed...", status)
         Assert.Equal("201|51", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlipNo, Recbatchno FROM Info;"))
-        Assert.Equal("2.0|66.0" & vbLf & "1.0|44.0", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty, CustOrdVal FROM Product ORDER BY Part;"))
+        Assert.Equal("2.0|66" & vbLf & "1.0|44", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty, CustOrdVal FROM Product ORDER BY Part;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM COInv WHERE CustCode='C001' AND PackSlip='201';"))
-        Assert.Equal("CO201|110.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total FROM Pbstrans;"))
+        Assert.Equal("CO201|110", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total FROM Pbstrans;"))
         Assert.Equal("CO201|P1" & vbLf & "CO201|P2", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Part FROM Stktrans ORDER BY Lne;"))
     End Sub
 

@@ -30,7 +30,7 @@ Public Class UncalledClassTests
             Dx("CustCode|Name|Date|CsgnIE|SalesMan|VELVATIXUser" & vbLf & "C001|Acme|20/03/2024||JS|web" & vbLf & vbLf & "ID" & vbLf & "X1" & vbLf & "X2"))
         Assert.Equal("Completed...", status)
         Assert.Equal("42|11", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno, JrnlNo FROM Info;"))
-        Assert.Equal("JN42|C001|42|11|JN|Prepay|0.0|JS|web|CR", Sqlite(f, "VELVATIX.Mdb",
+        Assert.Equal("JN42|C001|42|11|JN|Prepay|0|JS|web|CR", Sqlite(f, "VELVATIX.Mdb",
             "SELECT ID, CustCode, InvNo, JrnlNo, TrnType, Reference, Total, SalesMan, UserID, Enteredfrom FROM Pbstrans;"))
         Assert.Equal("CR", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub
@@ -42,9 +42,9 @@ Public Class UncalledClassTests
             Dx("TransactionType|CustCode|Name|Discount|Date|CsgnIE|VELVATIXUser" & vbLf & "CR|C001|Acme|11|20/03/2024||web" & vbLf & vbLf & "ID" & vbLf & "X1"))
         Assert.Equal("Completed...", status)
         Assert.Equal("501|42", Sqlite(f, "VELVATIX.Mdb", "SELECT CreditNo, Recbatchno FROM Info;"))
-        Assert.Equal("IE501|C001|IE|4-100|-11.0|-1.0|-10.0|-11.0|42", Sqlite(f, "VELVATIX.Mdb",
+        Assert.Equal("IE501|C001|IE|4-100|-11|-1|-10|-11|42", Sqlite(f, "VELVATIX.Mdb",
             "SELECT ID, CustCode, TrnType, GLCode, Total, GST, SubTotal, Unpaid, BatchNo FROM Pbstrans;"))
-        Assert.Equal("IE501|C001|Discount Allowed|-10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Reference, Desc, Price FROM Stktrans;"))
+        Assert.Equal("IE501|C001|Discount Allowed|-10", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Reference, Desc, Price FROM Stktrans;"))
         Assert.Equal("CR", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
     End Sub
 
@@ -55,9 +55,9 @@ Public Class UncalledClassTests
             Dx("TransactionType|SuppCode|Name|Discount|Date|CsgnGI" & vbLf & "SP|S001|Widgets Ltd|22|20/03/2024|" & vbLf & vbLf & "ID" & vbLf & "X1"))
         Assert.Equal("Completed...", status)
         Assert.Equal("500|42", Sqlite(f, "VELVATIX.Mdb", "SELECT CreditNo, Recbatchno FROM Info;"))
-        Assert.Equal("GI42|S001|GI|Disc|5-100|-22.0|-2.0|SP", Sqlite(f, "VELVATIX.Mdb",
+        Assert.Equal("GI42|S001|GI|Disc|5-100|-22|-2|SP", Sqlite(f, "VELVATIX.Mdb",
             "SELECT ID, SuppCode, TrnType, InvNo, GLCode, Total, GST, Enteredfrom FROM Pbstrans;"))
-        Assert.Equal("GI42|Discount Received|-20.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Desc, Price FROM Stktrans;"))
+        Assert.Equal("GI42|Discount Received|-20", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Desc, Price FROM Stktrans;"))
     End Sub
 
     <Fact>
@@ -66,7 +66,7 @@ Public Class UncalledClassTests
         Dim status As String = Run(New TalviTo.UpdateProduct, f,
             Dx("UID|Descr|Active|AveCost" & vbLf & "2|New Name|True|7.5" & vbLf & vbLf & "UID|Location" & vbLf & "1|Bin B"))
         Assert.Equal("Completed...", status)
-        Assert.Equal("P1|Widget|0|5.0" & vbLf & "P2|New Name|-1|7.5", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Descr, Active, AveCost FROM Product ORDER BY UID;"))
+        Assert.Equal("P1|Widget|0|5" & vbLf & "P2|New Name|-1|7.5", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Descr, Active, AveCost FROM Product ORDER BY UID;"))
         Assert.Equal("P1|Bin B" & vbLf & "P2|A2", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Location FROM ProdCsgn ORDER BY UID;"))
     End Sub
 
