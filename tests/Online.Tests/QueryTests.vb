@@ -76,6 +76,17 @@ Public Class QueryTests
         Assert.StartsWith("!", New Global.Online.PeachData().GetXMLData(Sql, d, "Nothing.Mdb"))
     End Sub
 
+    ' An invoice line's price keeps its cents; its quantity stays whole.
+    <Fact>
+    Public Sub XMLDataGivesLinePriceWithCents()
+        Dim d = Seed()
+        Sqlite(d, "VELVATIX.Mdb", "insert into Stktrans(UID,ID,Part,Ord,Price) values(6,'IE201','B2',3,14.5);")
+        Dim q = "Select Ord,Price from Stktrans where ID='IE201'"
+        Dim xml = "<Data><Record><Ord>3</Ord><Price>14.50</Price></Record></Data>"
+        Assert.Equal(xml, New Global.Online.Online().GetXMLData(q, d, "VELVATIX.Mdb"))
+        Assert.Equal(xml, New Global.Online.PeachData().GetXMLData(q, d, "VELVATIX.Mdb"))
+    End Sub
+
     <Fact>
     Public Sub CheckGivesPartsAndCompany()
         Dim ds As New DataSet
