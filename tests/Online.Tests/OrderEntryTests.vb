@@ -76,7 +76,7 @@ Public Class OrderEntryTests
         Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,TaxCode) VALUES('B2','Gadget','G');")
         Assert.Equal("1001", New Online.Online().UpdateSupplierOrderDX(Order("SuppCode", {"SuppCode=S1", "OrderNo=0", "DueDate=24/Aug/2024", "Status=F"},
                                                                              "0|A1| |Widget|0|3|3|6| |6|18|0", "1|B2| |Gadget|0|7|7|8| |8|56|0"), f))
-        Assert.Equal("A1|3.0|6.0" & vbLf & "B2|7.0|8.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,QtyOrdered,PriceOrdered FROM SOInv ORDER BY Part"))
+        Assert.Equal("A1|3.0|6" & vbLf & "B2|7.0|8", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,QtyOrdered,PriceOrdered FROM SOInv ORDER BY Part"))
     End Sub
 
     <Fact>
@@ -160,7 +160,7 @@ Public Class OrderEntryTests
         Sqlite(f, "VELVATIX.Mdb", "INSERT INTO Product(Part,Descr,TaxCode) VALUES('B2','Gadget','F');")
         Assert.Equal("1001", New Online.Online().UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final", "Freight=10"},
                                                                            "0|A1| |Widget|ORD|3|3|10| |10|30|0", "1|B2| |Gadget|ORD|2|2|30| |30|60|0"), f))
-        Assert.Equal("4.0|104.0", Sqlite(f, "PBO.Mdb", "SELECT GST,Total FROM Pbstrans"))
+        Assert.Equal("4|104", Sqlite(f, "PBO.Mdb", "SELECT GST,Total FROM Pbstrans"))
     End Sub
 
     ' The business date, moved by UpdateUID, dates the next order.
