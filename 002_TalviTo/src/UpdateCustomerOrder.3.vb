@@ -29,8 +29,8 @@ Partial Public Class UpdateCustomerOrder
             For i = 1 To stkO.Length - 1
                 AccCode = Trim(VELVATIX.getO(stkO, i, "TaxCode"))
                 QTax = Trim(VELVATIX.getO(stkO, i, "Nett"))
-                ' Blank codes and codes outside A to H are counted under G.
-                If AccCode < "A" Or AccCode > "H" Then AccCode = "G"
+                ' Blank codes, codes outside A to H and longer codes are counted under G.
+                If AccCode < "A" Or AccCode > "H" Or Len(AccCode) > 1 Then AccCode = "G"
 
                 If AccCode = "A" Then
                     TaxA = TaxA + QTax
@@ -171,7 +171,7 @@ Partial Public Class UpdateCustomerOrder
             ' A UID of 0 marks a new entry, so the entry date and time are only set once.
             If Trim(VELVATIX.getO(velvatixO, 1, "UID")) = 0 Then
                 s = s & ",EntryDate = '" & VELVATIXDateDT.ToString("dd/MMM/yyyy") & "'"
-                s = s & ",EntryTime = '" & VELVATIXDateDT.ToString("dd/MMM/yyyy hh:mm:ss") & "'"
+                s = s & ",EntryTime = '" & VELVATIXDateDT.ToString("dd/MMM/yyyy HH:mm:ss") & "'"
             End If
             s = s & ",Profit = " & InvProfit
             s = s & ",RetailTax = " & RetailTax
@@ -190,7 +190,7 @@ Partial Public Class UpdateCustomerOrder
             s = s & ",ABN ='" & SqlText(CustomerDS.Tables(0).Rows(0).Item("ABN")) & "'"
             s = s & ",Terms ='" & SqlText(CustomerDS.Tables(0).Rows(0).Item("Terms")) & "'"
             s = s & ",JobStatus ='" & SqlText(CustomerDS.Tables(0).Rows(0).Item("ID")) & "'"
-            s = s & ",VelvatixTime ='" & Now.ToString("dd/MMM/yyyy dd:hh:mm") & "'"
+            s = s & ",VelvatixTime ='" & Now.ToString("dd/MMM/yyyy HH:mm") & "'"
             If CsgnFrom > "" Then
                 s = s & ",Area ='" & SqlText(CsgnFrom) & "'"
                 s = s & ",ToArea ='" & SqlText(CsgnList) & "'"
@@ -217,9 +217,13 @@ Partial Public Class UpdateCustomerOrder
             End If
             s = s & ",EnteredFrom ='" & SqlText(Trim(VELVATIX.getO(velvatixO, 1, "EnteredFrom"))) & "'"
 
-            ' The row is found by Inv. The ID set above always equals Inv, so the key is
-            ' unchanged.
-            s = s & " where ID = '" & Inv & "'"
+            ' A recalled row is found by its stored ID, which may differ from Inv. Any other row
+            ' is found by Inv.
+            If Recall > "" And Trim(VELVATIX.getO(velvatixO, 1, "ID")) > "" Then
+                s = s & " where ID = '" & SqlText(Trim(VELVATIX.getO(velvatixO, 1, "ID"))) & "'"
+            Else
+                s = s & " where ID = '" & Inv & "'"
+            End If
 
             VELVATIX.putD(s)
             PbsupdateSQL = True
