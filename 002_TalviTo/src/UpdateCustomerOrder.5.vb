@@ -100,9 +100,12 @@ Partial Public Class UpdateCustomerOrder
                                         SQ += " BkOrdQty = BkOrdQty - " & Val(DR("BkOrd") & "")
                                         SQ += ",BkOrdVal = BkOrdVal - " & (Val(DR("BkOrd") & "") * Val(DR("Price") & ""))
                                     End If
-                                    SQ += " where Part ='" & SqlStr(PartDQ) & "'"
-                                    VELVATIX.putD(SQ)
-                                    If CsgnYN = True Then
+                                    Dim RevTrn As String = Trim(DR("Trntype") & "")
+                                    If RevTrn = "CO" Or RevTrn = "BO" Then
+                                        SQ += " where Part ='" & SqlStr(PartDQ) & "'"
+                                        VELVATIX.putD(SQ)
+                                    End If
+                                    If CsgnYN = True And (RevTrn = "CO" Or RevTrn = "BO") Then
                                         If Trim(DR("Trntype") & "") = "CO" Then
                                             CSQ = "Update ProdCsgn Set"
                                             If DR("Suspended") = True Then
@@ -350,8 +353,8 @@ Partial Public Class UpdateCustomerOrder
                         SQ += ",PackSize = '" & SqlStr(Mid(POds.Tables(0).Rows(0).Item("UnitSale") & "", 1, 6)) & " " & SqlStr(Mid(POds.Tables(0).Rows(0).Item("UnitQty") & "", 1, 3)) & "'"
                     End If
                     If Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 1, 2) > " " Then SQ += ",Status='" & SqlStr(Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 1, 2)) & "'"
-                    If Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 3, 10) > " " Then SQ += ",Status='" & SqlStr(Mid(Trim(VELVATIX.getO(stkO, I, "LaybyRef")), 3, 10)) & "'"
-                    If Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 13, 10) > " " Then SQ += ",Status='" & SqlStr(Mid(Trim(VELVATIX.getO(stkO, I, "LaybyOrd")), 13, 10)) & "'"
+                    If Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 3, 10) > " " Then SQ += ",LaybyRef='" & SqlStr(Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 3, 10)) & "'"
+                    If Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 13, 10) > " " Then SQ += ",LaybyOrd='" & SqlStr(Mid(Trim(VELVATIX.getO(stkO, I, "Status")), 13, 10)) & "'"
                     SQ += ",StockOrder = " & StockOrder
                     ' Recalled lines are matched by UID. New lines are matched by ID and loop
                     ' position, the same values used at insert.
