@@ -146,8 +146,7 @@ Public Class UpdateDiscount
         Catch ex As Exception
             If DBBeginTrans = -1 Then DBEngine.Rollback()
             ' Close errors are swallowed here so that Status reports the original exception.
-            ' Recordsets left unopened by an early failure raise inside CloseRecordsets and only
-            ' make it return False.
+            ' Recordsets left unopened by an early failure are skipped by CloseRecordsets.
             CloseRecordsets()
             Status = "!" & ex.Message
 
@@ -183,10 +182,10 @@ Public Class UpdateDiscount
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close() : Pbsinfoset.Close() : Businfoset.Close() : GLInfoSet.Close()
-            CustSet.Close() : InvPmtSet.Close() : CashSet.Close() : CGrphSet.Close() : VelvatixSet.Close() : StkSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            Infoset?.Close() : Pbsinfoset?.Close() : Businfoset?.Close() : GLInfoSet?.Close()
+            CustSet?.Close() : InvPmtSet?.Close() : CashSet?.Close() : CGrphSet?.Close() : VelvatixSet?.Close() : StkSet?.Close()
+            Pbsdb?.Close()
+            Pbodb?.Close()
 
             Return True
         Catch ex As Exception
@@ -208,7 +207,7 @@ Public Class UpdateDiscount
             ' Updating the counter also advances the batch number into recBatchNo, and BatchNo
             ' below relies on that. CsgnList must be set first because it selects the per-area or
             ' the global counters.
-            CreditNo = NextNumberSeriesDAO("C", -1)
+            CreditNo = Mid(NextNumberSeriesDAO("C", -1), Len(Trim(Businfoset.Fields("Prefix").Value & "")) + 1)
 
             VELVATIX.AddNewRec(VelvatixSet)
 
@@ -303,6 +302,7 @@ Public Class UpdateDiscount
             CsgnIEGI = VELVATIX.getO(velvatixO, 1, "CsgnGI")  'Area
             CsgnList = VELVATIX.getO(velvatixO, 1, "CsgnGI")  'Area
             CsgnFrom = VELVATIX.getO(velvatixO, 1, "CsgnGI")
+            VELVATIXUser = VELVATIX.getO(velvatixO, 1, "VELVATIXUser")
 
             ' The SP path numbers by batch, not by credit number, and the ID becomes "GI" plus the
             ' batch. NextBatchNo returns 0 when the area has no CsgnArea row.
