@@ -45,17 +45,20 @@ Partial Public Class UpdateGoodsin
                Replace(Trim(CsgnList), "'", "''") & "'")
             ' Only the first matching record is changed. Setting its ToArea from transit to the
             ' receiving branch is what marks it as received.
-            If Consignmentrecord.RecordCount > 0 Then
-                Consignmentrecord.MoveFirst()
-                If VELVATIX.EditRec(Consignmentrecord) = False Then
-                    Throw New Exception("Error CsgnTfrUpdate " & VELVATIX.errorMessage)
+            Try
+                If Consignmentrecord.RecordCount > 0 Then
+                    Consignmentrecord.MoveFirst()
+                    If VELVATIX.EditRec(Consignmentrecord) = False Then
+                        Throw New Exception("Error CsgnTfrUpdate " & VELVATIX.errorMessage)
+                    End If
+                    Consignmentrecord.Fields("TOArea").Value = CsgnList
+                    If VELVATIX.UpdateRec(Consignmentrecord) = False Then
+                        Throw New Exception("Error CsgnTfrUpdate " & VELVATIX.errorMessage)
+                    End If
                 End If
-                Consignmentrecord.Fields("TOArea").Value = CsgnList
-                If VELVATIX.UpdateRec(Consignmentrecord) = False Then
-                    Throw New Exception("Error CsgnTfrUpdate " & VELVATIX.errorMessage)
-                End If
+            Finally
                 Consignmentrecord.Close()
-            End If
+            End Try
             ' end of Update PBStranfile
             CsgnProdCost = 0
             ' Multiplier for the quantity passed to updateLcnDAO. It is kept at 1 because this is
@@ -161,7 +164,7 @@ Partial Public Class UpdateGoodsin
                         ' also adjust value - the Closebranch does not pick it up correctly
                         CsgnSet.Fields("InstkVal").Value = Val(CsgnSet.Fields("InStkqty").Value & "") * Val(CsgnSet.Fields("AveCost").Value & "")
                         CsgnSet.Fields("LocalQty").Value = Val(CsgnSet.Fields("InstkQty").Value & "") - Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(CsgnSet.Fields("JCOrdQty").Value & "")
-                        CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
+                        CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(CsgnSet.Fields("AveCost").Value & "")
 
                         'Update location information for the consignment record
                         If Businfoset.Fields("SyncLocationQty").Value = True Then
@@ -219,7 +222,7 @@ Partial Public Class UpdateGoodsin
                                  + (Suppamt * (ProdCost + Cost))) / newamt
                             End If
                         End If
-                        Prodset.Fields("LocalQty").Value = StockLvl - Val(Prodset.Fields("CustOrdQty").Value & "")
+                        Prodset.Fields("LocalQty").Value = Val(Prodset.Fields("InStkQty").Value & "") - Val(Prodset.Fields("CustOrdQty").Value & "")
                         Prodset.Fields("LocalVal").Value = Val(Prodset.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                         If VELVATIX.UpdateRec(Prodset) = False Then
                             Throw New Exception("Error CsgnTfrUpdate " & VELVATIX.errorMessage)
@@ -255,7 +258,7 @@ Partial Public Class UpdateGoodsin
                         & Replace(Trim(CsgnList), "'", "''") & "' and (ID LIKE 'CT*' and " _
                         & "FromArea='" & Replace(CsgnFrom, "'", "''") & "' and " _
                         & "ToArea='TRNST' and " _
-                        & "InvNo='" & Replace(Trim(VELVATIX.getO(velvatixO, 1, "InvNo")), "'", "''") & "') order by Duedate desc"
+                        & "InvNo='" & Replace(Trim(VELVATIX.getO(velvatixO, 1, "InvNo")), "'", "''") & "' and Part='" & Replace(prodrecno, "'", "''") & "') order by Duedate desc"
                         ' Same lookup for the CT record. Its WHQty is also set to the warehouse
                         ' level after this receipt.
                         StockTransrecord = Pbsdb.OpenRecordset(SQLQ)
