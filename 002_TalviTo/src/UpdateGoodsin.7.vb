@@ -103,7 +103,7 @@ Partial Public Class UpdateGoodsin
 
 
             AvcCostDiv = Val(CsgnDS.Tables(0).Rows(0).Item("InStkQty") & "") + Val(getO(stkO, i, "Supp"))
-            ToQty = Val(CsgnDS.Tables(0).Rows(0).Item("InStkQty") & "") + Val(getO(stkO, i, "Supp"))
+            ToQty = Val(CsgnDSTo.Tables(0).Rows(0).Item("InStkQty") & "") + Val(getO(stkO, i, "Supp"))
 
             c = "Update ProdCsgn Set"
             c = c & " InStkQty = InStkQty +" & Val(getO(stkO, i, "Supp"))
@@ -112,7 +112,7 @@ Partial Public Class UpdateGoodsin
             ' received. Otherwise only the quantity moves.
             If Csgnfr > 0 Then
               c = c & ",LastCost =" & (FromQty + FreightCost)
-              TotalCost = Val(CsgnDS.Tables(0).Rows(0).Item("InStkQty") & "") + Val(getO(stkO, i, "Supp"))
+              TotalCost = Val(CsgnDSTo.Tables(0).Rows(0).Item("InStkQty") & "") + Val(getO(stkO, i, "Supp"))
 
               ' With no prior cost, or less than one unit on either side, the landed unit cost is
               ' taken as is. This also keeps the divisor below from being zero.
@@ -173,7 +173,7 @@ Partial Public Class UpdateGoodsin
             s = s & " TOArea ='" & EscSqlLiteral(CsgnList) & "'"
             ' CT lines also carry the resulting consignment quantity in WHQty.
             s = s & ",WHQty =" & ToQty                             ' From in WHQty field for the Csgn Qty on hand
-            s = s & " where Reference = '" & EscSqlLiteral(Trim(CsgnList)) & "' and (ID LIKE 'CT*' and FromArea='" & EscSqlLiteral(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & EscSqlLiteral(Trim(getO(velvatixO, 1, "InvNo"))) & "')"
+            s = s & " where Reference = '" & EscSqlLiteral(Trim(CsgnList)) & "' and (ID LIKE 'CT*' and FromArea='" & EscSqlLiteral(CsgnFrom) & "' and ToArea='TRNST' and InvNo='" & EscSqlLiteral(Trim(getO(velvatixO, 1, "InvNo"))) & "' and Part='" & EscSqlLiteral(PartSide) & "')"
             putD(s)
           End If
         End If
@@ -273,7 +273,7 @@ Partial Public Class UpdateGoodsin
     Dim AveCostTotal As Double
     Dim AveCostCount As Integer
     Dim s As String
-    Dim OrdSet As DAO.Recordset
+    Dim OrdSet As DAO.Recordset = Nothing
     Try
       ' Make and model are taken from the first vehicle with this stock ID only.
       s = "Select * from Vehicle where StockID ='" & EscSqlLiteral(Part) & "'"
@@ -287,6 +287,8 @@ Partial Public Class UpdateGoodsin
         If MakeStr > "" And ModelStr > "" Then
           ' StockID > '0' leaves out vehicles without a stock ID.
           s = "Select * from Vehicle where Make='" & EscSqlLiteral(MakeStr) & "' and Model='" & EscSqlLiteral(ModelStr) & "' and StockID >'0' Order By Rego"
+          OrdSet.Close()
+          OrdSet = Nothing
           OrdSet = Pbsdb.OpenRecordset(s)
           If OrdSet.RecordCount > 0 Then
             OrdSet.MoveFirst()
@@ -325,6 +327,8 @@ Partial Public Class UpdateGoodsin
     Catch e As Exception
       errorMessage = e.Message
       Return False
+    Finally
+      If OrdSet IsNot Nothing Then OrdSet.Close()
     End Try
   End Function
 #End Region
