@@ -14,10 +14,8 @@ Partial Public Class UpdateInvoice
                 ' A blank or non-numeric Nett makes CType throw. The Catch then returns False
                 ' before any record is added or edited.
                 sngAP = CType(Trim(VELVATIX.getO(stkO, i, "Nett")), Double)
-                ' Blank codes and codes sorting outside A..H are counted under G. A longer code
-                ' that sorts inside the range, such as "B1", matches none of the tests below, so
-                ' its nett goes into no total.
-                If (tx < "A") Or (tx > "H") Then tx = "G"
+                ' Blank codes, codes sorting outside A..H and longer codes are counted under G.
+                If (tx < "A") Or (tx > "H") Or Len(tx) > 1 Then tx = "G"
                 If (tx = "A") Then TotalA = TotalA + sngAP
                 If (tx = "B") Then TotalB = TotalB + sngAP
                 If (tx = "C") Then TotalC = TotalC + sngAP
@@ -281,6 +279,7 @@ Partial Public Class UpdateInvoice
                     If Not rsCsgnArea.NoMatch Then
                         If (rsCsgnArea.Fields("UseTransitArea").Value = True) Then VelvatixSet.Fields("ToArea").Value = "TRNST"
                     End If
+                    rsCsgnArea.Close()
                 End If
             End If
             ' These overrides run after the consignment logic. The report code, when CutYn is set,
@@ -337,6 +336,7 @@ Partial Public Class UpdateInvoice
                     VELVATIX.UpdateRec(rsPay)
                     If VELVATIX.UpdateRec(rsTran) = False Then Throw New Exception("Error VelvatixUpdate " & VELVATIX.errorMessage)
                 End If
+                rsTran.Close()
                 ' Credit notes are saved with the "IE" prefix, so they are found here the same way
                 ' as invoices.
                 InvObj = "Select * from Pbstrans where ID='IE" & Replace(Trim(CStr(InvoiceNo)), "'", "''") & "' and CustCode ='" & Replace(Trim(VELVATIX.getO(velvatixO, 1, "CustCode")), "'", "''") & "'"
@@ -357,6 +357,8 @@ Partial Public Class UpdateInvoice
                     If VELVATIX.UpdateRec(rsPay) = False Then Throw New Exception("Error VelvatixUpdate " & VELVATIX.errorMessage)
                     If VELVATIX.UpdateRec(rsTran) = False Then Throw New Exception("Error VelvatixUpdate " & VELVATIX.errorMessage)
                 End If
+                rsTran.Close()
+                rsPay.Close()
             End If
 
             PbsupdateDAO = True
