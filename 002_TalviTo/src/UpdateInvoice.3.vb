@@ -34,7 +34,7 @@ Partial Public Class UpdateInvoice
                 Dim linenett As Double = CType(Trim(VELVATIX.getO(stkO, I, "Nett")), Double)
 
                 ' Any code outside A to H, including an empty one, is totalled under G.
-                If code < "A" Or code > "H" Then code = "G" 'Gst any other tax codes
+                If code < "A" Or code > "H" Or Len(code) > 1 Then code = "G" 'Gst any other tax codes
 
                 If code = "A" Then tot_a += linenett
                 If code = "B" Then tot_b += linenett
@@ -177,7 +177,7 @@ Partial Public Class UpdateInvoice
             If Paymethod = 7 Then s = s & ",RefNote ='Direct'"
             If Paymethod > 1 And Paymethod < 7 Then s = s & ",RefNote ='Card'"
             ' The COD label replaces the payment-method RefNote chosen above.
-            If InStr(Trim(CustDS.Tables(0).Rows(0).Item("Terms") & ""), "COD") > 0 Or InStr(Trim(CustDS.Tables(0).Rows(0).Item("Fax") & ""), "C.O.D.") > 0 Or InStr(Trim(CustDS.Tables(0).Rows(0).Item("Fax") & ""), "COD") > 0 Or InStr(Trim(CustDS.Tables(0).Rows(0).Item("Fax") & ""), "C.O.D.") > 0 Then
+            If InStr(Trim(CustDS.Tables(0).Rows(0).Item("Terms") & ""), "COD") > 0 Or InStr(Trim(CustDS.Tables(0).Rows(0).Item("Terms") & ""), "C.O.D.") > 0 Or InStr(Trim(CustDS.Tables(0).Rows(0).Item("Fax") & ""), "COD") > 0 Or InStr(Trim(CustDS.Tables(0).Rows(0).Item("Fax") & ""), "C.O.D.") > 0 Then
                 s = s & ",RefNote ='COD'"
             End If
             If AllowCashDisc = 0 Then s = s & ",Disputed ='N'"
@@ -199,7 +199,7 @@ Partial Public Class UpdateInvoice
             s = s & ",PackedBy = '" & SqlText(Trim(VELVATIX.getO(velvatixO, 1, "PackedBy"))) & "'"
             s = s & ",CheckedBy = '" & SqlText(Trim(VELVATIX.getO(velvatixO, 1, "CheckedBy"))) & "'"
             s = s & ",Items =" & Items
-            s = s & ",VelvatixTime ='" & Now.ToString("dd/MMM/yyyy dd:hh:mm") & "'"
+            s = s & ",VelvatixTime ='" & Now.ToString("dd/MMM/yyyy HH:mm") & "'"
             If CashDiscRate > 0 And Val(PayDays) > 0 Then
                 Note4 = "A " & Trim(CashDiscRate) & "% discount of " & Format(VELVATIX.Rounding(CashDiscAmount, RoundTo), "$####0.#0") & " "
                 Note4 = Note4 & "applies if paid in " & Trim(PayDays) & " days."
@@ -254,7 +254,7 @@ Partial Public Class UpdateInvoice
                     VELVATIX.putD(c)
                     c = "Insert Into InvPmt"
                     c = c & " (TrnDate,ApplyDate,CustSupp,Reference,Amount,ChequeNo,InvNo,Batch) Values ("
-                    c = c & ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
+                    c = c & "'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                     ' A null DueDate on the found row cannot become a Date and ends in the Catch.
                     Dim xx As Date = IeDS.Tables(0).Rows(0).Item("DueDate")
                     c = c & ",'" & xx.ToString("dd/MMM/yyyy") & "'"
@@ -262,14 +262,15 @@ Partial Public Class UpdateInvoice
                     c = c & ",'CR" & SqlText(Trim(InvoiceNo)) & "'"
                     c = c & "," & Val(Total)
                     c = c & ",'APPLY'"
-                    c = c & "," & SqlText(Trim(IeDS.Tables(0).Rows(0).Item("InvNo") & "")) & "'"
+                    c = c & ",'" & SqlText(Trim(IeDS.Tables(0).Rows(0).Item("InvNo") & "")) & "'"
                     c = c & "," & recBatchNo
                     c = c & ")"
+                    VELVATIX.putD(c)
                 End If
                 'Record the Cash Credit in the InvPmt table BY setting the Paid and UnPaid accordingly
                 Dim IeDS2 As New DataSet
                 IeDS2 = VELVATIX.getD("Select ID, DueDate, InvNo from Pbstrans where ID='IE" & SqlText(Trim(InvoiceNo)) & "' and CustCode ='" & SqlText(Trim(VELVATIX.getO(velvatixO, 1, "CustCode"))) & "'")
-                If IeDS2.Tables(0).Rows.Count > 0 Then
+                If IeDS.Tables(0).Rows.Count > 0 And IeDS2.Tables(0).Rows.Count > 0 Then
                     c = "Update Pbstrans Set"
                     ' This offsets the credit note's own record. With Total 50 and nothing paid,
                     ' it was written with Unpaid -50; after this update Paid is -50 and UnPaid is
@@ -281,16 +282,17 @@ Partial Public Class UpdateInvoice
                     VELVATIX.putD(c)
                     c = "Insert Into InvPmt"
                     c = c & " (TrnDate,ApplyDate,CustSupp,Reference,Amount,ChequeNo,InvNo,Batch) Values ("
-                    c = c & ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
+                    c = c & "'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                     Dim xx As Date = IeDS2.Tables(0).Rows(0).Item("DueDate")
                     c = c & ",'" & xx.ToString("dd/MMM/yyyy") & "'"
                     c = c & ",'" & SqlText(Trim(VELVATIX.getO(velvatixO, 1, "BillTo"))) & "'"
                     c = c & ",'CR" & SqlText(Trim(InvoiceNo)) & "'"
                     c = c & "," & -Val(Total)
                     c = c & ",'APPLY'"
-                    c = c & "," & SqlText(Trim(IeDS2.Tables(0).Rows(0).Item("InvNo") & "")) & "'"
+                    c = c & ",'" & SqlText(Trim(IeDS2.Tables(0).Rows(0).Item("InvNo") & "")) & "'"
                     c = c & "," & recBatchNo
                     c = c & ")"
+                    VELVATIX.putD(c)
                 End If
             End If
 
