@@ -76,23 +76,23 @@ Partial Public Class UpdateInvoice
                 DueDate = Trim(getO(velvatixO, 1, "DueDate"))
 
 
+                If Part > Space(20) Or getO(stkO, I, "Desc") > Space(100) Then
+                    RetailTax = RetailTax + Val(getO(stkO, I, "RetailTax"))
+                    PartSalesTax = PartSalesTax + Val(getO(stkO, I, "Salestax"))
+                    ' Lines with tax code L count as labour, the rest as parts.
+                    If Part <= Space(20) Or getO(stkO, I, "TaxCode") = "L" Then
+                        InvLabour = InvLabour + Value
+                    Else
+                        InvParts = InvParts + Value
+                    End If
+                End If
+
                 ' Blank or empty part codes sort at or below 20 spaces. Such lines skip all stock
                 ' work but still add profit and write a transaction.
                 If Part > Space(20) Then
                     ' Only lines supplying more than 0.01 count as items.
                     If CostVal > 0.01 Then
                         Items = Items + 1
-                    End If
-
-                    If Part > Space(20) Or getO(stkO, I, "Desc") > Space(100) Then
-                        RetailTax = RetailTax + Val(getO(stkO, I, "RetailTax"))
-                        PartSalesTax = PartSalesTax + Val(getO(stkO, I, "Salestax"))
-                        ' Lines with tax code L count as labour, the rest as parts.
-                        If Part <= Space(20) Or getO(stkO, I, "TaxCode") = "L" Then
-                            InvLabour = InvLabour + Value
-                        Else
-                            InvParts = InvParts + Value
-                        End If
                     End If
 
                     BOn = False
@@ -104,6 +104,15 @@ Partial Public Class UpdateInvoice
 
                         PartBO = True
                         If EditRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                        PrevQty = CSng(Val(Prodset.Fields("InStkQty").Value & ""))
+                        If CsgnYN Then
+                            CsgnSet.Seek("=", Part, CsgnWH)
+                            If CsgnSet.NoMatch = False Then
+                                PrevQty = CSng(Val(CsgnSet.Fields("InStkqty").Value & ""))
+                            Else
+                                PrevQty = 0
+                            End If
+                        End If
 
                         'CORRECT LOCAL ITEM TOTAL PRICE IF CODE HAS CHANGED SINCE ORDER
                         If Not Val(Prodset.Fields("AveCost").Value & "") = 0 And Prodset.Fields("ZeroStock").Value = False Then
@@ -156,8 +165,8 @@ Partial Public Class UpdateInvoice
                             ' Stocked items put COGS at the current average cost, while ZeroStock
                             ' items use OrdPrice above.
                             COGS = COGS + (CostVal * Val(Prodset.Fields("AveCost").Value & ""))
-                            ' PrevQty is declared outside the loop and is only set here or in the
-                            ' consignment branch. LocalQty further down subtracts customer orders
+                            ' PrevQty is set at the start of each product line and again here or in
+                            ' the consignment branch. LocalQty further down subtracts customer orders
                             ' from it.
                             PrevQty = CSng(Val(Prodset.Fields("InStkQty").Value & ""))
 
@@ -410,7 +419,13 @@ Partial Public Class UpdateInvoice
                                     ' The area is sought again because CsgnSet was last moved to
                                     ' the warehouse area.
                                     CsgnSet.Seek("=", Part, CsgnList)
-                                    If EditRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                                    If CsgnSet.NoMatch = False Then
+                                        If EditRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                                    Else
+                                        If AddNewRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                                        CsgnSet.Fields("Part").Value = Part
+                                        CsgnSet.Fields("Area").Value = CsgnList
+                                    End If
                                 End If
 
                                 If Infoset.Fields("BOSystem").Value = True Then
@@ -624,11 +639,16 @@ Partial Public Class UpdateInvoice
                         qd.Parameters("pId").Value = Trim(getO(stkO, I, "ID"))
                         qd.Parameters("pPart").Value = Part
                         rcSet = qd.OpenRecordset()
-                        If rcSet.RecordCount > 0 Then
-                            If EditRec(rcSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
-                            rcSet.Fields("RfcQty").Value = Val(rcSet.Fields("rfcQty").Value & "") + CostVal
-                            If UpdateRec(rcSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
-                        End If
+                        Try
+                            If rcSet.RecordCount > 0 Then
+                                If EditRec(rcSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                                rcSet.Fields("RfcQty").Value = Val(rcSet.Fields("rfcQty").Value & "") + CostVal
+                                If UpdateRec(rcSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
+                            End If
+                        Finally
+                            rcSet.Close()
+                            qd.Close()
+                        End Try
                     End If
                 End If
 
@@ -641,6 +661,8 @@ Partial Public Class UpdateInvoice
             ' errorMessage.
             errorMessage = exErr.Message
             StkUpdateDAO = False
+        Finally
+            If StkTransSet IsNot Nothing Then StkTransSet.Close()
         End Try
 
     End Function
