@@ -53,26 +53,27 @@ Partial Public Class UpdateInvoice
                 DueDate = Trim(VELVATIX.getO(velvatixO, 1, "DueDate"))
                 Dim PartText As String = QuoteSqlText(Part)
                 Dim AreaText As String = QuoteSqlText(CsgnList)
+                If Part > Space(20) Or VELVATIX.getO(stkO, NewRec, "Desc") > Space(100) Then
+                    RetailTax = RetailTax + Val(VELVATIX.getO(stkO, NewRec, "RetailTax"))
+                    PartSalesTax = PartSalesTax + Val(VELVATIX.getO(stkO, NewRec, "Salestax"))
+                    ' Lines with tax code L count as labour and all others as parts, both at
+                    ' their Nett value.
+                    If Part <= Space(20) Or VELVATIX.getO(stkO, NewRec, "TaxCode") = "L" Then
+                        InvLabour = InvLabour + OSNett
+                    Else
+                        InvParts = InvParts + OSNett
+                    End If
+                End If
                 ' A part code counts only if it sorts above twenty spaces. Blank codes skip all
                 ' stock work but still get a transaction below.
                 If Part > Space(20) Then
                     If Supp > 0.01 Then Items = Items + 1
-                    If Part > Space(20) Or VELVATIX.getO(stkO, NewRec, "Desc") > Space(100) Then
-                        RetailTax = RetailTax + Val(VELVATIX.getO(stkO, NewRec, "RetailTax"))
-                        PartSalesTax = PartSalesTax + Val(VELVATIX.getO(stkO, NewRec, "Salestax"))
-                        ' Lines with tax code L count as labour and all others as parts, both at
-                        ' their Nett value.
-                        If Part <= Space(20) Or VELVATIX.getO(stkO, NewRec, "TaxCode") = "L" Then
-                            InvLabour = InvLabour + OSNett
-                        Else
-                            InvParts = InvParts + OSNett
-                        End If
-                    End If
                     ZeroStock = False
                     Dim pds As New DataSet  ' product dataset
                     pds = VELVATIX.getD("Select Part,AveCost,LastCost,CurrCost,ZeroStock,InStkQty,SalValMtd,SalValYtd,PftValMtd,PftValYtd,FSaleDate,LSaleDate from Product where Part ='" & PartText & "'")
                     If pds.Tables(0).Rows.Count > 0 Then
                         OrigPartReqd = True
+                        RFC = Val(pds.Tables(0).Rows(0).Item("InStkQty") & "")
                         ' Only stocked parts with a non-zero average cost are recosted. Otherwise
                         ' InvCost keeps the line's UnitCost.
                         If Not Val(pds.Tables(0).Rows(0).Item("AveCost")) = 0 And pds.Tables(0).Rows(0).Item("ZeroStock") = False Then
@@ -119,7 +120,10 @@ Partial Public Class UpdateInvoice
                                 pdc = VELVATIX.getD("Select Part,AveCost,LastCost,CurrCost,InStkQty,SalValMtd,SalValYtd,PftValMtd,PftValYtd,FSaleDate,LSaleDate from ProdCsgn where Part ='" & PartText & "' and Area ='" & AreaText & "'")
                                 ' This creates the area row so the relative update below has a row
                                 ' to change.
-                                If pdc.Tables(0).Rows.Count = 0 Then VELVATIX.putD("Insert Into ProdCsgn (Part, Area) Values ('" & PartText & "','" & AreaText & "')")
+                                If pdc.Tables(0).Rows.Count = 0 Then
+                                    VELVATIX.putD("Insert Into ProdCsgn (Part, Area) Values ('" & PartText & "','" & AreaText & "')")
+                                    pdc.Tables(0).Rows.Add(pdc.Tables(0).NewRow())
+                                End If
                                 If InvType = "T" Then   ' do not add to product csgn
                                 Else
                                     s = "Update ProdCsgn Set"
@@ -263,8 +267,8 @@ Partial Public Class UpdateInvoice
                                 s = s & "UsageQty = UsageQty +" & Supp
                             End If
                         Else
-                            s = s & "SalesQty = SalesQty +" & Supp
-                            s = s & ",SalesVal = SalesVal +" & nProfit
+                            s = s & "SalesQty = SalesQty +" & Supp * stkRec
+                            s = s & ",SalesVal = SalesVal +" & nProfit * stkRec
                             s = s & ",ProfitVal = ProfitVal +" & Profit * stkRec
                         End If
                         s = s & " where Part ='" & PartText & "' and Year =" & Yr & " and Month=" & Mth
@@ -289,8 +293,8 @@ Partial Public Class UpdateInvoice
                                     s = s & "UsageQty = UsageQty + " & Supp
                                 End If
                             Else
-                                s = s & "SalesQty = SalesQty +" & Supp
-                                s = s & ",SalesVal = SalesVal +" & nProfit
+                                s = s & "SalesQty = SalesQty +" & Supp * stkRec
+                                s = s & ",SalesVal = SalesVal +" & nProfit * stkRec
                                 s = s & ",ProfitVal = ProfitVal +" & Profit * stkRec
                             End If
                             s = s & " where Part ='" & PartText & "' and Area ='" & AreaText & "' and  Year =" & Yr & " and Month=" & Mth
@@ -332,7 +336,7 @@ Partial Public Class UpdateInvoice
                                 Else     '  old system
                                     ' Arithmetic binds tighter than &, so each quantity or value
                                     ' is worked out before it is added to the text.
-                                    s = s & " CustOrdQty = CustOrdQty - " & Val(dsO.Tables(0).Rows(0).Item("Ord") & "") + Brdr
+                                    s = s & " CustOrdQty = CustOrdQty - " & Val(dsO.Tables(0).Rows(0).Item("Ord") & "") - Brdr
                                     s = s & ", CustOrdVal = CustOrdVal - " & Val(dsO.Tables(0).Rows(0).Item("Ord")) * OSPrice - Brdr * InvPrice
                                     If CsgnYN = True Then
                                         c = c & " CustOrdQty = CustOrdQty + " & -Val(dsO.Tables(0).Rows(0).Item("Ord") & "") + Brdr
@@ -437,6 +441,7 @@ Partial Public Class UpdateInvoice
                     If Trim(VELVATIX.getO(stkO, NewRec, "ID")) > "" And Part > Space(20) Then
                         s = "Update Stktrans Set RFCQty = RFCQty + " & Supp
                         s = s & " where Id = '" & QuoteSqlText(Trim(VELVATIX.getO(stkO, NewRec, "ID"))) & "' and Part = '" & PartText & "'"
+                        VELVATIX.putD(s)
                     End If
                 End If
             Next
