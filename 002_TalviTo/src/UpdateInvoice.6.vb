@@ -126,6 +126,7 @@ Partial Public Class UpdateInvoice
                                     ToArea = "TRNST"
                                 End If
                             End If
+                            SetArea.Close()
                         End If
                         ' The source record must be saved before this Seek, because Seek moves the
                         ' current record of CsgnSet. An unsaved edit on the source row would not
@@ -160,7 +161,7 @@ Partial Public Class UpdateInvoice
                         'And LocalQty = InStkQty - CustOrdQty - JCOrdQty
                         CsgnSet.Fields("LocalQty").Value = Val(CsgnSet.Fields("InstkQty").Value & "") - Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(CsgnSet.Fields("JCOrdQty").Value & "")
 
-                        CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
+                        CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(CsgnSet.Fields("AveCost").Value & "")
 
                         If Businfoset.Fields("SyncLocationQty").Value = True Then
 
@@ -204,7 +205,7 @@ Partial Public Class UpdateInvoice
 
                         ' Product LocalQty is based on the source area's new balance, not on the
                         ' product total just stored.
-                        Prodset.Fields("LocalQty").Value = CsgnQtyNew - Val(Prodset.Fields("CustOrdQty").Value & "")
+                        Prodset.Fields("LocalQty").Value = CsgnQtyNew - Val(Prodset.Fields("CustOrdQty").Value & "") - Val(Prodset.Fields("JCOrdQty").Value & "")
 
                         'UPDATE LOCAL VALUE IN PRODUCT FILE
                         Prodset.Fields("LocalVal").Value = Val(Prodset.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
@@ -249,6 +250,8 @@ Partial Public Class UpdateInvoice
             ' already processed keep their changes, because this function does not roll them back.
             errorMessage = ex.Message
             CsgnStkUpdateDAO = False
+        Finally
+            If Not CsgnSumerySet Is Nothing Then CsgnSumerySet.Close()
         End Try
 
     End Function
@@ -278,7 +281,8 @@ Partial Public Class UpdateInvoice
 
 
                         ' The row is inserted if it is missing so that the Update below always
-                        ' matches one row. The later Rows(0) reads rely on that row existing.
+                        ' matches one row. The insert is only queued, so a read before the script
+                        ' runs finds no row yet.
                         If getD("Select Part from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area ='" & SqlQuote(CsgnFrom) & "'").Tables(0).Rows.Count = 0 Then
                             putD("Insert Into ProdCsgn (Part, Area) Values ('" & SqlQuote(AreaCode) & "','" & SqlQuote(CsgnFrom) & "')")
                         End If
@@ -293,13 +297,13 @@ Partial Public Class UpdateInvoice
 
                         s = s & ", LocalQty = InStkQty - CustOrdQty - JCOrdQty"
 
-                        s = s & ", LocalVal = InStkQty * AveCost"
+                        s = s & ", LocalVal = (InStkQty - CustOrdQty - JCOrdQty) * AveCost"
                         s = s & " where Part ='" & SqlQuote(AreaCode) & "' and Area = '" & SqlQuote(CsgnFrom) & "'"
                         putD(s)
 
                         ' CsgnQty takes the source area's balance after the update, and that value
                         ' is used for the CG transaction record.
-                        CsgnQty = getD("Select Part,InStkQty from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area ='" & SqlQuote(CsgnFrom) & "'").Tables(0).Rows(0).Item("InStkQty")
+                        CsgnQty = Val(getD("Select Part,InStkQty from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area ='" & SqlQuote(CsgnFrom) & "'").Tables(0).Compute("Sum(InStkQty)", "") & "")
 
                         CsgnQtyNew = CsgnQty
 
@@ -340,12 +344,12 @@ Partial Public Class UpdateInvoice
 
                         s = s & ", LocalQty = InStkQty - CustOrdQty - JCOrdQty"
 
-                        s = s & ", LocalVal = InStkQty * AveCost"
+                        s = s & ", LocalVal = (InStkQty - CustOrdQty - JCOrdQty) * AveCost"
                         s = s & " where Part ='" & SqlQuote(AreaCode) & "' and Area = '" & SqlQuote(ToArea) & "'"
 
                         putD(s)
 
-                        CsgnQtyLast = getD("Select Part,InStkQty from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area ='" & SqlQuote(ToArea) & "'").Tables(0).Rows(0).Item("InStkQty")
+                        CsgnQtyLast = Val(getD("Select Part,InStkQty from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area ='" & SqlQuote(ToArea) & "'").Tables(0).Compute("Sum(InStkQty)", "") & "")
 
                         If getD("Select SyncLocationQty from Businfo").Tables(0).Rows(0).Item("SyncLocationQty") = True Then
 
@@ -354,10 +358,10 @@ Partial Public Class UpdateInvoice
                             putD("Update Product Set Location = 'TBA' where Part ='" & SqlQuote(AreaCode) & "' and Location<'0'")
 
                             If ToArea = CsgnWH Then
-                                rc = updateLcnSQL(AreaCode, ToArea, getD("select Location from Product where Part ='" & SqlQuote(AreaCode) & "'").Tables(0).Rows(0).Item("Location"), -(Val(getO(stkO, sc, "Supp")) * IncCsgnNo))
+                                rc = updateLcnSQL(AreaCode, ToArea, getD("select Location from Product where Part ='" & SqlQuote(AreaCode) & "'").Tables(0).Rows(0).Item("Location"), Val(getO(stkO, sc, "Supp")) * IncCsgnNo)
                             Else
 
-                                rc = updateLcnSQL(AreaCode, ToArea, getD("select Location from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area='" & SqlQuote(ToArea) & "'").Tables(0).Rows(0).Item("Location"), -(Val(getO(stkO, sc, "Supp")) * IncCsgnNo))
+                                rc = updateLcnSQL(AreaCode, ToArea, getD("select Location from ProdCsgn where Part ='" & SqlQuote(AreaCode) & "' and Area='" & SqlQuote(ToArea) & "'").Tables(0).Rows(0).Item("Location"), Val(getO(stkO, sc, "Supp")) * IncCsgnNo)
                             End If
 
                         End If
