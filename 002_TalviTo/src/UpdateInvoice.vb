@@ -500,6 +500,7 @@ Partial Public Class UpdateInvoice
         Catch ex As Exception
             If DBBeginTrans = True Then
             End If
+            If w IsNot Nothing Then w.Close()
             CloseConnection()
             Status = "!" & ex.Message
         End Try
@@ -639,8 +640,8 @@ Partial Public Class UpdateInvoice
     End Sub
 
     ''' <summary>
-    ''' The first Close that fails skips the rest and returns False, with its message held in
-    ''' errorMessage.
+    ''' A Close that fails does not stop the rest. The function then returns False, with the first
+    ''' failure's message held in errorMessage.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         'Purpose : Close all record sets to avoid an error when the invoice has  finised posting
@@ -648,34 +649,35 @@ Partial Public Class UpdateInvoice
         'Returns : True Or False Depending on whether all record sets closed correctly
         'Date : November 07
 
+        Dim failed As Boolean = False
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            VelvatixSet.Close()
-            StkSet.Close()
-            Custset.Close()
-            PGrphSet.Close()
-            CsgnSet.Close()
-            CsgnGrphSet.Close()
-            CGrphset.Close()
-            Altset.Close()
-            Markupset.Close()
-            PrceSet.Close()
-            GLInfoset.Close()
-            GLSet.Close()
-            GLTrnset.Close()
-            GLGrphset.Close()
-            GLTypeSet.Close()
-            PboSet.Close()
-            Grpset.Close()
-            InvPmtSet.Close()
-            COInvSet.Close()
-            BOSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
-            Return True
+            CloseDAO(Infoset, failed)
+            CloseDAO(Pbsinfoset, failed)
+            CloseDAO(Businfoset, failed)
+            CloseDAO(Prodset, failed)
+            CloseDAO(VelvatixSet, failed)
+            CloseDAO(StkSet, failed)
+            CloseDAO(Custset, failed)
+            CloseDAO(PGrphSet, failed)
+            CloseDAO(CsgnSet, failed)
+            CloseDAO(CsgnGrphSet, failed)
+            CloseDAO(CGrphset, failed)
+            CloseDAO(Altset, failed)
+            CloseDAO(Markupset, failed)
+            CloseDAO(PrceSet, failed)
+            CloseDAO(GLInfoset, failed)
+            CloseDAO(GLSet, failed)
+            CloseDAO(GLTrnset, failed)
+            CloseDAO(GLGrphset, failed)
+            CloseDAO(GLTypeSet, failed)
+            CloseDAO(PboSet, failed)
+            CloseDAO(Grpset, failed)
+            CloseDAO(InvPmtSet, failed)
+            CloseDAO(COInvSet, failed)
+            CloseDAO(BOSet, failed)
+            CloseDAO(Pbsdb, failed)
+            CloseDAO(Pbodb, failed)
+            Return Not failed
 
         Catch ex As Exception
             'an error message
@@ -683,6 +685,26 @@ Partial Public Class UpdateInvoice
             Return False
         End Try
     End Function
+
+    Private Sub CloseDAO(ByVal rs As Recordset, ByRef failed As Boolean)
+        If rs Is Nothing Then Return
+        Try
+            rs.Close()
+        Catch ex As Exception
+            If Not failed Then errorMessage = ex.Message
+            failed = True
+        End Try
+    End Sub
+
+    Private Sub CloseDAO(ByVal db As Database, ByRef failed As Boolean)
+        If db Is Nothing Then Return
+        Try
+            db.Close()
+        Catch ex As Exception
+            If Not failed Then errorMessage = ex.Message
+            failed = True
+        End Try
+    End Sub
 
 
 End Class
