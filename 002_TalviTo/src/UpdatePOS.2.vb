@@ -24,7 +24,7 @@ Partial Public Class UpdatePOS
             Custset.Index = "CustCode"
             CustCode = Trim(VELVATIX.getO(velvatixO, 1, "CustCode"))
             BillTo = Trim(VELVATIX.getO(velvatixO, 1, "BillTo"))
-            Deposit = Trim(VELVATIX.getO(velvatixO, 1, "Deposit"))
+            Deposit = Val(Trim(VELVATIX.getO(velvatixO, 1, "Deposit")))
             '
             Custset.Seek("=", CustCode)
             ' If the customer code is not found, the statistics and monthly record are skipped
@@ -100,13 +100,14 @@ Partial Public Class UpdatePOS
             If Val(VELVATIX.getO(velvatixO, 1, "PmtType")) = 9 Then
                 ' This reads the customer record found by the earlier seek.
                 BillTo = Custset("CustCode").Value
-                ' A bill-to that is empty or only blanks leaves the balance on the customer's own
-                ' account.
+                ' A bill-to that is empty, only blanks or not in the file leaves the balance on the
+                ' customer's own account.
                 If (Custset("Billto").Value & "") > Space(10) Then
                     BillTo = Custset("Billto").Value
                 End If
                 '
                 Custset.Seek("=", BillTo)
+                If Custset.NoMatch Then Custset.Seek("=", CustCode)
                 If Custset.NoMatch = False Then
                     '
                     ' EditRec(Custset) returns a Status Boolean depending on whether the record can be locked
