@@ -55,9 +55,8 @@ Partial Public Class UpdatePOS
                 LineTaxCode = Trim(VELVATIX.getO(stkO, i, "TaxCode"))
                 LineTotal = Trim(VELVATIX.getO(stkO, i, "Nett"))
 
-                ' An empty or out-of-range code sorts outside "A".."H" and is counted under G. A
-                ' multi-character code that sorts between them matches none of the buckets below.
-                If LineTaxCode < "A" Or LineTaxCode > "H" Then LineTaxCode = "G"
+                ' An empty, out-of-range or multi-character code is counted under G.
+                If LineTaxCode < "A" Or LineTaxCode > "H" Or Len(LineTaxCode) > 1 Then LineTaxCode = "G"
                 If LineTaxCode = "A" Then nd1 = nd1 + LineTotal
                 If LineTaxCode = "B" Then Nd2 = Nd2 + LineTotal
                 If LineTaxCode = "C" Then Nd3 = Nd3 + LineTotal
@@ -131,9 +130,10 @@ Partial Public Class UpdatePOS
                 VelvatixSet.Fields("ID").Value = "CO" & Trim(PackSlipNo)
                 VelvatixSet.Fields("PackSlip").Value = PackSlipNo
                 VelvatixSet.Fields("TrnType").Value = "CO"
+                If Trim(VELVATIX.getO(velvatixO, 1, "ShipDate")) > "" Then VelvatixSet.Fields("ShipDate").Value = Trim(VELVATIX.getO(velvatixO, 1, "ShipDate"))
                 ' A lay-by ship date is pushed out by LayByWks weeks. For example, 4 weeks moves
                 ' it 28 days later.
-                If Val(InfoSet.Fields("LayByWks").Value & "") > 0.01 Then
+                If Val(InfoSet.Fields("LayByWks").Value & "") > 0.01 And IsDate(Trim(VELVATIX.getO(velvatixO, 1, "ShipDate"))) Then
                     dte = Trim(VELVATIX.getO(velvatixO, 1, "ShipDate"))
                     If IsDate(dte) Then
                         dte = DateAdd("ww", Val(InfoSet.Fields("LayByWks").Value & ""), dte)
@@ -141,7 +141,6 @@ Partial Public Class UpdatePOS
                     End If
 
                 End If
-                If Trim(VELVATIX.getO(velvatixO, 1, "ShipDate")) > "" Then VelvatixSet.Fields("ShipDate").Value = Trim(VELVATIX.getO(velvatixO, 1, "ShipDate"))
 
             ElseIf QOIType = "Q" Then
                 VelvatixSet.Fields("ID").Value = "QT" & Trim(QuoteNo)
@@ -187,7 +186,7 @@ Partial Public Class UpdatePOS
                 VelvatixSet.Fields("GST").Value = Val(SalesTax) * linecode
                 Freight = Val(Freight) * linecode
                 If Businfoset.Fields("POSFreightincGST").Value = True And Pbsinfoset.Fields("GstIncPrice").Value = True And Custset.Fields("GSTExempt").Value = False Then
-                    Freight = Val(Freight) * linecode / ((100 + PrimaryGSTRate) / 100)
+                    Freight = Val(Freight) / ((100 + PrimaryGSTRate) / 100)
                 End If
                 VelvatixSet.Fields("Freight").Value = Val(Freight)
                 ' An applied prepayment becomes both the Total and the paid amount. Neither is
