@@ -38,7 +38,9 @@ Partial Public Class UpdatePOS
                     ' removed.
                     Suspended = PboSet.Fields("Suspended").Value
                     Pbodb.Execute("Delete * from Pbstrans where ID =" & "'" & "CO" & Trim(CStr(PackSlipNo)) & "'", )
-                    ProdReverse(Suspended)       'Update the Prod File
+                    If ProdReverse(Suspended) = False Then       'Update the Prod File
+                        Throw New Exception("Error-ProdReverse " & errorMessage)
+                    End If
                 End If
             Else
                 InfoUpdate()      'Update the Info file
@@ -67,7 +69,7 @@ Partial Public Class UpdatePOS
 
     Private Function UpdateReceipt() As Boolean                 'Used for deposits or payments on account
 
-        Dim VELVATIXTrans As DAO.Recordset
+        Dim VELVATIXTrans As DAO.Recordset = Nothing
         Try
             VELVATIXTrans = Pbsdb.OpenTable("Pbstrans")
             VELVATIXTrans.Index = "ID"
@@ -106,7 +108,7 @@ Partial Public Class UpdatePOS
                 VELVATIXTrans.Fields("Reference").Value = VB.Left(Trim(getO(velvatixO, 1, "Bankreference")), VELVATIXTrans.Fields("Reference").Size)
             End If
             VELVATIXTrans.Fields("PackSlip").Value = PackSlipNo
-            VELVATIXTrans.Fields("Reference").Value = PackSlipNo
+            If VB.Left(Trim(getO(velvatixO, 1, "PmtType")), 1) <> "8" OrElse Trim(getO(velvatixO, 1, "Bankreference")) = "" Then VELVATIXTrans.Fields("Reference").Value = PackSlipNo
             VELVATIXTrans.Fields("EnteredFrom").Value = "POS"
             ' GLStatus is set only when GL sales integration is on and receipt integration is not
             ' turned off. Otherwise the field is left as the new record has it.
@@ -125,6 +127,8 @@ Partial Public Class UpdatePOS
         Catch ex As Exception
             errorMessage = ex.Message
             UpdateReceipt = False
+        Finally
+            If Not VELVATIXTrans Is Nothing Then VELVATIXTrans.Close()
         End Try
     End Function
 
@@ -134,7 +138,7 @@ Partial Public Class UpdatePOS
     ''' </summary>
     Private Function ProdReverse(ByVal Suspended As Integer) As Boolean        'Used for retrieving suspended sales
 
-        Dim SalesTr As DAO.Recordset
+        Dim SalesTr As DAO.Recordset = Nothing
         Dim STrsql As String
         Try
             ' STrsql stays empty unless QRetrieve is "QT" or "CO".
@@ -219,6 +223,8 @@ Partial Public Class UpdatePOS
         Catch ex As Exception
             errorMessage = ex.Message
             ProdReverse = False
+        Finally
+            If Not SalesTr Is Nothing Then SalesTr.Close()
         End Try
     End Function
 
