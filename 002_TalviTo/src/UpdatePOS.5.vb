@@ -106,6 +106,7 @@ Partial Public Class UpdatePOS
                                             StockQty = Val(Prodset.Fields("InStkQty").Value & "")
 
                                             InStock = 0.0
+                                            ComponentCost = Val(Prodset.Fields("AveCost").Value & "") * Usage
                                             ' ZeroStock components get no stock, usage or cost
                                             ' change, but history and a movement record are still
                                             ' written for them.
@@ -282,6 +283,10 @@ Partial Public Class UpdatePOS
                                         Compnt.MoveNext()
                                     Next
                                 End If
+                                Compnt.Close()
+                                Compnt = Nothing
+                                KitQuery.Close()
+                                KitQuery = Nothing
 
                                 ' Now we Must check and change the Costs
                                 ' DO the update of the Kit Stock Item
@@ -296,6 +301,7 @@ Partial Public Class UpdatePOS
 
                                     InStock = 0.0
                                     StockQty = Val(Prodset.Fields("InStkQty").Value & "")
+                                    KitCost = Val(Prodset.Fields("AveCost").Value & "")
 
                                     If Prodset.Fields("ZeroStock").Value = False Then
 
@@ -305,11 +311,11 @@ Partial Public Class UpdatePOS
                                         Dim OldCost As Double
                                         OldCost = Val(Prodset.Fields("AveCost").Value & "")
                                         ' InStkQty has not been changed for this build yet, so the
-                                        ' current figure is taken as the new stock and the stock
-                                        ' before is backed out. Example: InStkQty 10, AveCost 5,
+                                        ' current figure is taken as the old stock and the build
+                                        ' is added to give the new stock. Example: InStkQty 6, AveCost 5,
                                         ' Qty 4 and TotalCost 6 give OldStock 6, NewStock 10 and
                                         ' AveCost (6*5 + 4*6)/10 = 5.4.
-                                        OldStock = Val(Prodset.Fields("InStkQty").Value & "") - (Qty * Sign)
+                                        OldStock = Val(Prodset.Fields("InStkQty").Value & "")
                                         NewStock = (OldStock) + (Qty * Sign)
                                         NewCost = TotalCost
                                         ' LastCost is the component cost of one kit from this
@@ -413,6 +419,8 @@ Partial Public Class UpdatePOS
             Next
             UpdateKits = True
         Catch ex As System.Exception
+            If Compnt IsNot Nothing Then Compnt.Close()
+            If KitQuery IsNot Nothing Then KitQuery.Close()
             errorMessage = ex.Message
             UpdateKits = False
             Exit Function
