@@ -314,13 +314,17 @@ Partial Public Class UpdatePOS
                     If Trim(VELVATIX.getO(stkO, i, "ID")) > "" And Trim(part) > Space(20) Then
                         Dim s As String = "Select * from Stktrans where Id = '" & Replace(Trim(VELVATIX.getO(stkO, i, "ID")), "'", "''") & "' and Part = '" & Replace(part, "'", "''") & "'"
                         Dim rs As DAO.Recordset = Pbsdb.OpenRecordset(s)
-                        If rs.RecordCount > 0 Then
-                            If VELVATIX.EditRec(rs) = False Then Throw New System.Exception("Error StkUpdate " & VELVATIX.errorMessage)
-                            ' Qty1 is added unsigned, so repeated credits against the same sale
-                            ' accumulate.
-                            rs.Fields("RfcQty").Value = Val(rs.Fields("rfcQty").Value & "") + Qty1
-                            If VELVATIX.UpdateRec(rs) = False Then Throw New System.Exception("Error StkUpdate " & VELVATIX.errorMessage)
-                        End If
+                        Try
+                            If rs.RecordCount > 0 Then
+                                If VELVATIX.EditRec(rs) = False Then Throw New System.Exception("Error StkUpdate " & VELVATIX.errorMessage)
+                                ' Qty1 is added unsigned, so repeated credits against the same sale
+                                ' accumulate.
+                                rs.Fields("RfcQty").Value = Val(rs.Fields("rfcQty").Value & "") + Qty1
+                                If VELVATIX.UpdateRec(rs) = False Then Throw New System.Exception("Error StkUpdate " & VELVATIX.errorMessage)
+                            End If
+                        Finally
+                            rs.Close()
+                        End Try
                     End If
                 End If
             Next
