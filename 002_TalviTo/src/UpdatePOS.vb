@@ -289,7 +289,9 @@ s000:
         Try
             ' If any Close throws, the calls after it on the same line do not run, and those
             ' recordsets stay open.
-            Infoset.Close() : Pbsinfoset.Close() : Businfoset.Close() : Prodset.Close() : VelvatixSet.Close() : StkSet.Close() : Custset.Close() : PGrphSet.Close() : CsgnSet.Close()
+            Infoset.Close() : Pbsinfoset.Close() : Businfoset.Close() : Prodset.Close() : Custset.Close() : PGrphSet.Close() : CsgnSet.Close()
+            If VelvatixSet IsNot Nothing Then VelvatixSet.Close() : VelvatixSet = Nothing
+            If StkSet IsNot Nothing Then StkSet.Close() : StkSet = Nothing
             CsgnGrphSet.Close() : CGrphset.Close() : Altset.Close() : Markupset.Close() : PrceSet.Close()
             GLInfoset.Close() : GLSet.Close() : GLTrnset.Close() : GLGrphset.Close() : GLTypeSet.Close()
             PboSet.Close() : Grpset.Close() : InvPmtSet.Close() : COInvSet.Close() : BOSet.Close() : Pbsdb.Close() : Pbodb.Close()
