@@ -153,8 +153,8 @@ Public Class UpdateZeroInvoice
             If DBBeginTrans = True Then                                                                                         'Roll back the update if an error has occured
                 DBEngine.Rollback()
             End If
-            ' The result is ignored here. If OpenRecordsets failed partway, closing a recordset
-            ' that was never opened fails, and the original error message is still the one
+            ' The result is ignored here. If OpenRecordsets failed partway, only what was opened
+            ' is closed, and the original error message is still the one
             ' reported.
             CloseRecordsets()                                                                                                   'Close recordsets is a rollback has occurred
             Status = "!" & ex.Message
@@ -195,19 +195,19 @@ Public Class UpdateZeroInvoice
     End Sub
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            GLInfoSet.Close()
-            CustSet.Close()
-            InvPmtSet.Close()
-            CashSet.Close()
-            CGrphSet.Close()
-            VelvatixSet.Close()
-            StkSet.Close()
+            If Infoset IsNot Nothing Then Infoset.Close()
+            If Pbsinfoset IsNot Nothing Then Pbsinfoset.Close()
+            If Businfoset IsNot Nothing Then Businfoset.Close()
+            If GLInfoSet IsNot Nothing Then GLInfoSet.Close()
+            If CustSet IsNot Nothing Then CustSet.Close()
+            If InvPmtSet IsNot Nothing Then InvPmtSet.Close()
+            If CashSet IsNot Nothing Then CashSet.Close()
+            If CGrphSet IsNot Nothing Then CGrphSet.Close()
+            If VelvatixSet IsNot Nothing Then VelvatixSet.Close()
+            If StkSet IsNot Nothing Then StkSet.Close()
             ' Recordsets are closed before their databases.
-            Pbsdb.Close()
-            Pbodb.Close()
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
+            If Pbodb IsNot Nothing Then Pbodb.Close()
             Return True
         Catch ex As Exception
             VELVATIX.errorMessage = ex.Message
