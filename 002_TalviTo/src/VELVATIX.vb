@@ -141,6 +141,14 @@ Public Module VELVATIX
 
     End Sub
 
+    Private Sub CloseQuietly(ByVal o As Object)
+        ' Close a DAO object, ignoring one that is missing or already closed
+        Try
+            If Not o Is Nothing Then o.Close()
+        Catch
+        End Try
+    End Sub
+
     Public Function getO(ByVal tbl() As String, ByVal rw As Integer, ByVal fld As String) As String
 
         ' Retreive the current value of parameter fld from Table 1
@@ -276,7 +284,7 @@ Public Module VELVATIX
             Businfoset = Pbsdb.OpenRecordset("BusInfo")     ' This is the Control Information file
 
             ' Add the data to this database 
-            AddNewRec(Datafset)  ' Add a posting record
+            If Not AddNewRec(Datafset) Then Throw New Exception(errorMessage) ' Add a posting record
             ' Next, the posting date
             Datafset.Fields("PostingDate").Value = Now.Date.ToString("dd/MMM/yyyy")
             Datafset.Fields("PostingData").Value = dx ' Post the posting data
@@ -284,14 +292,14 @@ Public Module VELVATIX
             ' UID is read after AddNew and before Update. This is the number written to BusInfo as
             ' LastPostingUID, so the read must stay ahead of the BusInfo edit.
             P = Datafset.Fields("UID").Value
-            UpdateRec(Datafset)
+            If Not UpdateRec(Datafset) Then Throw New Exception(errorMessage)
 
             ' We modify the Businfoset here
 
             Businfoset.MoveFirst()
-            EditRec(Businfoset)
+            If Not EditRec(Businfoset) Then Throw New Exception(errorMessage)
             Businfoset.Fields("LastPostingUID").Value = P
-            UpdateRec(Businfoset)
+            If Not UpdateRec(Businfoset) Then Throw New Exception(errorMessage)
 
 
             ' Close the Database 
@@ -305,6 +313,10 @@ Public Module VELVATIX
         Catch ex As Exception
             errorMessage = ex.Message
             StorePostingData = False
+            CloseQuietly(Datafset)
+            CloseQuietly(postdb)
+            CloseQuietly(Businfoset)
+            CloseQuietly(Pbsdb)
 
         End Try
 
