@@ -16,6 +16,7 @@ Imports System.Data.OleDb
     Public Function GetXMLData(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim engine As New DAO.DBEngine
         Dim retValue As String = ""
+        Dim DBName As DAO.Database = Nothing
 
         Try
 
@@ -50,7 +51,7 @@ Imports System.Data.OleDb
 
             If db = "" Then db = "velvatix.mdb"
 
-            Dim DBName As DAO.Database = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            DBName = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
 
             Dim startIDX As Integer = InStr(LCase(SrchSQL), "from ")
             Dim orderIDX As Integer = InStr(LCase(SrchSQL), "order by")
@@ -58,7 +59,7 @@ Imports System.Data.OleDb
             If orderIDX > 0 Then
                 sql1 = "Select Count (*) " & Mid(SrchSQL, startIDX, orderIDX - startIDX - 1)
             Else
-                sql1 = "Select Count (*) " & Mid(SrchSQL, startIDX, 200)
+                sql1 = "Select Count (*) " & Mid(SrchSQL, startIDX)
             End If
 
             Dim rsC As DAO.Recordset = DBName.OpenRecordset(sql1)
@@ -66,6 +67,7 @@ Imports System.Data.OleDb
             If rsC.RecordCount > 0 Then
                 RecordCount = rsC.Fields(0).Value
             End If
+            rsC.Close()
             'Open Datasource
             Dim rs As DAO.Recordset = DBName.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
@@ -152,7 +154,7 @@ Imports System.Data.OleDb
                             End If
                         End If
                         vLine(vBaseIDX) = vLine(vBaseIDX).Replace(Chr(0), " ")
-                        retValue &= "<" & fld.Name & ">" & vLine(vBaseIDX) & "</" & fld.Name & ">"
+                        retValue &= "<" & fld.Name & ">" & System.Security.SecurityElement.Escape(vLine(vBaseIDX)) & "</" & fld.Name & ">"
 
                     Next
 
@@ -166,6 +168,10 @@ Imports System.Data.OleDb
             DBName.Close()
             Return retValue
         Catch ex As Exception
+            Try
+                If DBName IsNot Nothing Then DBName.Close()
+            Catch
+            End Try
             Dim sLine As String
             sLine = "!" & ex.Message
             GetXMLData = sLine
