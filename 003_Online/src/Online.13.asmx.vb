@@ -9,6 +9,8 @@ Partial Public Class Online
         Dim Res As String
         Dim dbEng As New DAO.DBEngine
         Dim XMLhdr As String = ""
+        Dim dbs As DAO.Database = Nothing
+        Dim rst As DAO.Recordset = Nothing
         Try
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
@@ -24,15 +26,16 @@ Partial Public Class Online
             SrchSQL = SrchSQL.Replace("^", "&")
             SrchSQL = SrchSQL.Replace("`", "<")
             If db = "" Then db = "velvatix.mdb"
-            Dim dbs As DAO.Database = dbEng.OpenDatabase(DBLocation & db, False, False, ";pwd=" & dbPwd)
+            dbs = dbEng.OpenDatabase(DBLocation & db, False, False, ";pwd=" & dbPwd)
             Dim fromStart As Integer = InStr(LCase(SrchSQL), "from ")
             Dim orderBySt As Integer = InStr(LCase(SrchSQL), "order by")
             Dim getCntSQL As String
-            If orderBySt > 0 Then getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, orderBySt - fromStart - 1) Else getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, 200)
-            Dim rst As DAO.Recordset = dbs.OpenRecordset(getCntSQL)
+            If orderBySt > 0 Then getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, orderBySt - fromStart - 1) Else getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart)
+            rst = dbs.OpenRecordset(getCntSQL)
             Dim rstCnt As String = 0
 
             If rst.RecordCount > 0 Then rstCnt = rst(0).Value
+            rst.Close()
             rst = dbs.OpenRecordset(SrchSQL)
             If rst.RecordCount > 0 Then
                 rst.MoveFirst()
@@ -100,7 +103,7 @@ Partial Public Class Online
                         End If
 
                         row(indx) = row(indx).Replace(Chr(0), " ")
-                        spstr += "<" & f.Name & ">" & row(indx) & "</" & f.Name & ">"
+                        spstr += "<" & f.Name & ">" & System.Security.SecurityElement.Escape(row(indx)) & "</" & f.Name & ">"
                     Next
                     spstr += XMLhdr & "</Record>" & XMLhdr
                     rst.MoveNext()
@@ -112,6 +115,7 @@ Partial Public Class Online
             Res = spstr
         Catch ex As Exception
             Dim errStr As String = "!" & ex.Message
+            CloseQuietly(rst, dbs)
             Res = errStr
         End Try
         Return Res
@@ -121,7 +125,7 @@ Partial Public Class Online
     Public Function GetDSX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String)
         Dim dbEng As New DAO.DBEngine, XMLhdr As String = ""
         If SrchSQL = "" Then '' default test 
-            SrchSQL = "Select top 500, CustCode,Name,Address1,Address2 from Customer Order By CustCode"
+            SrchSQL = "Select top 500 CustCode,Name,Address1,Address2 from Customer Order By CustCode"
             DBLocation = "c:\pbsvb"
             db = "velvatix.mdb"
         End If
@@ -145,10 +149,11 @@ Partial Public Class Online
             Dim fromStart As Integer = InStr(LCase(SrchSQL), "from ")
             Dim orderBySt As Integer = InStr(LCase(SrchSQL), "order by")
             Dim getCntSQL As String
-            If orderBySt > 0 Then getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, orderBySt - fromStart - 1) Else getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, 200)
+            If orderBySt > 0 Then getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, orderBySt - fromStart - 1) Else getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart)
             Dim rst As DAO.Recordset = dbs.OpenRecordset(getCntSQL)
             If rst.RecordCount > 0 Then hasRecs = rst(0).Value
             If hasRecs > 0 Then
+                rst.Close()
                 rst = dbs.OpenRecordset(SrchSQL)
                 rst.MoveFirst()
                 rst.MoveLast(0)
@@ -191,8 +196,8 @@ Partial Public Class Online
                     rows(r + 1) = String.Join("~_", row)
                     rst.MoveNext()
                 Loop
-                XMLhdr = XMLhdr.Replace(Chr(0), " ")
                 XMLhdr = String.Join("~|", rows)
+                XMLhdr = XMLhdr.Replace(Chr(0), " ")
             Else
                 XMLhdr = "!Not Found..."
             End If
@@ -209,6 +214,8 @@ Partial Public Class Online
     Public Function GetPDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim fldType As Integer
         Dim dbEng As New DAO.DBEngine, XMLhdr As String = ""
+        Dim dbs As DAO.Database = Nothing
+        Dim rst As DAO.Recordset = Nothing
         Try
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
@@ -227,14 +234,15 @@ Partial Public Class Online
                 If Mid(SrchSQL, c, 1) = "^" Then Mid(SrchSQL, c, 1) = "&"
                 If Mid(SrchSQL, c, 1) = "`" Then Mid(SrchSQL, c, 1) = "<"
             Next
-            Dim dbs As DAO.Database = dbEng.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            dbs = dbEng.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
             Dim fromStart As Integer = InStr(LCase(SrchSQL), "from ")
             Dim orderBySt As Integer = InStr(LCase(SrchSQL), "order by")
             Dim getCntSQL As String
-            If orderBySt > 0 Then getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, orderBySt - fromStart - 1) Else getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, 200)
-            Dim rst As DAO.Recordset = dbs.OpenRecordset(getCntSQL)
+            If orderBySt > 0 Then getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart, orderBySt - fromStart - 1) Else getCntSQL = "Select Count (*) " & Mid(SrchSQL, fromStart)
+            rst = dbs.OpenRecordset(getCntSQL)
             Dim rstCnt As String = 0
             If rst.RecordCount > 0 Then rstCnt = rst(0).Value
+            rst.Close()
             rst = dbs.OpenRecordset(SrchSQL)
             If rst.RecordCount > 0 Then
                 rst.MoveFirst()
@@ -329,8 +337,20 @@ Partial Public Class Online
             GetPDX = XMLhdr
         Catch ex As Exception
             Dim errStr As String = "!" & ex.Message
+            CloseQuietly(rst, dbs)
             GetPDX = errStr
         End Try
     End Function
+
+    Private Sub CloseQuietly(ByVal rst As DAO.Recordset, ByVal dbs As DAO.Database)
+        Try
+            If rst IsNot Nothing Then rst.Close()
+        Catch
+        End Try
+        Try
+            If dbs IsNot Nothing Then dbs.Close()
+        Catch
+        End Try
+    End Sub
 
 End Class
