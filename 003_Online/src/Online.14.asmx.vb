@@ -34,6 +34,9 @@ Partial Public Class Online
                                ByVal SearchRecords As Integer) As DataSet
 
         Dim ds As New DataSet
+        Dim dbVELVATIX As Database = Nothing
+        Dim dbPBO As Database = Nothing
+        Dim tbl As Recordset = Nothing
         Dim dbe As New DBEngine
         Dim messagedt As New DataTable("ServerMessage")
         Dim successdc As New DataColumn("Success", GetType(Boolean))
@@ -55,14 +58,15 @@ Partial Public Class Online
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             Dim CompanyName As String = ""
-            Dim dbVELVATIX As Database = dbe.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim dbPBO As Database = dbe.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            dbVELVATIX = dbe.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
+            dbPBO = dbe.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
 
-            Dim tbl As Recordset = dbVELVATIX.OpenRecordset("Select Name from Info")
+            tbl = dbVELVATIX.OpenRecordset("Select Name from Info")
             If tbl.RecordCount > 0 Then
                 tbl.MoveFirst()
                 CompanyName = tbl.Fields("Name").Value & ""
             End If
+            tbl.Close()
 
             If PBO = 0 Then
                 tbl = dbVELVATIX.OpenRecordset(SrchSQL)
@@ -126,6 +130,9 @@ Partial Public Class Online
         Catch ex As Exception
             Dim ErrMsg As String = ex.Message
             ds.DataSetName = "!" & Mid(ErrMsg, 1, 100)
+            CloseDaoRecordset(tbl)
+            CloseDaoDatabase(dbVELVATIX)
+            CloseDaoDatabase(dbPBO)
             GetVELVATIXData = ds
         End Try
     End Function
@@ -138,6 +145,14 @@ Partial Public Class Online
                                ByVal SearchRecords As Integer) As DataSet
 
         Dim ds As New DataSet
+        Dim dbVELVATIX As Database = Nothing
+        Dim dbPBO As Database = Nothing
+        Dim InfoRS As Recordset = Nothing
+        Dim VELVATIXInfoRS As Recordset = Nothing
+        Dim CustRS As Recordset = Nothing
+        Dim ProdRS As Recordset = Nothing
+        Dim PriceRS As Recordset = Nothing
+        Dim tbl As Recordset = Nothing
         Dim dbe As New DBEngine
         Dim messagedt As New DataTable("ServerMessage")
         Dim successdc As New DataColumn("Success", GetType(Boolean))
@@ -159,17 +174,16 @@ Partial Public Class Online
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             Dim CompanyName As String = ""
-            Dim dbVELVATIX As Database = dbe.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim dbPBO As Database = dbe.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim InfoRS As Recordset = dbVELVATIX.OpenRecordset("Info")
-            Dim VELVATIXInfoRS As Recordset = dbVELVATIX.OpenRecordset("VelvatixInfo")
-            Dim CustRS As Recordset = dbVELVATIX.OpenRecordset("Customer")
+            dbVELVATIX = dbe.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
+            dbPBO = dbe.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            InfoRS = dbVELVATIX.OpenRecordset("Info")
+            VELVATIXInfoRS = dbVELVATIX.OpenRecordset("VelvatixInfo")
+            CustRS = dbVELVATIX.OpenRecordset("Customer")
             CustRS.Index = "CustCode"
-            Dim ProdRS As Recordset = dbVELVATIX.OpenRecordset("Product")
-            Dim PriceRS As Recordset
+            ProdRS = dbVELVATIX.OpenRecordset("Product")
             Dim SQL As String
             ProdRS.Index = "Part"
-            Dim tbl As Recordset = dbVELVATIX.OpenRecordset(SrchSQL,)
+            tbl = dbVELVATIX.OpenRecordset(SrchSQL,)
             If tbl.RecordCount > 0 Then
                 tbl.MoveLast()
                 tbl.MoveFirst()
@@ -228,6 +242,11 @@ Partial Public Class Online
                     Next
 
                     ProdRS.Seek("=", tbl.Fields("Part").Value)
+                    If ProdRS.NoMatch Then
+                        dt.Rows.Add(dr)
+                        tbl.MoveNext()
+                        Continue Do
+                    End If
                     Dim PriceGroup As String
                     If InfoRS.Fields("PriceLvl").Value = True Then
                         PriceGroup = Trim(ProdRS.Fields("PriceLvl").Value & "")
@@ -294,9 +313,34 @@ Partial Public Class Online
 
         Catch ex As Exception
             Dim ErrMsg As String = ex.Message
+            ds.DataSetName = "!" & Mid(ErrMsg, 1, 100)
+            CloseDaoRecordset(PriceRS)
+            CloseDaoRecordset(tbl)
+            CloseDaoRecordset(InfoRS)
+            CloseDaoRecordset(VELVATIXInfoRS)
+            CloseDaoRecordset(CustRS)
+            CloseDaoRecordset(ProdRS)
+            CloseDaoDatabase(dbVELVATIX)
+            CloseDaoDatabase(dbPBO)
             GetProductPriceDS = ds
         End Try
     End Function
+
+    Private Sub CloseDaoRecordset(ByVal rs As Recordset)
+        If rs Is Nothing Then Return
+        Try
+            rs.Close()
+        Catch
+        End Try
+    End Sub
+
+    Private Sub CloseDaoDatabase(ByVal db As Database)
+        If db Is Nothing Then Return
+        Try
+            db.Close()
+        Catch
+        End Try
+    End Sub
 
 #End Region
 
