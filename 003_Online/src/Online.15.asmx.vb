@@ -66,21 +66,27 @@ Partial Public Class Online
                 If rousr.RecordCount = 0 Then
                     DsName = "InvalidArea"
                     MyDs = New DataSet(DsName)
+                    CloseRecordsets(rousr, RO, rocsgn)
+                    CloseDatabases(dbpbs, dbpbo)
                     Return MyDs
                 End If
             End If
             If RO.Fields("CsgnYN").Value = True And WHArea = "" Then
                 DsName = "SelectArea"
                 MyDs = New DataSet(DsName)
+                CloseRecordsets(rousr, RO, rocsgn)
+                CloseDatabases(dbpbs, dbpbo)
                 Return MyDs
             End If
 
+            If rousr IsNot Nothing Then rousr.Close()
             rousr = dbpbs.OpenRecordset("Select Name from Info")
             If rousr.RecordCount > 0 Then
                 rousr.MoveFirst()
                 StoreAddress = rousr.Fields("Name").Value & ""
             End If
 
+            rousr.Close()
             rousr = dbpbs.OpenRecordset(SrchSQL)
 
             If rousr.RecordCount > 0 Then
@@ -179,6 +185,9 @@ Partial Public Class Online
 
             Dim msg As String
             msg = ex.Message
+            CloseRecordsets(rousr, RO, rocsgn)
+            CloseDatabases(dbpbs, dbpbo)
+            MyDs.DataSetName = "!" & Mid(msg, 1, 100)
 
             Return MyDs
 
@@ -315,6 +324,8 @@ Partial Public Class Online
 
         Catch ex As Exception
             If transOpen = -1 Then MyDb.Rollback()
+            CloseRecordsets(rsInfo, ProdEx, rProdCsgn)
+            CloseDatabases(dbpbs)
             Return ("!" & ex.Message)
         End Try
 
@@ -359,10 +370,11 @@ Partial Public Class Online
                 If ToPos > 0 Then
                     TableName = "Select Count (*) " & Mid(SrchSQL, ODbtAt1, ToPos - ODbtAt1 - 1)
                 Else
-                    TableName = "Select Count (*) " & Mid(SrchSQL, ODbtAt1, 200)
+                    TableName = "Select Count (*) " & Mid(SrchSQL, ODbtAt1)
                 End If
                 rs1 = dbpbs.OpenRecordset(TableName)
                 If rs1.RecordCount > 0 Then TotalRecords = Val(rs1.Fields(0).Value)
+                rs1.Close()
             Else
                 TotalRecords = 0
             End If
@@ -416,5 +428,23 @@ Partial Public Class Online
         End Try
 
     End Function
+
+    Private Sub CloseRecordsets(ByVal ParamArray sets() As DAO.Recordset)
+        For Each r As DAO.Recordset In sets
+            Try
+                If r IsNot Nothing Then r.Close()
+            Catch
+            End Try
+        Next
+    End Sub
+
+    Private Sub CloseDatabases(ByVal ParamArray dbs() As DAO.Database)
+        For Each d As DAO.Database In dbs
+            Try
+                If d IsNot Nothing Then d.Close()
+            Catch
+            End Try
+        Next
+    End Sub
 
 End Class
