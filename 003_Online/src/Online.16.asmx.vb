@@ -59,13 +59,14 @@ Partial Public Class Online
                 If r > 0 Then
                     qSql = "Select Count (*) " & Mid(SrchSQL, SI, r - SI - 1)
                 Else
-                    qSql = "Select Count (*) " & Mid(SrchSQL, SI, 200)
+                    qSql = "Select Count (*) " & Mid(SrchSQL, SI)
                 End If
 
                 rst = dbP.OpenRecordset(qSql)
                 If rst.RecordCount > 0 Then
                     SrchCnt = Val(rst.Fields(0).Value)
                 End If
+                rst.Close()
             Else
                 SrchCnt = 0
             End If
@@ -125,6 +126,14 @@ Partial Public Class Online
         Catch ex As Exception
             tt1 = "!" & ex.Message
             receivedx = tt1
+            Try
+                If rst IsNot Nothing Then rst.Close()
+            Catch
+            End Try
+            Try
+                If dbP IsNot Nothing Then dbP.Close()
+            Catch
+            End Try
         End Try
 
     End Function
@@ -174,13 +183,14 @@ Partial Public Class Online
                 If r > 0 Then
                     qSql = "Select Count (*) " & Mid(SrchSQL, SI, r - SI - 1)
                 Else
-                    qSql = "Select Count (*) " & Mid(SrchSQL, SI, 200)
+                    qSql = "Select Count (*) " & Mid(SrchSQL, SI)
                 End If
 
                 rst = dbP.OpenRecordset(qSql)
                 If rst.RecordCount > 0 Then
                     SrchCnt = Val(rst.Fields(0).Value)
                 End If
+                rst.Close()
             Else
                 SrchCnt = 0
             End If
@@ -241,6 +251,14 @@ Partial Public Class Online
         Catch ex As Exception
             tt1 = "!" & ex.Message
             receiverefdx = tt1
+            Try
+                If rst IsNot Nothing Then rst.Close()
+            Catch
+            End Try
+            Try
+                If dbP IsNot Nothing Then dbP.Close()
+            Catch
+            End Try
         End Try
 
     End Function
