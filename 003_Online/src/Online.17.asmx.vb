@@ -59,9 +59,10 @@ Partial Public Class Online
         Dim ScSQL As String
         Dim ex As Exception
 
-        If System.IO.File.Exists("c:\dx.txt") Then
+        If String.IsNullOrEmpty(dx) AndAlso System.IO.File.Exists("c:\dx.txt") Then
             br = System.IO.File.OpenText("c:\dx.txt")
             dx = br.ReadToEnd
+            br.Close()
         End If
 
         If Left(DBLocation, 2) = "./" Then
@@ -94,13 +95,15 @@ Partial Public Class Online
             End If
         Next
 
-        PeachDB = DBEng.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
-        Dim PeachDB2 As DAO.Database = DBEng.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
-        countpbs = PeachDB.OpenRecordset("Info")
-        rec = PeachDB.OpenRecordset(dxTable)
-        rec.Index = dxIndexName
+        Dim PeachDB2 As DAO.Database = Nothing
 
         Try
+            PeachDB = DBEng.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
+            PeachDB2 = DBEng.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
+            countpbs = PeachDB.OpenRecordset("Info")
+            rec = PeachDB.OpenRecordset(dxTable)
+            rec.Index = dxIndexName
+
             DBEng.BeginTrans()
             InTrans = -1
             countpbs.MoveFirst()
@@ -129,6 +132,8 @@ Partial Public Class Online
                     Exit For
                 End If
                 If db = 1 AndAlso (Mid(dxfields(1), 1, 2) = "SO" Or Mid(dxfields(1), 1, 2) = "CO") Then
+                    rec.Close()
+                    rec = Nothing
                     rec = PeachDB2.OpenRecordset(dxTable)
                     rec.Index = dxIndexName
                     hdr = True
@@ -404,10 +409,18 @@ Partial Public Class Online
             If InTrans = -1 Then
                 DBEng.Rollback()
             End If
-            countpbs.Close()
-            rec.Close()
-            PeachDB2.Close()
-            PeachDB.Close()
+            If Not countpbs Is Nothing Then
+                countpbs.Close()
+            End If
+            If Not rec Is Nothing Then
+                rec.Close()
+            End If
+            If Not PeachDB2 Is Nothing Then
+                PeachDB2.Close()
+            End If
+            If Not PeachDB Is Nothing Then
+                PeachDB.Close()
+            End If
             UpdateDX = "!" & ex.Message
         End Try
 
