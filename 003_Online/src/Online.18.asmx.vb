@@ -29,10 +29,12 @@ Partial Public Class Online
         ' to keep the Jet SQL literal intact. A customer invoice is looked up by its "IE" id
         ' prefix first, and by the "JN" prefix only when that finds nothing.
         Dim SQL As String = "Select * from Pbstrans where id= 'IE" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+        pbstrans.Close()
         pbstrans = pbsdb.OpenRecordset(SQL)
         If pbstrans.RecordCount = 0 Then
             'try JN (Service Invoice) 
             SQL = "Select * from Pbstrans where id= 'JN" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+            pbstrans.Close()
             pbstrans = pbsdb.OpenRecordset(SQL)
         End If
         Try
@@ -50,7 +52,9 @@ Partial Public Class Online
             ' with Total 500, Paid 200 and Amount 150, Paid becomes 350 and UnPaid 150.
             pbstrans.Fields("UnPaid").Value = Val(pbstrans.Fields("Total").Value & "") - Val(pbstrans.Fields("Paid").Value & "")
             pbstrans.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(pbstrans)
+            If UpdateRec(pbstrans) = False Then
+                Throw New System.Exception("Error-Update " & pbstrans.Name & "-" & errorMessage)
+            End If
             Dim CustCode As String = Trim(ps.Fields("CustSupp").Value & "")
             custmast.seek("=", CustCode)
             If Not custmast.NoMatch Then
@@ -90,7 +94,9 @@ Partial Public Class Online
             custmast.Fields("Total").Value = Val(custmast.Fields("Current").Value & "") + Val(custmast.Fields("ThirtyDays").Value & "") + Val(custmast.Fields("SixtyDays").Value & "") + Val(custmast.Fields("NinetyDays").Value & "")
             ' LastModified takes the system date from Info, not the receipt's transaction date.
             custmast.Fields("LastModified").Value = pbsinfo.Fields("VelvatixDate").Value
-            UpdateRec(custmast)
+            If UpdateRec(custmast) = False Then
+                Throw New System.Exception("Error-Update " & custmast.Name & "-" & errorMessage)
+            End If
             ' The history row is keyed by the transaction date, while aging uses ApplyDate. A
             ' receipt can therefore land in a different month here than its aging bucket suggests.
             Dim CurrentYear As Integer = Year((ps.Fields("TrnDate").Value & ""))
@@ -156,7 +162,9 @@ Partial Public Class Online
             pbstrans.Fields("Paid").Value = Val(pbstrans.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             pbstrans.Fields("UnPaid").Value = Val(pbstrans.Fields("Total").Value & "") - Val(pbstrans.Fields("Paid").Value & "")
             pbstrans.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(pbstrans)
+            If UpdateRec(pbstrans) = False Then
+                Throw New System.Exception("Error-Update " & pbstrans.Name & "-" & errorMessage)
+            End If
             ' Despite its name, this holds the supplier code and keys both Supplier and SuppGrph.
             Dim CustCode As String = Trim(ps.Fields("CustSupp").Value & "")
             suppmast.seek("=", CustCode)
@@ -188,7 +196,9 @@ Partial Public Class Online
             End If
             suppmast.Fields("Total").Value = Val(suppmast.Fields("Current").Value & "") + Val(suppmast.Fields("ThirtyDays").Value & "") + Val(suppmast.Fields("SixtyDays").Value & "") + Val(suppmast.Fields("NinetyDays").Value & "")
             suppmast.Fields("LastModified").Value = pbsinfo.Fields("VelvatixDate").Value
-            UpdateRec(suppmast)
+            If UpdateRec(suppmast) = False Then
+                Throw New System.Exception("Error-Update " & suppmast.Name & "-" & errorMessage)
+            End If
             Dim CurrentYear As Integer = Year(ps.Fields("trndate").Value & "")
             Dim CurrentMonth As Integer = Month(ps.Fields("trndate").Value)
             'update Supplier graph
