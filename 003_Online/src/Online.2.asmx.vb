@@ -39,8 +39,8 @@ Partial Public Class Online
 
         Dim LastX, StrTop, SrchN, RestofSrch As String
         Dim SrchX, Result As Integer
-        If InStr(SrchSQL, "top") > 0 And InStr(SrchSQL, "top (") = 0 Then
-            SrchX = InStr(SrchSQL, "top ")
+        If InStr(SrchSQL, " top ") > 0 And InStr(SrchSQL, "top (") = 0 Then
+            SrchX = InStr(SrchSQL, " top ") + 1
             StrTop = Mid(SrchSQL, 1, SrchX + 3)
             RestofSrch = Trim(Mid(SrchSQL, SrchX + 3, Len(SrchSQL)))
             Result = InStr(RestofSrch, " ")
@@ -148,6 +148,8 @@ Partial Public Class Online
     Public Function GetFieldsDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim daoEngine As DAO.DBEngine = New DAO.DBEngineClass
         Dim retdata As String = ""
+        Dim db1 As DAO.Database = Nothing
+        Dim rs As DAO.Recordset = Nothing
         Try
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
@@ -167,17 +169,18 @@ Partial Public Class Online
                 If Mid(SrchSQL, g, 1) = "`" Then Mid(SrchSQL, g, 1) = "<"
             Next
             Dim pSrch As String
-            Dim db1 As DAO.Database = daoEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            db1 = daoEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
             Dim SrchStr As Integer = InStr(LCase(SrchSQL), "from ")
             Dim Order_by As Integer = InStr(LCase(SrchSQL), "order by")
             If Order_by > 0 Then
                 pSrch = "Select Count (*) " & Mid(SrchSQL, SrchStr, Order_by - SrchStr - 1)
             Else
-                pSrch = "Select Count (*) " & Mid(SrchSQL, SrchStr, 200)
+                pSrch = "Select Count (*) " & Mid(SrchSQL, SrchStr)
             End If
-            Dim rs As DAO.Recordset = db1.OpenRecordset(pSrch)
+            rs = db1.OpenRecordset(pSrch)
             Dim reccount As String = 0
             If rs.RecordCount > 0 Then reccount = rs.Fields(0).Value
+            rs.Close()
             rs = db1.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -217,6 +220,14 @@ Partial Public Class Online
             GetFieldsDX = retdata
         Catch ex As Exception
             Dim retmessage As String = "!" + ex.Message
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If db1 IsNot Nothing Then db1.Close()
+            Catch
+            End Try
             GetFieldsDX = retmessage
         End Try
     End Function
@@ -256,6 +267,7 @@ Partial Public Class Online
 
     <WebMethod()> _
     Public Function UpdateCDX(ByVal UpdateSQL As String, ByVal DBLocation As String, ByVal db As String) As String
+        Dim db_accessConnection As OleDbConnection = Nothing
         Try
             Dim excmnd As New OleDbCommand
             If Left(DBLocation, 2) = "./" Then
@@ -279,7 +291,7 @@ Partial Public Class Online
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
             Dim db_con As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";"
-            Dim db_accessConnection As New OleDbConnection(db_con)
+            db_accessConnection = New OleDbConnection(db_con)
             db_accessConnection.Open()
             Dim olecmnd1 As New OleDbCommand(UpdateSQL, db_accessConnection)
             olecmnd1.ExecuteNonQuery()
@@ -287,6 +299,7 @@ Partial Public Class Online
             UpdateCDX = "Success"
             Exit Function
         Catch loexc As Exception
+            If db_accessConnection IsNot Nothing Then db_accessConnection.Close()
             UpdateCDX = "!" + loexc.Message
             Exit Function
         End Try
@@ -330,7 +343,7 @@ Partial Public Class Online
 
             For f = 0 To Dset.Tables(0).Columns.Count - 1
                 For g = 0 To Dset.Tables(0).Rows.Count - 1
-                    If IsDBNull(Dset.Tables(0).Rows(g).Item(f)) Then
+                    If IsDBNull(Dset.Tables(0).Rows(g).Item(f)) AndAlso Dset.Tables(0).Columns(f).DataType Is GetType(String) Then
                         Dset.Tables(0).Rows(g).Item(f) = " "
                     End If
                 Next
@@ -344,6 +357,7 @@ Partial Public Class Online
 
             Exit Function
         Catch loexc As Exception
+            Dset.DataSetName = Mid(loexc.Message, 1, 50)
             GetCData = Dset
             Exit Function
         End Try
