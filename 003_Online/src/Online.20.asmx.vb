@@ -117,10 +117,10 @@ Partial Public Class Online
                 rs3.Fields("InStkQty").Value = Val(rs3.Fields("InStkQty").Value & "") - Val(ps.Fields("Supp").Value & "")
 
                 rs3.Fields("SalQtyMtd").Value = Val(rs3.Fields("SalQtyMtd").Value & "") + Val(ps.Fields("Supp").Value & "")
-                rs3.Fields("SalValMtd").Value = Val(rs3.Fields("SalValMtd").Value & "") + Val(ps.Fields("Nett").Value & "")
+                rs3.Fields("SalValMtd").Value = Val(rs3.Fields("SalValMtd").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
                 rs3.Fields("PftValMtd").Value = Val(rs3.Fields("PftValMtd").Value & "") + Val(ps.Fields("Profit").Value & "")
                 rs3.Fields("SalQtyYtd").Value = Val(rs3.Fields("SalQtyYtd").Value & "") + Val(ps.Fields("Supp").Value & "")
-                rs3.Fields("SalValYtd").Value = Val(rs3.Fields("SalValYtd").Value & "") + Val(ps.Fields("Nett").Value & "")
+                rs3.Fields("SalValYtd").Value = Val(rs3.Fields("SalValYtd").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
                 rs3.Fields("PftValYtd").Value = Val(rs3.Fields("PftValYtd").Value & "") + Val(ps.Fields("Profit").Value & "")
                 ' Costs are copied from the master only when the store row has none, so an
                 ' existing store cost is kept.
@@ -165,6 +165,7 @@ Partial Public Class Online
                 ps.Fields("InStkQty").Value = Val(rs2.Fields("InStkQty").Value & "")
                 ps.Fields("WHQty").Value = sbfor
                 rs3.Close()
+                rs3 = Nothing
             End If
 
             ' The master is saved only after the consignment block, so its stock fields are
@@ -236,6 +237,7 @@ Partial Public Class Online
         Catch w As Exception
             ' Rows already saved before the failure stay saved. Closing here discards only the
             ' edit still pending.
+            If rs3 IsNot Nothing Then rs3.Close()
             II.Close()
             rs2.Close()
             rs10.Close()
