@@ -84,7 +84,7 @@ Partial Public Class Online
             ' FPurDate is set only the first time, while LPurDate always moves to the latest
             ' duedate.
             If Not IsDate(p.Fields("FPurDate").Value & "") Then
-                p.Fields("FPurDate").Value = ps.Fields("duedate")
+                p.Fields("FPurDate").Value = ps.Fields("duedate").Value
             End If
 
             p.Fields("LastModified").Value = info.Fields("VelvatixDate").Value
@@ -124,7 +124,7 @@ Partial Public Class Online
                 cs.Fields("LPurDate").Value = ps.Fields("duedate").Value
 
                 If Not IsDate(cs.Fields("FPurDate").Value & "") Then
-                    cs.Fields("FPurDate").Value = ps.Fields("duedate")
+                    cs.Fields("FPurDate").Value = ps.Fields("duedate").Value
                 End If
 
                 If UpdateRec(cs) = False Then
@@ -150,8 +150,8 @@ Partial Public Class Online
                 purchvalue = Val(ps.Fields("Price").Value & "")
                 cost = Val(p.Fields("AveCost").Value & "")
 
-                newsoh = Val(p.Fields("InStkQty").Value & "") - purchunit
-                soh = Val(p.Fields("InStkQty").Value & "")
+                newsoh = Val(p.Fields("InStkQty").Value & "")
+                soh = Val(p.Fields("InStkQty").Value & "") + purchunit
 
                 ' A receipt of zero units leaves AveCost unchanged.
                 If purchunit <> 0 Then
@@ -263,12 +263,26 @@ Partial Public Class Online
 
         Catch ex As Exception
 
+            CloseRec(cs)
+            CloseRec(cg)
+            CloseRec(pg)
+            CloseRec(p)
+            CloseRec(info)
+
             ' A failure returns the message with a leading "!" in place of "Success".
             Return "!" & ex.Message
 
         End Try
 
     End Function
+
+    Private Sub CloseRec(ByVal rs As DAO.Recordset)
+        If rs Is Nothing Then Exit Sub
+        Try
+            rs.Close()
+        Catch
+        End Try
+    End Sub
 
 
 #End Region
