@@ -18,6 +18,7 @@ Partial Public Class Online
         Dim counter As Integer
         Dim ItemName As String
         Dim rsInfo, rsProdLcn, rsVelvatixInfo, rsSrch, rsStktrans As Recordset
+        Dim dbsVELVATIX As Database
         i = 0
         For counter = 1 To Len(xmlp)
             If Mid(xmlp, counter, 1) = "^" Then
@@ -42,7 +43,7 @@ Partial Public Class Online
                 DBLocation = "c:\pbsvb"
             End If
             With eng
-                Dim dbsVELVATIX As Database = .OpenDatabase(DBLocation & "\" & "VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
+                dbsVELVATIX = .OpenDatabase(DBLocation & "\" & "VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
                 rsSrch = dbsVELVATIX.OpenRecordset(tbl)
                 rsSrch.Index = "UID"
                 rsStktrans = dbsVELVATIX.OpenRecordset("Stktrans")
@@ -64,6 +65,7 @@ Partial Public Class Online
                         If AddNewRec(rsSrch) = False Then
                             Throw New Exception("Error-AddNew " & rsSrch.Name & "-" & errorMessage)
                         End If
+                        rsSrch.Fields("Part").Value = Trim(dt.Rows(j).Item("Part"))
                     Else
                         rsSrch.Seek("=", dt.Rows(j).Item("UID"))
                         If Not rsSrch.NoMatch Then
@@ -73,6 +75,12 @@ Partial Public Class Online
                         Else
                             .Rollback()
                             UpdateLocationStocktake = "Error - No Matching UID - " & dt.Rows(j).Item("UID")
+                            CloseRecordset(rsSrch)
+                            CloseRecordset(rsStktrans)
+                            CloseRecordset(rsInfo)
+                            CloseRecordset(rsVelvatixInfo)
+                            CloseRecordset(rsProdLcn)
+                            CloseDatabase(dbsVELVATIX)
                             Exit Function
                         End If
                     End If
@@ -82,9 +90,9 @@ Partial Public Class Online
                             ItemName = dt.Columns(k).ColumnName
                             If Not IsDBNull(dt.Rows(j).Item(k)) Then
                                 If rsSrch.Fields(ItemName).Type < 8 Then
-                                    rsSrch.Fields(ItemName).Value = Val(dt.Rows(j).Item(k))
+                                    rsSrch.Fields(ItemName).Value = Val(Replace(Replace(CStr(dt.Rows(j).Item(k)), ",", ""), "$", ""))
                                 Else
-                                    If Trim(dt.Rows(j).Item(k)) > "." Then
+                                    If Trim(dt.Rows(j).Item(k)) <> "" And Trim(dt.Rows(j).Item(k)) <> "." Then
                                         rsSrch.Fields(ItemName).Value = Trim(dt.Rows(j).Item(k))
                                     Else
                                         rsSrch.Fields(ItemName).Value = " "
@@ -134,11 +142,18 @@ Partial Public Class Online
                 rsStktrans.Close()
                 rsInfo.Close()
                 rsVelvatixInfo.Close()
+                rsProdLcn.Close()
                 dbsVELVATIX.Close()
                 UpdateLocationStocktake = "Success"
             End With
         Catch ex As Exception
             If i = -1 Then eng.Rollback()
+            CloseRecordset(rsSrch)
+            CloseRecordset(rsStktrans)
+            CloseRecordset(rsInfo)
+            CloseRecordset(rsVelvatixInfo)
+            CloseRecordset(rsProdLcn)
+            CloseDatabase(dbsVELVATIX)
             UpdateLocationStocktake = ex.Message
         End Try
     End Function
@@ -242,7 +257,7 @@ Partial Public Class Online
                                 If rsSrch.Fields(fieldName).Value Is System.DBNull.Value Then
                                     dr.Item(fieldName) = "0"
                                 Else
-                                    dr.Item(fieldName) = Format(Val(rsSrch.Fields(fieldName).Value), "###,###,##0")
+                                    dr.Item(fieldName) = Format(Val(rsSrch.Fields(fieldName).Value), "###,###,##0.###############")
                                 End If
                             ElseIf rsSrch.Fields(fieldName).Type = 6 Then
                                 If rsSrch.Fields(fieldName).Value Is System.DBNull.Value Then
@@ -282,13 +297,33 @@ Partial Public Class Online
                 End If
 
                 rsSrch.Close()
+                rsInfo.Close()
+                rsProdLcn.Close()
                 db.Close()
                 GetLocationStocktake = ds.GetXml
 
             End With
         Catch ex
             s = ex.Message
+            CloseRecordset(rsSrch)
+            CloseRecordset(rsInfo)
+            CloseRecordset(rsProdLcn)
+            CloseDatabase(db)
             GetLocationStocktake = "!" & s
         End Try
     End Function
+
+    Private Sub CloseRecordset(ByVal rs As Recordset)
+        Try
+            If Not rs Is Nothing Then rs.Close()
+        Catch
+        End Try
+    End Sub
+
+    Private Sub CloseDatabase(ByVal db As Database)
+        Try
+            If Not db Is Nothing Then db.Close()
+        Catch
+        End Try
+    End Sub
 End Class
