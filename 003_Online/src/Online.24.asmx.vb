@@ -19,7 +19,13 @@ Partial Public Class Online
 
     <WebMethod()> _
 Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As String, ByVal WHArea As String, ByVal AddCount As Boolean) As String
-        Dim ProdRs2 As Recordset
+        Dim ProdRs2 As Recordset = Nothing
+        Dim pdb As DAO.Database = Nothing
+        Dim ProdRs As Recordset = Nothing
+        Dim ProdCsgnRs As Recordset = Nothing
+        Dim StkTransRs As Recordset = Nothing
+        Dim InfoRs As Recordset = Nothing
+        Dim VelvatixInfoRs As Recordset = Nothing
         Dim cnt As Integer
         Dim db As DAO.DBEngine
         Dim dds As New DataSet
@@ -31,21 +37,16 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
         Dim res As String
         Try
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim pdb As DAO.Database = db.OpenDatabase((DBLocation & "\VELVATIX.Mdb"), False, False, ";pwd=" & dbPwd)
-            Dim ProdRs As Recordset
+            pdb = db.OpenDatabase((DBLocation & "\VELVATIX.Mdb"), False, False, ";pwd=" & dbPwd)
 
             ProdRs = pdb.OpenRecordset("Product")
 
             ProdRs.Index = "UID"
-            Dim ProdCsgnRs As Recordset
 
             ProdCsgnRs = pdb.OpenRecordset("ProdCsgn")
             ProdCsgnRs.Index = "Part"
-            Dim StkTransRs As Recordset
             StkTransRs = pdb.OpenRecordset("Stktrans")
-            Dim InfoRs As Recordset
             InfoRs = pdb.OpenRecordset("Info")
-            Dim VelvatixInfoRs As Recordset
             VelvatixInfoRs = pdb.OpenRecordset("VelvatixInfo")
             ProdRs2 = pdb.OpenRecordset("ProdCsgn")
             ProdRs2.Index = "Part"
@@ -72,6 +73,13 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                         End If
                     Else
                         db.Rollback()
+                        ProdRs.Close()
+                        ProdCsgnRs.Close()
+                        ProdRs2.Close()
+                        StkTransRs.Close()
+                        InfoRs.Close()
+                        VelvatixInfoRs.Close()
+                        pdb.Close()
                         res = "Error - No Matching UID - " & dt.Rows(cntr).Item("UID")
                         UpdatePDAStocktake = res
                         Exit Function
@@ -88,7 +96,7 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                                     If ProdRs.Fields(fld).Type < 8 Then
                                         ProdRs.Fields(fld).Value = Val(dt.Rows(cntr)(cnt1))
                                     Else
-                                        If Trim(dt.Rows(cntr)(cnt1)) > "." Then
+                                        If Trim(dt.Rows(cntr)(cnt1)) <> "" And Trim(dt.Rows(cntr)(cnt1)) <> "." Then
                                             ProdRs.Fields(fld).Value = Trim(dt.Rows(cntr)(cnt1))
                                         Else
                                             ProdRs.Fields(fld).Value = " "
@@ -102,10 +110,14 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                     If WHArea > "" Then
                         ProdCsgnRs.Seek("=", ProdRs.Fields("Part"), WHArea)
                         If ProdCsgnRs.NoMatch = False Then
-                            EditRec(ProdCsgnRs)
+                            If EditRec(ProdCsgnRs) = False Then
+                                Throw New System.Exception("Error-Edit " & ProdCsgnRs.Name & "-" & errorMessage)
+                            End If
                             WHQty = Val(ProdCsgnRs.Fields("InStkQty").Value & "")
                         Else
-                            AddNewRec(ProdCsgnRs)
+                            If AddNewRec(ProdCsgnRs) = False Then
+                                Throw New System.Exception("Error-AddNew " & ProdCsgnRs.Name & "-" & errorMessage)
+                            End If
                             ProdCsgnRs.Fields("Part").Value = ProdRs.Fields("Part").Value
                             ProdCsgnRs.Fields("Area").Value = WHArea
                         End If
@@ -114,18 +126,20 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                         Else
                             ProdCsgnRs.Fields("InStkQty").Value = Val(ProdCsgnRs.Fields("InStkQty").Value & "") + Val(dt.Rows(cntr).Item("InStkQty"))
                         End If
-                        If Trim(dt.Rows(cntr).Item("MinLvlQty")) > "." Then ProdCsgnRs.Fields("MinLvlQty").Value = Val(dt.Rows(cntr).Item("MinLvlQty"))
-                        If Trim(dt.Rows(cntr).Item("MaxLvlQty")) > "." Then ProdCsgnRs.Fields("MaxLvlQty").Value = Val(dt.Rows(cntr).Item("MaxLvlQty"))
+                        If Trim(dt.Rows(cntr).Item("MinLvlQty") & "") > "." Then ProdCsgnRs.Fields("MinLvlQty").Value = Val(dt.Rows(cntr).Item("MinLvlQty"))
+                        If Trim(dt.Rows(cntr).Item("MaxLvlQty") & "") > "." Then ProdCsgnRs.Fields("MaxLvlQty").Value = Val(dt.Rows(cntr).Item("MaxLvlQty"))
                         InStkQty = Val(ProdCsgnRs.Fields("InStkQty").Value & "")
                         ProdCsgnRs.Fields("InStkVal").Value = Val(ProdCsgnRs.Fields("InStkQty").Value & "") * Val(ProdCsgnRs.Fields("AveCost").Value & "")
                         ProdCsgnRs.Fields("LocalQty").Value = Val(ProdCsgnRs.Fields("InStkQty").Value & "") - Val(ProdRs.Fields("CustOrdQty").Value & "")
                         ProdCsgnRs.Fields("LocalVal").Value = Val(ProdCsgnRs.Fields("LocalQty").Value & "") * Val(ProdRs.Fields("AveCost").Value & "")
-                        If dt.Rows(cntr)("Location") > "." Then
+                        If dt.Rows(cntr)("Location") & "" > "." Then
                             ProdCsgnRs.Fields("Location").Value = dt.Rows(cntr).Item("Location")
                         Else
                             ProdCsgnRs.Fields("Location").Value = " "
                         End If
-                        UpdateRec(ProdCsgnRs)
+                        If UpdateRec(ProdCsgnRs) = False Then
+                            Throw New System.Exception("Error-Update " & ProdCsgnRs.Name & "-" & errorMessage)
+                        End If
                         ProdRs.Fields("InStkQty").Value = addCsgn(ProdRs.Fields("Part").Value, pdb)
 
                     Else
@@ -137,9 +151,9 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
                             ProdRs.Fields("InStkQty").Value = Val(ProdRs.Fields("InStkQty").Value & "") + Val(dt.Rows(cntr).Item("InStkQty"))
                         End If
                         InStkQty = Val(ProdRs.Fields("InStkQty").Value & "")
-                        If Trim(dt.Rows(cntr).Item("MinLvlQty")) > "." Then ProdRs.Fields("MinLvlQty").Value = Val(dt.Rows(cntr).Item("MinLvlQty"))
-                        If Trim(dt.Rows(cntr).Item("MaxLvlQty")) > "." Then ProdRs.Fields("MaxLvlQty").Value = Val(dt.Rows(cntr).Item("MaxLvlQty"))
-                        If dt.Rows(cntr)("Location") > "." Then
+                        If Trim(dt.Rows(cntr).Item("MinLvlQty") & "") > "." Then ProdRs.Fields("MinLvlQty").Value = Val(dt.Rows(cntr).Item("MinLvlQty"))
+                        If Trim(dt.Rows(cntr).Item("MaxLvlQty") & "") > "." Then ProdRs.Fields("MaxLvlQty").Value = Val(dt.Rows(cntr).Item("MaxLvlQty"))
+                        If dt.Rows(cntr)("Location") & "" > "." Then
                             ProdRs.Fields("Location").Value = dt.Rows(cntr).Item("Location")
                         Else
                             ProdRs.Fields("Location").Value = " "
@@ -158,7 +172,9 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
 
 
 
-                    AddNewRec(StkTransRs)
+                    If AddNewRec(StkTransRs) = False Then
+                        Throw New System.Exception("Error-AddNew " & StkTransRs.Name & "-" & errorMessage)
+                    End If
                     StkTransRs.Fields("ID").Value = "ST" & Right(Trim(StkTransRs.Fields("UID").Value & ""), 8)
                     StkTransRs.Fields("Part").Value = ProdRs.Fields("Part").Value & ""
                     If Trim(ProdRs.Fields("Descr").Value & "") > "" Then StkTransRs.Fields("Desc").Value = Left(ProdRs.Fields("Descr").Value & "", StkTransRs.Fields("Desc").Size)
@@ -198,6 +214,13 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
 
         Catch err As Exception
             If cnt = -1 Then db.Rollback()
+            If Not ProdRs Is Nothing Then ProdRs.Close()
+            If Not ProdCsgnRs Is Nothing Then ProdCsgnRs.Close()
+            If Not ProdRs2 Is Nothing Then ProdRs2.Close()
+            If Not StkTransRs Is Nothing Then StkTransRs.Close()
+            If Not InfoRs Is Nothing Then InfoRs.Close()
+            If Not VelvatixInfoRs Is Nothing Then VelvatixInfoRs.Close()
+            If Not pdb Is Nothing Then pdb.Close()
             res = err.Message
         End Try
         UpdatePDAStocktake = res
