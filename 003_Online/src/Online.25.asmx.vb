@@ -55,7 +55,7 @@ Partial Public Class Online
             If J > 0 Then
                 SrchSql2 = "Select Count (*) " + Mid(SrchSQL, I, J - I - 1)
             Else
-                SrchSql2 = "Select Count (*) " + Mid(SrchSQL, I, 200)
+                SrchSql2 = "Select Count (*) " + Mid(SrchSQL, I)
             End If
 
             objRs = objDe.OpenRecordset(SrchSql2)
@@ -63,6 +63,7 @@ Partial Public Class Online
             If objRs.RecordCount > 0 Then
                 SrQty = objRs.Fields(0).Value
             End If
+            objRs.Close()
 
             'get first record of main query
             objRs = objDe.OpenRecordset(SrchSQL)
@@ -162,12 +163,15 @@ Partial Public Class Online
 
 
             objRs.Close()
+            objOpt2Rs.Close()
+            objRsA.Close()
             objDe.Close()
             ReturnString1 = ReturnString
             Return ReturnString1
 
         Catch ex As Exception
             ErrMessage = "!" & ex.Message
+            If objDe IsNot Nothing Then objDe.Close()
             Return ErrMessage
 
         End Try
@@ -256,7 +260,7 @@ Partial Public Class Online
                 End If
             Next
             lFileName = BatchNoS & ".soi"
-            lFile = New FileStream("d:\expdata\" & lFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            lFile = New FileStream("d:\expdata\" & lFileName, FileMode.Create, FileAccess.Write, FileShare.None)
 
             sw1 = New StreamWriter(lFile)
 
@@ -316,6 +320,12 @@ Partial Public Class Online
 
             ErrMessage = "!" & ex.Message
             Return ErrMessage
+        Finally
+            If sw1 IsNot Nothing Then
+                sw1.Close()
+            ElseIf lFile IsNot Nothing Then
+                lFile.Close()
+            End If
         End Try
 
     End Function
@@ -351,6 +361,7 @@ Partial Public Class Online
         Dim MultiQty As Single
         Dim TotRecs As Long
         Dim Cost, Price As Single
+        Dim InTrans As Boolean
         Try
             Rd = File.OpenText(fle)
 
@@ -369,6 +380,7 @@ Partial Public Class Online
             oData = Rd.ReadLine()
 
             DBE.BeginTrans()
+            InTrans = True
 
             Do
                 oData = Rd.ReadLine()
@@ -418,6 +430,7 @@ Partial Public Class Online
             Loop
 
             DBE.CommitTrans()
+            InTrans = False
 
             RPart.Close()
             Cat.Close()
@@ -425,7 +438,11 @@ Partial Public Class Online
             Return "Success"
         Catch ex As Exception
             ErrMessage = "!" & ex.Message
+            If InTrans Then DBE.Rollback()
+            If objDe IsNot Nothing Then objDe.Close()
             Return ErrMessage
+        Finally
+            If Rd IsNot Nothing Then Rd.Close()
         End Try
     End Function
 
