@@ -54,13 +54,13 @@ Partial Public Class Online
 
 
     Private Function UpdatePostingUID(ByVal UID As Double, ByVal db As String) As String
+        Dim tblbinf As DAO.Recordset = Nothing
+        Dim Dbs As DAO.Database = Nothing
         Try
-            Dim tblbinf As DAO.Recordset
             Dim wrkspce As DAO.DBEngine
             wrkspce = New DAO.DBEngineClass
             Dim i As Integer
             i = 0
-            Dim Dbs As DAO.Database
             Dbs = wrkspce.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
             tblbinf = Dbs.OpenRecordset("Businfo")
             tblbinf.MoveFirst()
@@ -71,6 +71,14 @@ Partial Public Class Online
             Dbs.Close()
             Return "Success"
         Catch ex As Exception
+            Try
+                If tblbinf IsNot Nothing Then tblbinf.Close()
+            Catch
+            End Try
+            Try
+                If Dbs IsNot Nothing Then Dbs.Close()
+            Catch
+            End Try
             Return "!" & ex.Message
         End Try
 
