@@ -46,8 +46,12 @@ Partial Public Class Online
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            ItemDB = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd &
-            ";Mode=Share Deny Write;"
+            Dim ItemCSB As New OleDb.OleDbConnectionStringBuilder()
+            ItemCSB.Provider = "Microsoft.JET.OLEDB.4.0"
+            ItemCSB.DataSource = DBLocation & db
+            ItemCSB("Jet OLEDB:Database Password") = dbPwd
+            ItemCSB("Mode") = "Share Deny Write"
+            ItemDB = ItemCSB.ConnectionString
 
             cn = New OleDb.OleDbConnection(ItemDB)
             Dim respList As String = SrchSQL
@@ -97,7 +101,7 @@ Partial Public Class Online
             For i = 0 To Recs - 1
                 For j = 0 To Cols - 1
                     Headarr(j + 1) = myDS.Tables(0).Rows(i).Item(j) & ""
-                    If InStr(Headarr(j + 1), ChrW(0)) > 0 Or InStr(Headarr(j + 1), ChrW(94)) > 0 Then
+                    If InStr(Headarr(j + 1), ChrW(0)) > 0 Or InStr(Headarr(j + 1), ChrW(94)) > 0 Or InStr(Headarr(j + 1), ChrW(96)) > 0 Then
                         For yi = 1 To Len(Headarr(j + 1))
                             If Mid(Headarr(j + 1), yi, 1) = ChrW(0) Then Mid(Headarr(j + 1), yi, 1) = " "
                             If Mid(Headarr(j + 1), yi, 1) = ChrW(94) Then Mid(Headarr(j + 1), yi, 1) = ChrW(38) 'converts ^to& up caret to ampersand
@@ -121,16 +125,19 @@ Partial Public Class Online
         Dim StatCNStr, DBLocation, StatSQL As String
 
         DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
-        StatCNStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & "pbsstats.mdb" & ";Jet OLEDB:Database Password=" & dbPwd & ";"
+        StatCNStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "pbsstats.mdb" & ";Jet OLEDB:Database Password=" & dbPwd & ";"
 
         StatDB = New OleDb.OleDbConnection(StatCNStr)
-        StatDB.Open()
-        StatSQL = "Insert Custcode=?"
-        StatInsertCMND.CommandText = StatSQL
-        StatInsertCMND.Parameters.AddWithValue("@CustCode", If(CustCode, ""))
-        StatInsertCMND.Connection = StatDB
-        StatInsertCMND.ExecuteNonQuery()
-        StatDB.Close()
+        Try
+            StatDB.Open()
+            StatSQL = "Insert Custcode=?"
+            StatInsertCMND.CommandText = StatSQL
+            StatInsertCMND.Parameters.AddWithValue("@CustCode", If(CustCode, ""))
+            StatInsertCMND.Connection = StatDB
+            StatInsertCMND.ExecuteNonQuery()
+        Finally
+            StatDB.Close()
+        End Try
         Return -1
     End Function
 

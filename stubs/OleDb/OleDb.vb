@@ -1,7 +1,8 @@
 ' Stand-in for System.Data.OleDb (the .NET OLE DB provider), compiled into Online from source: VB binds these types
 ' before Mono's System.Data.OleDb, which throws "not implemented" and then ends the process from its finalizer.
 ' Only what Online calls: OleDbConnection(cs) Open/Close, OleDbCommand([sql, cn]) CommandText/Connection/Parameters/
-' ExecuteNonQuery, OleDbDataAdapter(sql, cn) SelectCommand/Fill(ds, table), Parameters.AddWithValue.
+' ExecuteNonQuery, OleDbDataAdapter(sql, cn) SelectCommand/Fill(ds, table), Parameters.AddWithValue,
+' OleDbConnectionStringBuilder Provider/DataSource/Item/ConnectionString.
 ' Provider=Microsoft.Jet.OLEDB.4.0 (or ACE): the Data Source .mdb is an SQLite file (Mono.Data.Sqlite); its path is
 ' mapped (\ to /, drive letter dropped, names matched without regard to case) and the Jet SQL is translated
 ' (Like '*' to '%', Top n to Limit n, True/False to -1/0). Provider=SQLOLEDB: handed on to System.Data.SqlClient.
@@ -146,6 +147,23 @@ Namespace Global.System.Data.OleDb
         Private Class Adapter
             Inherits DbDataAdapter
         End Class
+    End Class
+
+    ' the connection string builder: Provider and Data Source set as properties, other keywords by name
+    Public Class OleDbConnectionStringBuilder
+        Inherits DbConnectionStringBuilder
+
+        Public WriteOnly Property Provider As String
+            Set(ByVal value As String)
+                Me("Provider") = value
+            End Set
+        End Property
+
+        Public WriteOnly Property DataSource As String
+            Set(ByVal value As String)
+                Me("Data Source") = value
+            End Set
+        End Property
     End Class
 
 End Namespace
