@@ -58,7 +58,7 @@ Partial Public Class Online
 
         Try
 
-            If File.Exists("c:\ab_order.txt") Then
+            If String.IsNullOrEmpty(dx) AndAlso File.Exists("c:\ab_order.txt") Then
                 rStream = File.OpenText("c:\ab_order.txt")
                 rOrder = rStream.ReadToEnd()
                 dx = rOrder
@@ -193,13 +193,14 @@ Partial Public Class Online
 
             rs.Close()
 
-            dbSale.Close()
-            dbOrders.Close()
-
             Return dx
 
         Catch ex As Exception
             Return "! " & ex.Message
+        Finally
+            If dbRef IsNot Nothing Then dbRef.Close()
+            If dbSale IsNot Nothing Then dbSale.Close()
+            If dbOrders IsNot Nothing Then dbOrders.Close()
         End Try
 
 
