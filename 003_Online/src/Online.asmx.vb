@@ -266,24 +266,26 @@ ex:
                 flMode = IO.FileMode.Append
             End If
 
-            Dim Fstream As New IO.FileStream(DBLocation & "\" & filename, flMode)
-            Dim fileWrite As New IO.StreamWriter(Fstream)
+            Using Fstream As New IO.FileStream(DBLocation & "\" & filename, flMode)
+                Using fileWrite As New IO.StreamWriter(Fstream)
 
-            LstRow = dxRows.GetUpperBound(0)
+                    LstRow = dxRows.GetUpperBound(0)
 
-            For RowCtr = 0 To LstRow
-                dxRows(RowCtr) = dxRows(RowCtr).Replace(",", " ")
-                dxCols = dxRows(RowCtr).Split(xTAB)
-                LstCol = dxCols.GetUpperBound(0)
-                newRow = ""
-                For colCtr = 0 To LstCol
-                    If newRow > "" Then newRow = newRow & ","
-                    newRow = newRow & dxCols(colCtr)
-                Next
-                fileWrite.WriteLine(newRow)
-            Next
+                    For RowCtr = 0 To LstRow
+                        dxRows(RowCtr) = dxRows(RowCtr).Replace(",", " ")
+                        dxCols = dxRows(RowCtr).Split(xTAB)
+                        LstCol = dxCols.GetUpperBound(0)
+                        newRow = ""
+                        For colCtr = 0 To LstCol
+                            If newRow > "" Then newRow = newRow & ","
+                            newRow = newRow & dxCols(colCtr)
+                        Next
+                        fileWrite.WriteLine(newRow)
+                    Next
 
-            fileWrite.Close()
+                    fileWrite.Close()
+                End Using
+            End Using
             CreateCSV = "Success"
 
 
@@ -331,9 +333,9 @@ ex:
             End If
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim activeDB As DAO.Database
-            Dim peachDB As DAO.Database
-            Dim RS As DAO.Recordset
+            Dim activeDB As DAO.Database = Nothing
+            Dim peachDB As DAO.Database = Nothing
+            Dim RS As DAO.Recordset = Nothing
             Dim fld As DAO.Field
             Dim xType As Integer
             Dim xName As String
@@ -341,49 +343,54 @@ ex:
             Dim dr As DataRow
             Dim col1 As DataColumn
 
-            CoName = ""
-            peachDB = cWS.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
-            activeDB = cWS.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
-            RS = peachDB.OpenRecordset("Select Name from Info")
-            If RS.RecordCount > 0 Then RS.MoveFirst() : CoName = RS.Fields("Name").Value & ""
-            If DBCode = 0 Then
-                RS = peachDB.OpenRecordset(SQLstmt)
-            Else
-                RS = activeDB.OpenRecordset(SQLstmt)
-            End If
-            If RS.RecordCount > 0 Then RS.MoveLast() : RS.MoveFirst()
-            dsName = RowStr + RS.RecordCount.ToString
-            pDS = New DataSet(dsName)
-            dt1 = New DataTable(DBTable)
-            For Each fld In RS.Fields
-                xType = fld.Type
-                xName = fld.Name
-                col1 = New DataColumn(xName)
-                col1.DataType = Type.GetType("System.String")
-                If RS.Fields(xName).Type = DAO.DataTypeEnum.dbDate Then col1.DataType = Type.GetType("System.DateTime")
-                If RS.Fields(xName).Type = DAO.DataTypeEnum.dbLong Or RS.Fields(xName).Type = DAO.DataTypeEnum.dbCurrency Or RS.Fields(xName).Type = DAO.DataTypeEnum.dbSingle Or RS.Fields(xName).Type = DAO.DataTypeEnum.dbDouble Then col1.DataType = Type.GetType("System.Double")
-                If RS.Fields(xName).Type = DAO.DataTypeEnum.dbBoolean Then col1.DataType = Type.GetType("System.Boolean")
-                col1.ColumnName = xName
-                dt1.Columns.Add(col1)
-            Next
-            dt1.Columns.Add("CoName", Type.GetType("System.String"))
-            pDS.Tables.Add(dt1)
-            SrchRow = 0
-            If RS.RecordCount > 0 Then
-                RS.MoveFirst()
-                Do While Not RS.EOF
-                    SrchRow = SrchRow + 1 : If SrchRow > MaxRecs Then Exit Do
-                    dr = dt1.NewRow()
-                    For Each fld In RS.Fields
-                        xName = fld.Name : dr(xName) = RS.Fields(xName).Value
-                    Next
-                    dr("CoName") = CoName
-                    dt1.Rows.Add(dr)
-                    RS.MoveNext()
-                Loop
-            End If
+            Try
+                CoName = ""
+                peachDB = cWS.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
+                activeDB = cWS.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+                RS = peachDB.OpenRecordset("Select Name from Info")
+                If RS.RecordCount > 0 Then RS.MoveFirst() : CoName = RS.Fields("Name").Value & ""
+                If DBCode = 0 Then
+                    RS = peachDB.OpenRecordset(SQLstmt)
+                Else
+                    RS = activeDB.OpenRecordset(SQLstmt)
+                End If
+                If RS.RecordCount > 0 Then RS.MoveLast() : RS.MoveFirst()
+                dsName = RowStr + RS.RecordCount.ToString
+                pDS = New DataSet(dsName)
+                dt1 = New DataTable(DBTable)
+                For Each fld In RS.Fields
+                    xType = fld.Type
+                    xName = fld.Name
+                    col1 = New DataColumn(xName)
+                    col1.DataType = Type.GetType("System.String")
+                    If RS.Fields(xName).Type = DAO.DataTypeEnum.dbDate Then col1.DataType = Type.GetType("System.DateTime")
+                    If RS.Fields(xName).Type = DAO.DataTypeEnum.dbLong Or RS.Fields(xName).Type = DAO.DataTypeEnum.dbCurrency Or RS.Fields(xName).Type = DAO.DataTypeEnum.dbSingle Or RS.Fields(xName).Type = DAO.DataTypeEnum.dbDouble Then col1.DataType = Type.GetType("System.Double")
+                    If RS.Fields(xName).Type = DAO.DataTypeEnum.dbBoolean Then col1.DataType = Type.GetType("System.Boolean")
+                    col1.ColumnName = xName
+                    dt1.Columns.Add(col1)
+                Next
+                dt1.Columns.Add("CoName", Type.GetType("System.String"))
+                pDS.Tables.Add(dt1)
+                SrchRow = 0
+                If RS.RecordCount > 0 Then
+                    RS.MoveFirst()
+                    Do While Not RS.EOF
+                        SrchRow = SrchRow + 1 : If SrchRow > MaxRecs Then Exit Do
+                        dr = dt1.NewRow()
+                        For Each fld In RS.Fields
+                            xName = fld.Name : dr(xName) = RS.Fields(xName).Value
+                        Next
+                        dr("CoName") = CoName
+                        dt1.Rows.Add(dr)
+                        RS.MoveNext()
+                    Loop
+                End If
 
-            RS.Close() : peachDB.Close() : activeDB.Close()
+            Finally
+                If RS IsNot Nothing Then RS.Close()
+                If peachDB IsNot Nothing Then peachDB.Close()
+                If activeDB IsNot Nothing Then activeDB.Close()
+            End Try
             CheckVELVATIXDatav30 = pDS.GetXml
 
         Catch ex As Exception
@@ -431,7 +438,12 @@ ex:
             Next
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            db_conn = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+            Dim csb As New OleDb.OleDbConnectionStringBuilder
+            csb.Provider = "Microsoft.JET.OLEDB.4.0"
+            csb.DataSource = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            db_conn = csb.ConnectionString
 
             Dim conn As New OleDb.OleDbConnection(db_conn)
             Dim Records As Integer
