@@ -18,7 +18,7 @@ Public Class PDARequest
             SrchSQL = Request.QueryString(0)
             DBLocation = Request.QueryString(1)
             db = Request.QueryString(2)
-            area = Request.QueryString(3)
+            If Request.QueryString.Count > 3 Then area = Request.QueryString(3) Else area = ""
         Else
             SrchSQL = "Select top 20 UID,Part,BarCode,Descr,Location,InStkQty,STUpdated from Product where (Part Like '1090*' or BarCode = 'spp') Order By Part"
             DBLocation = "c:\pbsvb"
@@ -70,7 +70,7 @@ Public Class PDARequest
             If p2 > 0 Then
                 sql = "Select Count (*) " & Mid(SrchSQL, p1, p2 - p1 - 1)
             Else
-                sql = "Select Count (*) " & Mid(SrchSQL, p1, 200)
+                sql = "Select Count (*) " & Mid(SrchSQL, p1)
             End If
             LangTbl = Dbs.OpenRecordset(sql)
             rowCount = 0
@@ -159,6 +159,7 @@ Public Class PDARequest
             GetDX = RetLang
 
         Catch ex As Exception
+            If Not Dbs Is Nothing Then Dbs.Close()
             Return "!" & ex.Message
         End Try
 
@@ -210,7 +211,7 @@ Public Class PDARequest
             If p2 > 0 Then
                 sql = "Select Count (*) " & Mid(SrchSQL, p1, p2 - p1 - 1)
             Else
-                sql = "Select Count (*) " & Mid(SrchSQL, p1, 200)
+                sql = "Select Count (*) " & Mid(SrchSQL, p1)
             End If
             LangTbl = Dbs.OpenRecordset(sql)
             rowCount = 0
@@ -310,6 +311,7 @@ Public Class PDARequest
             GetLDX = RetLang
 
         Catch ex As Exception
+            If Not Dbs Is Nothing Then Dbs.Close()
             Return "!" & ex.Message
         End Try
 
