@@ -93,11 +93,11 @@ Partial Public Class Online
 
     'create CSV file for peach orders
     Public Function UpdateCustomerOrderAsCSV(ByVal customerorderds As DataSet, ByVal OrderPath As String, ByVal PackSlipNo As String) As String
+        Dim FS As FileStream = Nothing
         Try
             Dim Part, VelvatixHeader, VelvatixHist As DataTable
             Dim RefPart, CustCode As String
             Dim Qty, Price, ExportLine As String
-            Dim FS As FileStream = Nothing
             Dim SW As StreamWriter
             Dim Rowcount As Integer
             Dim i As Integer
@@ -163,6 +163,7 @@ Partial Public Class Online
             UpdateCustomerOrderAsCSV = PackSlipNo
 
         Catch ex As Exception
+            If FS IsNot Nothing Then FS.Close()
             UpdateCustomerOrderAsCSV = "!" & ex.Message
         End Try
 
@@ -171,7 +172,7 @@ Partial Public Class Online
     ' updating method - called by the client app - uses xml style dataset
     <WebMethod()> _
     Public Function UpdateCustomerOrderDS(ByVal ds As DataSet, ByVal DBLocation As String) As String
-        If File.Exists("c:\pbsvb\peachordertest4.xml") Then
+        If ds.Tables.Count = 0 AndAlso File.Exists("c:\pbsvb\peachordertest4.xml") Then
             Dim xfile As System.IO.StreamReader = File.OpenText("c:\pbsvb\peachordertest4.xml")
             Dim xmlfile As String = xfile.ReadToEnd
             Dim Part As DataTable = New DataTable
