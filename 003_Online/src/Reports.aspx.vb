@@ -54,7 +54,11 @@ Partial Public Class Reports
         If Request.QueryString.Count > 1 Then
             SelRpt = xS(Request.QueryString(0))
             pBatchNo = xS(Request.QueryString(1))
-            velvatixData = xS(Request.QueryString(2))
+            If Request.QueryString.Count > 2 Then
+                velvatixData = xS(Request.QueryString(2))
+            Else
+                velvatixData = "c:\pbsvb"
+            End If
         Else
             SelRpt = "CustomerOrders"
             pBatchNo = "CO943"
@@ -67,38 +71,38 @@ Partial Public Class Reports
             rpt = 0
         End If
 
-        SQLStr = "Select name, address1, address2, address3, phone, fax, pricesupp, VelvatixDate, "
-        SQLStr = SQLStr & "TradNote1, TradNote2, TradNote3, TradNote4, SuppNote1, SuppNote2,Internet from Info"
-        selObject = "Info"
-        dsInfo = New DataSet
-        dsInfo = GetVELVATIXData(SQLStr, "info", velvatixData, 0, NoOfRecs)
-
-        SQLStr = "Select SOEmailFile, EmailInvoiceLayout, abn, packconversion from VelvatixInfo"
-        selObject = "VELVATIXInfo"
-        dsVELVATIXInfo = New DataSet
-        dsVELVATIXInfo = GetVELVATIXData(SQLStr, "pbsinfo", velvatixData, 0, NoOfRecs)
-
-        SQLStr = "Select ID, InvNo, DueDate, CustCode, Billto, Name, Address1, Address2, Address3, ShipDate, "
-        SQLStr = SQLStr & "DelNme, Delad1, Delad2, Delad3, SuppCode, Subtotal, Freight, GST, Total, Packslip, "
-        SQLStr = SQLStr & "OrderNo, Reference, PmtMethod, Courier, ConNote, Weight, Cartons, PackedBy, Message, "
-        SQLStr = SQLStr & "ChequeNo, Note1, BatchNo, Received, Discount, Date, Terms, JobNo, EnteredFrom, Abn, "
-        SQLStr = SQLStr & "Kilometers, Mech1, Mech2, Mech3, Mech4,Area,Salesman "
-        If Mid$(pBatchNo, 1, 2) = "SR" Then
-            SQLStr = SQLStr & "from Pbstrans where BatchNo = " & Val(Mid$(pBatchNo, 3, 20)) & ""
-        Else
-            SQLStr = SQLStr & "from Pbstrans where ID = '" & Replace(pBatchNo, "'", "''") & "'"
-        End If
-        dsInvoice = New DataSet
-        dsInvoice = GetVELVATIXData(SQLStr, "pbstrans", velvatixData, rpt, NoOfRecs)
-
-        SQLStr = "Select ID, Part, SuppPart, Desc, Ord, Supp, Price, PreTaxPrice, TaxPrice, "
-        SQLStr = SQLStr & "SalesTax, Nett, TaxCode, CutQty, Packsize, RefPrice, PartsLabour, BkOrd,Location,Lne,Disc "
-        SQLStr = SQLStr & "from Stktrans where ID = '" & Replace(pBatchNo, "'", "''") & "' "
-
-        dsStktrans = New DataSet
-        dsStktrans = GetVELVATIXData(SQLStr, "stktrans", velvatixData, rpt, NoOfRecs)
-
         Try
+            SQLStr = "Select name, address1, address2, address3, phone, fax, pricesupp, VelvatixDate, "
+            SQLStr = SQLStr & "TradNote1, TradNote2, TradNote3, TradNote4, SuppNote1, SuppNote2,Internet from Info"
+            selObject = "Info"
+            dsInfo = New DataSet
+            dsInfo = GetVELVATIXData(SQLStr, "info", velvatixData, 0, NoOfRecs)
+
+            SQLStr = "Select SOEmailFile, EmailInvoiceLayout, abn, packconversion from VelvatixInfo"
+            selObject = "VELVATIXInfo"
+            dsVELVATIXInfo = New DataSet
+            dsVELVATIXInfo = GetVELVATIXData(SQLStr, "pbsinfo", velvatixData, 0, NoOfRecs)
+
+            SQLStr = "Select ID, InvNo, DueDate, CustCode, Billto, Name, Address1, Address2, Address3, ShipDate, "
+            SQLStr = SQLStr & "DelNme, Delad1, Delad2, Delad3, SuppCode, Subtotal, Freight, GST, Total, Packslip, "
+            SQLStr = SQLStr & "OrderNo, Reference, PmtMethod, Courier, ConNote, Weight, Cartons, PackedBy, Message, "
+            SQLStr = SQLStr & "ChequeNo, Note1, BatchNo, Received, Discount, Date, Terms, JobNo, EnteredFrom, Abn, "
+            SQLStr = SQLStr & "Kilometers, Mech1, Mech2, Mech3, Mech4,Area,Salesman "
+            If Mid$(pBatchNo, 1, 2) = "SR" Then
+                SQLStr = SQLStr & "from Pbstrans where BatchNo = " & Val(Mid$(pBatchNo, 3, 20)) & ""
+            Else
+                SQLStr = SQLStr & "from Pbstrans where ID = '" & Replace(pBatchNo, "'", "''") & "'"
+            End If
+            dsInvoice = New DataSet
+            dsInvoice = GetVELVATIXData(SQLStr, "pbstrans", velvatixData, rpt, NoOfRecs)
+
+            SQLStr = "Select ID, Part, SuppPart, Desc, Ord, Supp, Price, PreTaxPrice, TaxPrice, "
+            SQLStr = SQLStr & "SalesTax, Nett, TaxCode, CutQty, Packsize, RefPrice, PartsLabour, BkOrd,Location,Lne,Disc "
+            SQLStr = SQLStr & "from Stktrans where ID = '" & Replace(pBatchNo, "'", "''") & "' "
+
+            dsStktrans = New DataSet
+            dsStktrans = GetVELVATIXData(SQLStr, "stktrans", velvatixData, rpt, NoOfRecs)
+
             Dim P As String
             P = System.AppDomain.CurrentDomain.BaseDirectory()
             Dim reportBase As String = Path.GetFullPath(P + "PeachReports\")
@@ -159,6 +163,8 @@ Partial Public Class Reports
         Dim rcs As DAO.Recordset
         Dim ProdCsgn As DAO.Recordset
         Dim Custy As DAO.Recordset
+        Dim dd As DAO.Database = Nothing
+        Dim DBO As DAO.Database = Nothing
         Dim CompanyName As String
         Dim warehouse As String
         'database search parameters added 18 November 2014'
@@ -181,8 +187,6 @@ Partial Public Class Reports
             End If
 
             CompanyName = ""
-            Dim dd As DAO.Database
-            Dim DBO As DAO.Database
 
             dd = velvatix.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True, "")
             DBO = velvatix.OpenDatabase(DBLocation & "\PBO.Mdb", , True, "")
@@ -201,6 +205,8 @@ Partial Public Class Reports
                 warehouse = rcs.Fields("CsgnWH").Value & ""
             End If
 
+            rcs.Close()
+            rcs = Nothing
             If PBO = 0 Then
                 rcs = dd.OpenRecordset(SrchSQL)
             Else
@@ -261,14 +267,14 @@ Partial Public Class Reports
                     rcs.MoveNext()
                 End While
             End If
-            rcs.Close()
-            dd.Close()
-            DBO.Close()
             Return ds
-        Catch ex As System.Exception
-            Dim ErrMsg As String
-            ErrMsg = ex.Message
-            Return ds
+        Finally
+            If Not rcs Is Nothing Then rcs.Close()
+            If Not rcd Is Nothing Then rcd.Close()
+            If Not ProdCsgn Is Nothing Then ProdCsgn.Close()
+            If Not Custy Is Nothing Then Custy.Close()
+            If Not dd Is Nothing Then dd.Close()
+            If Not DBO Is Nothing Then DBO.Close()
         End Try
     End Function
 #End Region
