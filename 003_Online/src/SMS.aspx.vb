@@ -6,12 +6,13 @@ Partial Public Class PeachSMS
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
 
-        If Request.QueryString.Count > 1 Then
+        If Not IsPostBack AndAlso Request.QueryString.Count > 1 Then
             If Trim(Request.QueryString(0)) > "" Then txtMobile.Text = Trim(Request.QueryString(0))
             If Trim(Request.QueryString(1)) > "" Then txtMessage.Text = Trim(Request.QueryString(1))
             If Request.QueryString.Count > 2 AndAlso Trim(Request.QueryString(2)) > "" Then txtUserName.Text = Trim(Request.QueryString(2))
-            If Request.QueryString.Count > 3 AndAlso Trim(Request.QueryString(3)) > "" Then txtPassword.Text = Trim(Request.QueryString(3))
         End If
+        ' a password box is not sent back to the browser, so its query value is put back on each postback
+        If Request.QueryString.Count > 3 AndAlso Trim(Request.QueryString(3)) > "" AndAlso txtPassword.Text = "" Then txtPassword.Text = Trim(Request.QueryString(3))
     End Sub
     Protected Sub btnSendSMS_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSendSMS.Click
 
