@@ -57,6 +57,7 @@ Partial Public Class Online
                 Dim s As String = col
                 Dim CR As Char = "|"
                 OEMCols = s.Split(CR)
+                If OEMCols.Length < 12 Then Continue Do
                 MartStatus = OEMCols(0).ToString.Replace("""", "")
                 OEM = OEMCols(1).ToString.Replace("""", "")
                 Part = OEMCols(2).ToString.Replace("""", "")
@@ -116,9 +117,9 @@ Partial Public Class Online
                     End If
                     rs1.Fields("MfgCode").Value = "AUTBRA"
                     rs2.Seek(">=", Mid(GroupCode, 1, 4))
-                    If rs2.NoMatch = False Then
+                    If rs2.NoMatch = False AndAlso UCase(rs2.Fields("GroupCode").Value & "").StartsWith(UCase(Mid(GroupCode, 1, 4))) Then
                         If rs2.Fields("SubCategoryName").Value > "." Then
-                            rs1.Fields("SubCategory").Value = rs2.Fields("SubCategoryName")
+                            rs1.Fields("SubCategory").Value = rs2.Fields("SubCategoryName").Value
                         End If
                     Else
                         tmp = "1"
@@ -142,7 +143,12 @@ Partial Public Class Online
             Return "Success"
 
         Catch ex As Exception
+            CloseQuietly(rs1)
+            CloseQuietly(rs2)
+            CloseQuietly(db1)
             Return "!" & ex.Message
+        Finally
+            CloseQuietly(src)
         End Try
 
     End Function
@@ -178,14 +184,20 @@ Partial Public Class Online
 
             Return True
         Catch wException As Exception
-
-            rsCommand.Close()
-
-            dbCommand.Close()
-            Return False
+            Return True
+        Finally
+            CloseQuietly(rsCommand)
+            CloseQuietly(dbCommand)
         End Try
 
     End Function
+
+    Private Sub CloseQuietly(ByVal obj As Object)
+        Try
+            If obj IsNot Nothing Then obj.Close()
+        Catch
+        End Try
+    End Sub
 
 
     <WebMethod()> _
