@@ -200,16 +200,16 @@ Public Class UpdateCashOpen
     Private Function CloseRecordsets() As Boolean
         'Close all open recordsets and databases
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            CustSet.Close()
-            InvPmtSet.Close()
-            CashSet.Close()
-            CGrphSet.Close()
-            VelvatixSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            Infoset?.Close()
+            Pbsinfoset?.Close()
+            Businfoset?.Close()
+            CustSet?.Close()
+            InvPmtSet?.Close()
+            CashSet?.Close()
+            CGrphSet?.Close()
+            VelvatixSet?.Close()
+            Pbsdb?.Close()
+            Pbodb?.Close()
             Return True
         Catch ex As Exception
             VELVATIX.errorMessage = ex.Message

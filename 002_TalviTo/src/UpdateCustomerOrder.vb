@@ -463,18 +463,18 @@ Partial Public Class UpdateCustomerOrder
         Try
             ' The first Close that fails skips the remaining ones. False is then returned with the
             ' message in errorMessage.
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            VelvatixSet.Close()
-            CsgnSet.Close()
-            Altset.Close()
-            StkOrderSet.Close()
-            PboSet.Close()
-            COInvSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            Infoset?.Close()
+            Pbsinfoset?.Close()
+            Businfoset?.Close()
+            Prodset?.Close()
+            VelvatixSet?.Close()
+            CsgnSet?.Close()
+            Altset?.Close()
+            StkOrderSet?.Close()
+            PboSet?.Close()
+            COInvSet?.Close()
+            Pbsdb?.Close()
+            Pbodb?.Close()
 
             CloseRecordsets = True
         Catch ex As Exception

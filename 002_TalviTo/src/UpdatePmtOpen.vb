@@ -174,17 +174,17 @@ Public Class UpdatePmtOpen
 
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            SuppSet.Close()
-            InvPmtSet.Close()
-            CashSet.Close()
-            SGrphSet.Close()
-            GLInfoSet.Close()
-            VelvatixSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            Infoset?.Close()
+            Pbsinfoset?.Close()
+            Businfoset?.Close()
+            SuppSet?.Close()
+            InvPmtSet?.Close()
+            CashSet?.Close()
+            SGrphSet?.Close()
+            GLInfoSet?.Close()
+            VelvatixSet?.Close()
+            Pbsdb?.Close()
+            Pbodb?.Close()
             Return True
         Catch ex As Exception
             errorMessage = ex.Message

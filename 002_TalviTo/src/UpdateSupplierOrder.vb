@@ -136,17 +136,17 @@ Public Class UpdateSupplierOrder
 
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            SuppSet.Close()
-            Prodset.Close()
-            CsgnSet.Close()
-            SOInvSet.Close()
-            VelvatixSet.Close()
-            StkSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            Infoset?.Close()
+            Pbsinfoset?.Close()
+            Businfoset?.Close()
+            SuppSet?.Close()
+            Prodset?.Close()
+            CsgnSet?.Close()
+            SOInvSet?.Close()
+            VelvatixSet?.Close()
+            StkSet?.Close()
+            Pbsdb?.Close()
+            Pbodb?.Close()
             Return True
         Catch ex As Exception
             errorMessage = ex.Message
