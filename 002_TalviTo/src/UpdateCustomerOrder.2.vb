@@ -26,9 +26,9 @@ Partial Public Class UpdateCustomerOrder
                 ' Nett is converted from text, so a non-numeric value throws and the whole update
                 ' returns False.
                 nett = Trim(getO(stkO, i, "Nett"))
-                ' Blank codes and codes sorting outside A to H by string comparison are totalled
-                ' under G.
-                If taxcode < "A" Or taxcode > "H" Then taxcode = "G"
+                ' Blank codes, codes sorting outside A to H by string comparison and longer codes
+                ' are totalled under G.
+                If taxcode < "A" Or taxcode > "H" Or Len(taxcode) > 1 Then taxcode = "G"
                 If taxcode = "A" Then taxA = taxA + nett
                 If taxcode = "B" Then taxB = taxB + nett
                 If taxcode = "C" Then taxC = taxC + nett

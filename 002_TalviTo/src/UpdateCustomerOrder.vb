@@ -418,6 +418,7 @@ Partial Public Class UpdateCustomerOrder
         Catch ex As Exception
             If DBBeginTrans = -1 Then
             End If
+            If w IsNot Nothing Then w.Close()
             CloseConnection()
             Status = "!" + ex.Message
         End Try
@@ -496,9 +497,9 @@ Partial Public Class UpdateCustomerOrder
             Else
                 ' Any QOType other than "Q", including empty, draws from the order series "O".
                 If QOType <> "Q" Then
-                    PackSlipNo = NextNumberSeriesDAO("O", -1)
+                    PackSlipNo = Mid(NextNumberSeriesDAO("O", -1), Len(Trim(Businfoset.Fields("Prefix").Value & "")) + 1)
                 Else
-                    PackSlipNo = NextNumberSeriesDAO("Q", -1)
+                    PackSlipNo = Mid(NextNumberSeriesDAO("Q", -1), Len(Trim(Businfoset.Fields("Prefix").Value & "")) + 1)
                 End If
             End If
 
@@ -519,9 +520,9 @@ Partial Public Class UpdateCustomerOrder
                 Return True
             Else
                 If QOType <> "Q" Then
-                    PackSlipNo = NextNumberSeriesSQL("O", -1)
+                    PackSlipNo = Mid(NextNumberSeriesSQL("O", -1), Len(Trim(getD("Select Prefix from BusInfo").Tables(0).Rows(0)("Prefix") & "")) + 1)
                 Else
-                    PackSlipNo = NextNumberSeriesSQL("Q", -1)
+                    PackSlipNo = Mid(NextNumberSeriesSQL("Q", -1), Len(Trim(getD("Select Prefix from BusInfo").Tables(0).Rows(0)("Prefix") & "")) + 1)
                 End If
             End If
 
