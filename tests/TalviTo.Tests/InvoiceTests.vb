@@ -7,11 +7,11 @@ Public Class InvoiceTests
     Private Const Lines As String = "Part|Desc|Supp|Bord|UnitCost|Price|Profit|Nett|SalesTax|RetailTax|TaxCode|UID|ID" & vbLf &
         "P100|Widget|2|0|5|10|10|20|2|0|G|0|{0}" & vbLf & "P200|Gadget|1|0|4|10|6|10|1|0|G|0|"
 
-    Private Shared Function Post(folder As String, invType As String, id As String) As String
+    Private Shared Function Post(folder As String, invType As String, id As String, Optional body As String = Lines) As String
         Dim ie As New TalviTo.UpdateInvoice
         ie.dbLocation = folder
         ie.dxTransaction = Dx(Header & vbLf & "C001|C001|Acme Pty Ltd|" & invType & "||||1|30|3|0|0|33|15/03/2024|15/04/2024|15/03/2024||||JS|Test invoice" &
-                              vbLf & vbLf & String.Format(Lines, id))
+                              vbLf & vbLf & String.Format(body, id))
         ie.PostingUID = 0
         ie.ProcessTransaction()
         Return ie.Status
@@ -42,6 +42,10 @@ Public Class InvoiceTests
         Assert.Equal("2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT RfcQty FROM Stktrans WHERE ID='IE101' AND Part='P100';"))
         Assert.Equal("IE" & vbLf & "IE", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT CAST(LastPostingUID AS INTEGER) FROM BusInfo;"))
+
+        ' A labour line with no part counts as labour, the rest as parts.
+        Assert.Equal("Completed...", Post(f, "I", "", Lines.Replace("P200|Gadget|1|0|4|10|6|10|1|0|G", "|Labour|1|0|0|10|10|10|1|0|L")))
+        Assert.Equal("10|20", Sqlite(f, "VELVATIX.Mdb", "SELECT Labour, Parts FROM Pbstrans WHERE ID='IE102';"))
     End Sub
 
 End Class

@@ -29,7 +29,7 @@ Public Class SalesTests
     <Fact>
     Public Sub PosInvoicePostsStockCustomerAndHeader()
         Dim f As String = Folder()
-        Dim text As String = Dx(PosHeader & vbLf & "I|C001|Acme Ltd|100|10|110|0|110|1||15/03/2024|0|0|0|AB - Alan|||||" & vbLf & vbLf & PosLines)
+        Dim text As String = Dx(PosHeader & vbLf & "I|C001|Acme Ltd|100|10|110|0|110|1||15/03/2024||0|0|AB - Alan|||||" & vbLf & vbLf & PosLines)   ' no deposit
         Dim status As String = Run(New TalviTo.UpdatePOS, f, text)
         Assert.False(status.StartsWith("!"), status)
         Assert.Equal("101|51", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo, Recbatchno FROM Info;"))
@@ -38,6 +38,16 @@ Public Class SalesTests
         Assert.Equal("IE101|110|0", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
         Assert.Equal("100", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd FROM Customer WHERE CustCode='C001';"))
         Assert.Equal("POS", Sqlite(f, "VELVATIXPost.Mdb", "SELECT TransactionType FROM PostData;"))
+    End Sub
+
+    <Fact>
+    Public Sub PosCreditTakesTheTaxOutOfFreightOnce()
+        Dim f As String = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE BusInfo SET POSFreightincGST=-1;")
+        Dim text As String = Dx(PosHeader & vbLf & "I|C001|Acme Ltd|100|10|121|11|121|1|CREDIT|15/03/2024|0|0|0|AB - Alan|||||" & vbLf & vbLf & PosLines)
+        Dim status As String = Run(New TalviTo.UpdatePOS, f, text)
+        Assert.False(status.StartsWith("!"), status)
+        Assert.Equal("-10.0", Sqlite(f, "VELVATIX.Mdb", "SELECT ROUND(Freight, 2) FROM Pbstrans;"))
     End Sub
 
     <Fact>
@@ -75,6 +85,7 @@ Public Class SalesTests
     <Fact>
     Public Sub CustomerOrderPostsOrderLines()
         Dim f As String = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE BusInfo SET Prefix='INV';")   ' the prefix does not enter the slip number
         Dim text As String = Dx("QOType|CustCode|Name|BillTo|SubTotal|SalesTax|Total|Freight|DueDate|OrderNo|RefNote|SalesMan|Recall|RetrievedFromQuote|PackSlipNo|CsgnList|CsgnFrom|StockOrder|Hold|Cut|UserID" & vbLf &
             "O|C001|Acme Ltd|C001|100|10|110|0|20/03/2024|PO-8|ref1|AB|||0|||0|0|0|U1" & vbLf & vbLf &
             "Part|Desc|Ord|Supp|BOrd|Price|Nett|Lne|TaxCode|SalesTax|UnitCost|Profit|UID|Status|Weight" & vbLf &

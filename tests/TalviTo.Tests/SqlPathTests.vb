@@ -59,17 +59,24 @@ Public Class SqlPathTests
             "UPDATE Info SET VelvatixDate='2024-03-15 00:00:00', CsgnWH='WH', InvoiceNo=100, CreditNo=500, Recbatchno=50, PeriodNo=3, YearNo=2024;" &
             "INSERT INTO Customer (CustCode, Name) VALUES ('C001','Acme Pty Ltd');" &
             "INSERT INTO Product (Part, Descr, InStkQty, AveCost) VALUES ('P100','Widget',10,5),('P200','Gadget',5,4);")
-        Dim status As String = Run(New TalviTo.UpdateInvoice, Dx(
+        Dim text As String =
             "CustCode|BillTo|Name|InvType|Recall|CsgnIE|CsgnList|AdjustStock|SubTotal|SalesTax|Freight|FreightSalesTax|Total|EntryDate|PayDate|DueDate|PackSlip|OrderNo|TaxNumber|SalesMan|Note" & vbLf &
             "C001|C001|Acme Pty Ltd|I||||1|30|3|0|0|33|15/03/2024|15/04/2024|15/03/2024||||JS|Test invoice" & vbLf & vbLf &
             "Part|Desc|Supp|Bord|UnitCost|Price|Profit|Nett|SalesTax|RetailTax|TaxCode|UID|ID" & vbLf &
-            "P100|Widget|2|0|5|10|10|20|2|0|G|0|" & vbLf & "P200|Gadget|1|0|4|10|6|10|1|0|G|0|"))
+            "P100|Widget|2|0|5|10|10|20|2|0|G|0|" & vbLf & "P200|Gadget|1|0|4|10|6|10|1|0|G|0|"
+        Dim status As String = Run(New TalviTo.UpdateInvoice, Dx(text))
         Assert.True(status = "Completed...", status)
         Assert.Equal("101|51", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo, Recbatchno FROM Info;"))
         Assert.Equal("8.0|2.0" & vbLf & "4.0|1.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, SalQtyMtd FROM Product ORDER BY Part;"))
         Assert.Equal("30|33", Sqlite(f, "VELVATIX.Mdb", "SELECT SalValMtd, Total FROM Customer WHERE CustCode='C001';"))
         Assert.Equal("IE101|I|33|33", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Status, Total, UnPaid FROM Pbstrans;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM Stktrans WHERE ID='IE101' AND TrnType='IE';"))
+        ' A credit note for P100 against IE101, its second line labour with no part.
+        status = Run(New TalviTo.UpdateInvoice, Dx(text.Replace("|I||", "|C||").Replace("G|0|" & vbLf, "G|0|IE101" & vbLf).Replace("P200|Gadget|1|0|4|10|6|10|1|0|G", "|Labour|1|0|0|10|10|10|1|0|L")))
+        Assert.True(status = "Completed...", status)
+        Assert.Equal("0.0|0", Sqlite(f, "VELVATIX.Mdb", "SELECT SalesQty, SalesVal FROM ProdGrph WHERE Part='P100';"))
+        Assert.Equal("2.0", Sqlite(f, "VELVATIX.Mdb", "SELECT RfcQty FROM Stktrans WHERE ID='IE101' AND Part='P100';"))
+        Assert.Equal("-10|-20", Sqlite(f, "VELVATIX.Mdb", "SELECT Labour, Parts FROM Pbstrans WHERE ID='IE501';"))
     End Sub
 
     <Fact>
@@ -89,7 +96,7 @@ Public Class SqlPathTests
         Assert.Equal("201|51", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlipNo, Recbatchno FROM Info;"))
         Assert.Equal("2.0|66" & vbLf & "1.0|44", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty, CustOrdVal FROM Product ORDER BY Part;"))
         Assert.Equal("2", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM COInv WHERE CustCode='C001' AND PackSlip='201';"))
-        Assert.Equal("CO201|110", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total FROM Pbstrans;"))
+        Assert.Equal("CO201|110|2024-03-15 00:00:00", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, EntryTime FROM Pbstrans;"))
         Assert.Equal("CO201|P1" & vbLf & "CO201|P2", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Part FROM Stktrans ORDER BY Lne;"))
     End Sub
 

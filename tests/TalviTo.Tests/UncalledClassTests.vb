@@ -38,6 +38,7 @@ Public Class UncalledClassTests
     <Fact>
     Public Sub CustomerDiscountPostsACreditRow()
         Dim f As String = Folder()
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE BusInfo SET Prefix='INV';")   ' the prefix does not enter the credit number
         Dim status As String = Run(New TalviTo.UpdateDiscount, f,
             Dx("TransactionType|CustCode|Name|Discount|Date|CsgnIE|VELVATIXUser" & vbLf & "CR|C001|Acme|11|20/03/2024||web" & vbLf & vbLf & "ID" & vbLf & "X1"))
         Assert.Equal("Completed...", status)
@@ -52,11 +53,11 @@ Public Class UncalledClassTests
     Public Sub SupplierDiscountPostsAGoodsInRow()
         Dim f As String = Folder()
         Dim status As String = Run(New TalviTo.UpdateDiscount, f,
-            Dx("TransactionType|SuppCode|Name|Discount|Date|CsgnGI" & vbLf & "SP|S001|Widgets Ltd|22|20/03/2024|" & vbLf & vbLf & "ID" & vbLf & "X1"))
+            Dx("TransactionType|SuppCode|Name|Discount|Date|CsgnGI|VELVATIXUser" & vbLf & "SP|S001|Widgets Ltd|22|20/03/2024||web" & vbLf & vbLf & "ID" & vbLf & "X1"))
         Assert.Equal("Completed...", status)
         Assert.Equal("500|42", Sqlite(f, "VELVATIX.Mdb", "SELECT CreditNo, Recbatchno FROM Info;"))
-        Assert.Equal("GI42|S001|GI|Disc|5-100|-22|-2|SP", Sqlite(f, "VELVATIX.Mdb",
-            "SELECT ID, SuppCode, TrnType, InvNo, GLCode, Total, GST, Enteredfrom FROM Pbstrans;"))
+        Assert.Equal("GI42|S001|GI|Disc|5-100|-22|-2|SP|web", Sqlite(f, "VELVATIX.Mdb",
+            "SELECT ID, SuppCode, TrnType, InvNo, GLCode, Total, GST, Enteredfrom, UserID FROM Pbstrans;"))
         Assert.Equal("GI42|Discount Received|-20", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Desc, Price FROM Stktrans;"))
     End Sub
 
