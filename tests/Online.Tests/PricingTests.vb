@@ -44,6 +44,14 @@ Public Class PricingTests
         Assert.Equal(0, ds.Tables.Count)
     End Sub
 
+    ' A line whose part has no Product row comes back without a price; the others are still priced.
+    <Fact>
+    Public Sub LineWithoutProductHasNoPrice()
+        Dim d = Seed("A", "insert into Stktrans(UID,ID,Part) values(1,'IE1','ZZ'),(2,'IE1','A1');")
+        Dim t = New Global.Online.Online().GetProductPriceDS("Select Part from Stktrans order by UID", "Lines", d, "C1", 10).Tables(0)
+        Assert.Equal({"ZZ", DBNull.Value, "A1", 10.5}, t.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+    End Sub
+
     Private Shared Function StatusRows(ParamArray rows As String()()) As DataSet
         Dim ds As New DataSet
         Dim t = ds.Tables.Add("Lines")

@@ -59,6 +59,18 @@ Public Class QueryTests
         Assert.Equal("", o.GetF11("Select Part from Product where Part='ZZ'", d, False))
     End Sub
 
+    ' A WHERE over 200 characters and no ORDER BY: the count query keeps all of it.
+    <Fact>
+    Public Sub LongWhereIsCountedWhole()
+        Dim d = Seed()
+        Dim o As New Global.Online.Online()
+        Dim q = "Select Part from Product where " & String.Join(" or ", Enumerable.Repeat("Part='A1'", 20))
+        Assert.Equal(Dx("RecordCount|Part" & vbLf & "1|10" & vbLf & "1|A1"), o.GetDSX(q, d, "VELVATIX.Mdb"))
+        Assert.Equal(Dx("1|" & vbLf & "A1|"), o.GetF11(q, d, True))
+        Assert.All({o.GetPDX(q, d, "VELVATIX.Mdb"), o.GetLDX(q, d, "VELVATIX.Mdb"), o.GetFieldsDX(q, d, "VELVATIX.Mdb"), o.receivedx(q, d, True), o.receiverefdx(q.Replace("Product", "RefPart"), d, True),
+                    o.GetXMLData(q, d, "VELVATIX.Mdb"), New Global.Online.PeachData().GetXMLData(q, d, "VELVATIX.Mdb")}, Sub(a) Assert.DoesNotContain("!", a))
+    End Sub
+
     <Fact>
     Public Sub IDXGivesHeaderAndLines()
         Dim ans = New Global.Online.Online().GetIDX("IE200", Seed(), "VELVATIX.Mdb").Split({"~~"}, StringSplitOptions.None)
@@ -74,6 +86,13 @@ Public Class QueryTests
         Assert.Equal(xml, New Global.Online.Online().GetXMLData(Sql, d, "VELVATIX.Mdb"))
         Assert.Equal(xml, New Global.Online.PeachData().GetXMLData(Sql, d, "VELVATIX.Mdb"))
         Assert.StartsWith("!", New Global.Online.PeachData().GetXMLData(Sql, d, "Nothing.Mdb"))
+        Sqlite(d, "VELVATIX.Mdb", "update Product set Descr='Nuts & Bolts' where Part='A1';")
+        Dim q = "Select Descr from Product where Part='A1'"
+        For Each x In {New Global.Online.Online().GetXMLData(q, d, "VELVATIX.Mdb"), New Global.Online.PeachData().GetXMLData(q, d, "VELVATIX.Mdb")}
+            Dim doc As New Xml.XmlDocument
+            doc.LoadXml(x)
+            Assert.Equal("Nuts & Bolts", doc.InnerText)
+        Next
     End Sub
 
     ' An invoice line's price keeps its cents; its quantity stays whole.

@@ -27,23 +27,25 @@ Public Class StocktakeTests
         Dim ds = o.GetPDAStocktake(sql, f, 50, "NSW")
         Assert.Equal("P1|3", ds.Tables("Product").Rows(0)("Part") & "|" & ds.Tables("Product").Rows(0)("InStkQty"))
         Assert.Equal("InvalidArea", o.GetPDAStocktake(sql, f, 50, "ZZ").DataSetName)
-        Dim xml = "{NewDataSet}{T}{UID}1{/UID}{Part}P1{/Part}{InStkQty}8{/InStkQty}{MinLvlQty}2{/MinLvlQty}{MaxLvlQty}20{/MaxLvlQty}{Location}A1{/Location}{/T}{/NewDataSet}"
+        Dim xml = "{NewDataSet}{T}{UID}1{/UID}{Part}P1{/Part}{InStkQty}8{/InStkQty}{MinLvlQty}2{/MinLvlQty}{MaxLvlQty}20{/MaxLvlQty}{Location}A1{/Location}{/T}{T}{UID}1{/UID}{Part}P1{/Part}{InStkQty}8{/InStkQty}{/T}{/NewDataSet}"
         Assert.Equal("Success", o.UpdatePDAStocktake(xml, f, "", False))
         Assert.Equal("8.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product"))
-        Assert.Equal("ST|P1|-2.0|8.0|PDA", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType,Part,Supp,WHQty,EnteredFrom FROM Stktrans"))
+        Assert.Equal("ST|P1|-2.0|8.0|PDA" & vbLf & "ST|P1|0.0|8.0|PDA", Sqlite(f, "VELVATIX.Mdb", "SELECT TrnType,Part,Supp,WHQty,EnteredFrom FROM Stktrans"))
         Assert.Equal("Success", o.UpdatePDAStocktake(xml.Replace("{InStkQty}8", "{InStkQty}4"), f, "NSW", True))
-        Assert.Equal("7.0|14.0", Sqlite(f, "VELVATIX.Mdb", "SELECT (SELECT InStkQty FROM ProdCsgn WHERE Area='NSW'),InStkQty FROM Product"))
+        Assert.Equal("11.0|18.0", Sqlite(f, "VELVATIX.Mdb", "SELECT (SELECT InStkQty FROM ProdCsgn WHERE Area='NSW'),InStkQty FROM Product"))
     End Sub
 
     <Fact>
     Public Sub LocationStocktakeCountsTheBin()
         Dim f = Folder()
         Dim o As New Online.Online()
-        Dim xml = "{NewDataSet}{T}{UID}1{/UID}{Part}P1{/Part}{InStkQty}4{/InStkQty}{Descr}Gizmo{/Descr}{/T}{/NewDataSet}"
+        Dim xml = "{NewDataSet}{T}{UID}1{/UID}{Part}P1{/Part}{InStkQty}4{/InStkQty}{Descr}Gizmo{/Descr}{Markup}4.5{/Markup}{/T}{T}{UID}0{/UID}{Part}P2{/Part}{InStkQty}3{/InStkQty}{Descr}Gadget{/Descr}{/T}{/NewDataSet}"
         Assert.Equal("Success", o.UpdateLocationStocktake(xml, "Product", f, "BIN1"))
-        Assert.Equal("Gizmo|2024-03-01 00:00:00", Sqlite(f, "VELVATIX.Mdb", "SELECT Descr,STUpdated FROM Product"))
-        Assert.Equal("P1||BIN1|4.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,CsgnArea,Location,InStkQty FROM ProdLcn"))
-        Assert.Contains("<InStkQty>4</InStkQty>", o.GetLocationStocktake("Select UID, Part, InStkQty from Product", "Product", f, "BIN1", 10))
+        Assert.Equal("P1|Gizmo|2024-03-01 00:00:00" & vbLf & "P2|Gadget|2024-03-01 00:00:00", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Descr,STUpdated FROM Product ORDER BY Part"))
+        Assert.Equal("P1||BIN1|4.0" & vbLf & "P2||BIN1|3.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,CsgnArea,Location,InStkQty FROM ProdLcn ORDER BY Part"))
+        Dim ans = o.GetLocationStocktake("Select UID, Part, InStkQty, Markup from Product where Part='P1'", "Product", f, "BIN1", 10)
+        Assert.Contains("<InStkQty>4</InStkQty>", ans)
+        Assert.Contains("<Markup>4.5</Markup>", ans)
     End Sub
 
     <Fact>

@@ -44,9 +44,9 @@ Public Class StorePostingTests
         Assert.Equal("C2|New Buyer|NSW|50|20|55", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Name,Area,SalValMtd,PftValMtd,Total FROM Customer WHERE CustCode='C2'"))
         Assert.Equal("C2|2024|1|50", Sqlite(f, "VELVATIX.Mdb", "SELECT CustCode,Year,Month,SalesVal FROM CustGrph"))
         Assert.Equal("IE900|NSW|NSW", Sqlite(f, "VELVATIX.Mdb", "SELECT ID,Source,Area FROM Pbstrans WHERE ID='IE900'"))
-        Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|Lne|TrnType|Source|PartsLabour|Part|Supp|Nett|DueDate" & vbLf & "1|IE900|1|IE|STAT|P|A1|2|30|15/01/2024"), "Stktrans", "IDLine", 2, "NSW", f))
-        Assert.Equal("A1|NSW|3.0", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,InStkQty FROM ProdCsgn WHERE Area='NSW'"))
-        Assert.Equal("18.0|30", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,SalValMtd FROM Product"))
+        Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|Lne|TrnType|Source|PartsLabour|Part|Supp|Nett|SalesTax|DueDate" & vbLf & "1|IE900|1|IE|STAT|P|A1|2|30|3|15/01/2024"), "Stktrans", "IDLine", 2, "NSW", f))
+        Assert.Equal("A1|NSW|3.0|27", Sqlite(f, "VELVATIX.Mdb", "SELECT Part,Area,InStkQty,SalValMtd FROM ProdCsgn WHERE Area='NSW'"))
+        Assert.Equal("18.0|27", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,SalValMtd FROM Product"))
     End Sub
 
     <Fact>
@@ -56,9 +56,9 @@ Public Class StorePostingTests
         Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|TrnType|Source|SuppCode|Name|SubTotal|UnPaid|DueDate" & vbLf & "1|GI700|GI|STAT|S1||40|44|15/01/2024" & vbLf & "2|GI701|GI|STAT|S2|Parts Co|10|11|15/01/2024"), "Pbstrans", "ID", 1, "NSW", f))
         Assert.Equal("S1|Supplies|40|124" & vbLf & "S2|Parts Co|10|11", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode,Name,PurValMtd,Total FROM Supplier ORDER BY SuppCode"))
         Assert.Equal("S1|2024|1|40" & vbLf & "S2|2024|1|10", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppCode,Year,Month,PurchVal FROM SuppGrph ORDER BY SuppCode"))
-        Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|Lne|TrnType|Source|PartsLabour|Part|Supp|Nett|Cost|DueDate" & vbLf & "1|GI700|1|GI|STAT|P|A1|4|40|10|15/01/2024"), "Stktrans", "IDLine", 2, "NSW", f))
+        Assert.Equal("Success", o.UpdateDX(Dx("Row|ID|Lne|TrnType|Source|PartsLabour|Part|Supp|Nett|Cost|Price|DueDate" & vbLf & "1|GI700|1|GI|STAT|P|A1|4|40|10|10|15/01/2024"), "Stktrans", "IDLine", 2, "NSW", f))
         Assert.Equal("9.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area='NSW'"))
-        Assert.Equal("24.0|40", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,PurValMtd FROM Product"))
+        Assert.Equal("24.0|40|5.8333", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty,PurValMtd,printf('%.4f',AveCost) FROM Product"))
     End Sub
 
     <Fact>
