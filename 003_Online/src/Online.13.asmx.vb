@@ -342,15 +342,4 @@ Partial Public Class Online
         End Try
     End Function
 
-    Private Sub CloseQuietly(ByVal rst As DAO.Recordset, ByVal dbs As DAO.Database)
-        Try
-            If rst IsNot Nothing Then rst.Close()
-        Catch
-        End Try
-        Try
-            If dbs IsNot Nothing Then dbs.Close()
-        Catch
-        End Try
-    End Sub
-
 End Class

@@ -130,9 +130,7 @@ Partial Public Class Online
         Catch ex As Exception
             Dim ErrMsg As String = ex.Message
             ds.DataSetName = "!" & Mid(ErrMsg, 1, 100)
-            CloseDaoRecordset(tbl)
-            CloseDaoDatabase(dbVELVATIX)
-            CloseDaoDatabase(dbPBO)
+            CloseQuietly(tbl, dbVELVATIX, dbPBO)
             GetVELVATIXData = ds
         End Try
     End Function
@@ -314,33 +312,10 @@ Partial Public Class Online
         Catch ex As Exception
             Dim ErrMsg As String = ex.Message
             ds.DataSetName = "!" & Mid(ErrMsg, 1, 100)
-            CloseDaoRecordset(PriceRS)
-            CloseDaoRecordset(tbl)
-            CloseDaoRecordset(InfoRS)
-            CloseDaoRecordset(VELVATIXInfoRS)
-            CloseDaoRecordset(CustRS)
-            CloseDaoRecordset(ProdRS)
-            CloseDaoDatabase(dbVELVATIX)
-            CloseDaoDatabase(dbPBO)
+            CloseQuietly(PriceRS, tbl, InfoRS, VELVATIXInfoRS, CustRS, ProdRS, dbVELVATIX, dbPBO)
             GetProductPriceDS = ds
         End Try
     End Function
-
-    Private Sub CloseDaoRecordset(ByVal rs As Recordset)
-        If rs Is Nothing Then Return
-        Try
-            rs.Close()
-        Catch
-        End Try
-    End Sub
-
-    Private Sub CloseDaoDatabase(ByVal db As Database)
-        If db Is Nothing Then Return
-        Try
-            db.Close()
-        Catch
-        End Try
-    End Sub
 
 #End Region
 

@@ -66,16 +66,14 @@ Partial Public Class Online
                 If rousr.RecordCount = 0 Then
                     DsName = "InvalidArea"
                     MyDs = New DataSet(DsName)
-                    CloseRecordsets(rousr, RO, rocsgn)
-                    CloseDatabases(dbpbs, dbpbo)
+                    CloseQuietly(rousr, RO, rocsgn, dbpbs, dbpbo)
                     Return MyDs
                 End If
             End If
             If RO.Fields("CsgnYN").Value = True And WHArea = "" Then
                 DsName = "SelectArea"
                 MyDs = New DataSet(DsName)
-                CloseRecordsets(rousr, RO, rocsgn)
-                CloseDatabases(dbpbs, dbpbo)
+                CloseQuietly(rousr, RO, rocsgn, dbpbs, dbpbo)
                 Return MyDs
             End If
 
@@ -185,8 +183,7 @@ Partial Public Class Online
 
             Dim msg As String
             msg = ex.Message
-            CloseRecordsets(rousr, RO, rocsgn)
-            CloseDatabases(dbpbs, dbpbo)
+            CloseQuietly(rousr, RO, rocsgn, dbpbs, dbpbo)
             MyDs.DataSetName = "!" & Mid(msg, 1, 100)
 
             Return MyDs
@@ -324,8 +321,7 @@ Partial Public Class Online
 
         Catch ex As Exception
             If transOpen = -1 Then MyDb.Rollback()
-            CloseRecordsets(rsInfo, ProdEx, rProdCsgn)
-            CloseDatabases(dbpbs)
+            CloseQuietly(rsInfo, ProdEx, rProdCsgn, dbpbs)
             Return ("!" & ex.Message)
         End Try
 
@@ -428,23 +424,5 @@ Partial Public Class Online
         End Try
 
     End Function
-
-    Private Sub CloseRecordsets(ByVal ParamArray sets() As DAO.Recordset)
-        For Each r As DAO.Recordset In sets
-            Try
-                If r IsNot Nothing Then r.Close()
-            Catch
-            End Try
-        Next
-    End Sub
-
-    Private Sub CloseDatabases(ByVal ParamArray dbs() As DAO.Database)
-        For Each d As DAO.Database In dbs
-            Try
-                If d IsNot Nothing Then d.Close()
-            Catch
-            End Try
-        Next
-    End Sub
 
 End Class

@@ -263,11 +263,7 @@ Partial Public Class Online
 
         Catch ex As Exception
 
-            CloseRec(cs)
-            CloseRec(cg)
-            CloseRec(pg)
-            CloseRec(p)
-            CloseRec(info)
+            CloseQuietly(cs, cg, pg, p, info)
 
             ' A failure returns the message with a leading "!" in place of "Success".
             Return "!" & ex.Message
@@ -275,14 +271,6 @@ Partial Public Class Online
         End Try
 
     End Function
-
-    Private Sub CloseRec(ByVal rs As DAO.Recordset)
-        If rs Is Nothing Then Exit Sub
-        Try
-            rs.Close()
-        Catch
-        End Try
-    End Sub
 
 
 #End Region

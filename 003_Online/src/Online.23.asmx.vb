@@ -75,12 +75,7 @@ Partial Public Class Online
                         Else
                             .Rollback()
                             UpdateLocationStocktake = "Error - No Matching UID - " & dt.Rows(j).Item("UID")
-                            CloseRecordset(rsSrch)
-                            CloseRecordset(rsStktrans)
-                            CloseRecordset(rsInfo)
-                            CloseRecordset(rsVelvatixInfo)
-                            CloseRecordset(rsProdLcn)
-                            CloseDatabase(dbsVELVATIX)
+                            CloseQuietly(rsSrch, rsStktrans, rsInfo, rsVelvatixInfo, rsProdLcn, dbsVELVATIX)
                             Exit Function
                         End If
                     End If
@@ -148,12 +143,7 @@ Partial Public Class Online
             End With
         Catch ex As Exception
             If i = -1 Then eng.Rollback()
-            CloseRecordset(rsSrch)
-            CloseRecordset(rsStktrans)
-            CloseRecordset(rsInfo)
-            CloseRecordset(rsVelvatixInfo)
-            CloseRecordset(rsProdLcn)
-            CloseDatabase(dbsVELVATIX)
+            CloseQuietly(rsSrch, rsStktrans, rsInfo, rsVelvatixInfo, rsProdLcn, dbsVELVATIX)
             UpdateLocationStocktake = ex.Message
         End Try
     End Function
@@ -305,25 +295,8 @@ Partial Public Class Online
             End With
         Catch ex
             s = ex.Message
-            CloseRecordset(rsSrch)
-            CloseRecordset(rsInfo)
-            CloseRecordset(rsProdLcn)
-            CloseDatabase(db)
+            CloseQuietly(rsSrch, rsInfo, rsProdLcn, db)
             GetLocationStocktake = "!" & s
         End Try
     End Function
-
-    Private Sub CloseRecordset(ByVal rs As Recordset)
-        Try
-            If Not rs Is Nothing Then rs.Close()
-        Catch
-        End Try
-    End Sub
-
-    Private Sub CloseDatabase(ByVal db As Database)
-        Try
-            If Not db Is Nothing Then db.Close()
-        Catch
-        End Try
-    End Sub
 End Class

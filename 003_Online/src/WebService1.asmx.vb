@@ -143,9 +143,7 @@ Partial Public Class Online
             Return "Success"
 
         Catch ex As Exception
-            CloseQuietly(rs1)
-            CloseQuietly(rs2)
-            CloseQuietly(db1)
+            CloseQuietly(rs1, rs2, db1)
             Return "!" & ex.Message
         Finally
             CloseQuietly(src)
@@ -186,17 +184,18 @@ Partial Public Class Online
         Catch wException As Exception
             Return True
         Finally
-            CloseQuietly(rsCommand)
-            CloseQuietly(dbCommand)
+            CloseQuietly(rsCommand, dbCommand)
         End Try
 
     End Function
 
-    Private Sub CloseQuietly(ByVal obj As Object)
-        Try
-            If obj IsNot Nothing Then obj.Close()
-        Catch
-        End Try
+    Private Sub CloseQuietly(ByVal ParamArray objs() As Object)
+        For Each obj As Object In objs
+            Try
+                If obj IsNot Nothing Then obj.Close()
+            Catch
+            End Try
+        Next
     End Sub
 
 
