@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Issue 10: the generic OleDb / SQL CE queries (GetCDX both ways, GetCDS, GetCData, UpdateCDX), the parts
+' The generic OleDb / SQL CE queries (GetCDX both ways, GetCDS, GetCData, UpdateCDX), the parts
 ' catalogues (GetCatalogListDX, GetCatalogs) and the reference-part search (GetRefPartsSQLDX), called as the service does.
 Public Class CatalogueTests
 
