@@ -686,20 +686,10 @@ Partial Public Class UpdateInvoice
         End Try
     End Function
 
-    Private Sub CloseDAO(ByVal rs As Recordset, ByRef failed As Boolean)
-        If rs Is Nothing Then Return
+    Private Sub CloseDAO(ByVal obj As Object, ByRef failed As Boolean)
+        If obj Is Nothing Then Return
         Try
-            rs.Close()
-        Catch ex As Exception
-            If Not failed Then errorMessage = ex.Message
-            failed = True
-        End Try
-    End Sub
-
-    Private Sub CloseDAO(ByVal db As Database, ByRef failed As Boolean)
-        If db Is Nothing Then Return
-        Try
-            db.Close()
+            obj.Close()
         Catch ex As Exception
             If Not failed Then errorMessage = ex.Message
             failed = True

@@ -126,14 +126,7 @@ Partial Public Class Online
         Catch ex As Exception
             tt1 = "!" & ex.Message
             receivedx = tt1
-            Try
-                If rst IsNot Nothing Then rst.Close()
-            Catch
-            End Try
-            Try
-                If dbP IsNot Nothing Then dbP.Close()
-            Catch
-            End Try
+            CloseQuietly(rst, dbP)
         End Try
 
     End Function
@@ -251,14 +244,7 @@ Partial Public Class Online
         Catch ex As Exception
             tt1 = "!" & ex.Message
             receiverefdx = tt1
-            Try
-                If rst IsNot Nothing Then rst.Close()
-            Catch
-            End Try
-            Try
-                If dbP IsNot Nothing Then dbP.Close()
-            Catch
-            End Try
+            CloseQuietly(rst, dbP)
         End Try
 
     End Function

@@ -214,13 +214,7 @@ Public Function UpdatePDAStocktake(ByVal xmlp As String, ByVal DBLocation As Str
 
         Catch err As Exception
             If cnt = -1 Then db.Rollback()
-            If Not ProdRs Is Nothing Then ProdRs.Close()
-            If Not ProdCsgnRs Is Nothing Then ProdCsgnRs.Close()
-            If Not ProdRs2 Is Nothing Then ProdRs2.Close()
-            If Not StkTransRs Is Nothing Then StkTransRs.Close()
-            If Not InfoRs Is Nothing Then InfoRs.Close()
-            If Not VelvatixInfoRs Is Nothing Then VelvatixInfoRs.Close()
-            If Not pdb Is Nothing Then pdb.Close()
+            CloseQuietly(ProdRs, ProdCsgnRs, ProdRs2, StkTransRs, InfoRs, VelvatixInfoRs, pdb)
             res = err.Message
         End Try
         UpdatePDAStocktake = res
