@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Product imports into RefPart and their progress (WebService1, Online.25), as the web service calls them.
+' Product imports into RefPart and their progress (ImportProducts, ImportDTSProducts), as the web service calls them.
 ' Progress.mdb is opened from the application folder, here the test bin folder.
 Public Class ImportTests
 

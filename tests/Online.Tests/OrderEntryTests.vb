@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Order and invoice entry (Online.8, 9, 11, 25, POL), called as the web service calls them.
+' Order and invoice entry (supplier and customer orders, invoices, order files, POL), called as the web service calls them.
 Public Class OrderEntryTests
 
     Private Const HeadCols As String = "UID|CustCode|BillTo|Name|Address1|Address2|Address3|DelName|DelAd1|DelAd2|DelAd3|PackSlip|OrderNo|DueDate|Reference|SalesMan|Courier|ConNote|Cartons|Weight|Message|SubTotal|Freight|GST|Total|Area|Status|UserID|Paid|PmtMethod|Tendered|Change|InvoicedBy|PackedBy|CheckedBy|CashDiscRate|CashDiscAmount|CommRate|CommAmount|PayDays|PayDate|DeptCode|GLCode|Email"

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' PDA stocktake and locations (Online.15, 23, 24, 26), called as the web service calls them.
+' PDA stocktake and locations (GetPDAStocktake, location stocktakes, UpdatePDAStocktake, UpdateProdLcnDX), called as the web service calls them.
 Public Class StocktakeTests
 
     Private Shared Function Folder() As String

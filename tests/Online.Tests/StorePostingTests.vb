@@ -1,6 +1,6 @@
 Imports Xunit
 
-' UpdateDX: a store's rows posted into a table, and the postings the rows reach (Online.17 to 21, 29).
+' UpdateDX: a store's rows posted into a table, and the postings the rows reach (Online.UpdateDX, the stats pieces and Online.StoreUpdates).
 Public Class StorePostingTests
 
     Private Shared Function Folder(Optional csgn As Boolean = False) As String
