@@ -145,8 +145,7 @@ Partial Public Class Online
         Catch ex As Exception
             Dim tmp1 As String
             tmp1 = ex.Message
-            If RS IsNot Nothing Then RS.Close()
-            If dbx IsNot Nothing Then dbx.Close()
+            CloseQuietly(RS, dbx)
             ds.DataSetName = "!" & Mid(tmp1, 1, 99)
             Return ds
         End Try

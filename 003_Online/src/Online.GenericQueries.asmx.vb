@@ -220,14 +220,7 @@ Partial Public Class Online
             GetFieldsDX = retdata
         Catch ex As Exception
             Dim retmessage As String = "!" + ex.Message
-            Try
-                If rs IsNot Nothing Then rs.Close()
-            Catch
-            End Try
-            Try
-                If db1 IsNot Nothing Then db1.Close()
-            Catch
-            End Try
+            CloseQuietly(rs, db1)
             GetFieldsDX = retmessage
         End Try
     End Function

@@ -71,14 +71,7 @@ Partial Public Class Online
             Dbs.Close()
             Return "Success"
         Catch ex As Exception
-            Try
-                If tblbinf IsNot Nothing Then tblbinf.Close()
-            Catch
-            End Try
-            Try
-                If Dbs IsNot Nothing Then Dbs.Close()
-            Catch
-            End Try
+            CloseQuietly(tblbinf, Dbs)
             Return "!" & ex.Message
         End Try
 

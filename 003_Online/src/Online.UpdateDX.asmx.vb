@@ -409,18 +409,7 @@ Partial Public Class Online
             If InTrans = -1 Then
                 DBEng.Rollback()
             End If
-            If Not countpbs Is Nothing Then
-                countpbs.Close()
-            End If
-            If Not rec Is Nothing Then
-                rec.Close()
-            End If
-            If Not PeachDB2 Is Nothing Then
-                PeachDB2.Close()
-            End If
-            If Not PeachDB Is Nothing Then
-                PeachDB.Close()
-            End If
+            CloseQuietly(countpbs, rec, PeachDB2, PeachDB)
             UpdateDX = "!" & ex.Message
         End Try
 
