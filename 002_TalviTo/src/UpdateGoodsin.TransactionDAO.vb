@@ -97,7 +97,6 @@ Partial Public Class UpdateGoodsin
                 VelvatixSet.Fields("Internal").Value = True
             End If
             VelvatixSet.Fields("date").Value = VelvatixDate
-            If Trim(VELVATIX.getO(velvatixO, 1, "DueDate")) > "" Then VelvatixSet.Fields("DueDate").Value = VELVATIX.getO(velvatixO, 1, "DueDate")
             ' The & "" turns a Null field into an empty string before Trim.
             If Trim(Suppset.Fields("Phone").Value & "") > "" Then VelvatixSet.Fields("DelAd1").Value = Mid(Suppset.Fields("Phone").Value & "", 1, VelvatixSet.Fields("DelAd1").Size)
             If Trim(Suppset.Fields("Fax").Value & "") > "" Then VelvatixSet.Fields("DelAd2").Value = Mid(Suppset.Fields("Fax").Value & "", 1, VelvatixSet.Fields("DelAd2").Size)

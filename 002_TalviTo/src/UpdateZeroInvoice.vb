@@ -195,19 +195,19 @@ Public Class UpdateZeroInvoice
     End Sub
     Private Function CloseRecordsets() As Boolean
         Try
-            If Infoset IsNot Nothing Then Infoset.Close()
-            If Pbsinfoset IsNot Nothing Then Pbsinfoset.Close()
-            If Businfoset IsNot Nothing Then Businfoset.Close()
-            If GLInfoSet IsNot Nothing Then GLInfoSet.Close()
-            If CustSet IsNot Nothing Then CustSet.Close()
-            If InvPmtSet IsNot Nothing Then InvPmtSet.Close()
-            If CashSet IsNot Nothing Then CashSet.Close()
-            If CGrphSet IsNot Nothing Then CGrphSet.Close()
-            If VelvatixSet IsNot Nothing Then VelvatixSet.Close()
-            If StkSet IsNot Nothing Then StkSet.Close()
+            Infoset?.Close()
+            Pbsinfoset?.Close()
+            Businfoset?.Close()
+            GLInfoSet?.Close()
+            CustSet?.Close()
+            InvPmtSet?.Close()
+            CashSet?.Close()
+            CGrphSet?.Close()
+            VelvatixSet?.Close()
+            StkSet?.Close()
             ' Recordsets are closed before their databases.
-            If Pbsdb IsNot Nothing Then Pbsdb.Close()
-            If Pbodb IsNot Nothing Then Pbodb.Close()
+            Pbsdb?.Close()
+            Pbodb?.Close()
             Return True
         Catch ex As Exception
             VELVATIX.errorMessage = ex.Message
