@@ -64,8 +64,8 @@ Partial Public Class Online
                 myDS.Tables(0).Rows(i).Item("Lines") = 0
                 If InStr(db, "+") = 0 Then
                     If Dir$(DBLocation & db) > "" Then
-                        Dim ItemDB2 As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";" _
-                                                & "Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+                        ItemCSB.DataSource = DBLocation & db
+                        Dim ItemDB2 As String = ItemCSB.ConnectionString
                         Dim cn2 As OleDb.OleDbConnection = New OleDb.OleDbConnection(ItemDB2)
                         Dim respList2 As String = "Select Make,Model from Items where Make=? and Model=?"
                         Dim custDA2 As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(respList2, cn2)

@@ -271,7 +271,7 @@ Partial Public Class Online
     Public Function GetSQLDS(ByVal strSql As String, ByVal strCon As String) As DataSet
 
         If strCon = "" Then
-            strCon = "Data Source=dbserver.example\SQLEXPRESS; Initial Catalog=icatalog; User ID=sa; Password=<password>;"
+            strCon = ConfigurationManager.ConnectionStrings("GetSQLDS").ConnectionString
         End If
 
         If strSql = "" Then
@@ -308,7 +308,7 @@ Partial Public Class Online
     Public Function GetSQLDX(ByVal strSql As String, ByVal strCon As String) As String
 
         If strCon = "" Then
-            strCon = "Data Source=dbserver.example\SQLEXPRESS; Initial Catalog=icatalog; User ID=sa; Password=<password>;"
+            strCon = ConfigurationManager.ConnectionStrings("GetSQLDS").ConnectionString
         End If
 
         If strSql = "" Then

@@ -34,7 +34,10 @@ Partial Public Class Online
             SrchSQL = SrchSQL.Replace("*'", "%'")
         End If
 
-        dbconstring = "Data Source='" & datapath & "'; LCID=1033; "
+        Dim csb As New System.Data.Common.DbConnectionStringBuilder
+        csb("Data Source") = datapath
+        csb("LCID") = 1033
+        dbconstring = csb.ConnectionString
         MyConnection = New System.Data.SqlServerCe.SqlCeConnection(dbconstring)
 
         Dim LastX, StrTop, SrchN, RestofSrch As String
@@ -242,7 +245,12 @@ Partial Public Class Online
                 Next
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
-            Dim db_con As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write; "
+            Dim csb As New OleDbConnectionStringBuilder
+            csb.Provider = "Microsoft.JET.OLEDB.4.0"
+            csb.DataSource = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            Dim db_con As String = csb.ConnectionString
             Dim db_accessConnection As New OleDbConnection(db_con)
             Dim StrSrch As String
             StrSrch = SrchSQL
@@ -283,7 +291,11 @@ Partial Public Class Online
             Next
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
-            Dim db_con As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";"
+            Dim csb As New OleDbConnectionStringBuilder
+            csb.Provider = "Microsoft.JET.OLEDB.4.0"
+            csb.DataSource = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            Dim db_con As String = csb.ConnectionString
             db_accessConnection = New OleDbConnection(db_con)
             db_accessConnection.Open()
             Dim olecmnd1 As New OleDbCommand(UpdateSQL, db_accessConnection)
@@ -315,7 +327,12 @@ Partial Public Class Online
                 Next
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
-            Dim db_con As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+            Dim csb As New OleDbConnectionStringBuilder
+            csb.Provider = "Microsoft.JET.OLEDB.4.0"
+            csb.DataSource = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            Dim db_con As String = csb.ConnectionString
             Dim db_accessConnection As New OleDbConnection(db_con)
 
             Dim reccount As Integer

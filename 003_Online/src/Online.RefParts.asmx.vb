@@ -32,7 +32,10 @@ Partial Public Class Online
                 FileName = DBLocation & "\" & db
             End If
         End If
-        Dim ConnString As String = "Data Source='" & FileName & "'; LCID=1033; "
+        Dim csb As New System.Data.Common.DbConnectionStringBuilder
+        csb("Data Source") = FileName
+        csb("LCID") = 1033
+        Dim ConnString As String = csb.ConnectionString
 
         cn = New SqlCeConnection(ConnString)
 
@@ -189,7 +192,14 @@ Partial Public Class Online
                 CString = ""
                 InitCat = "store"
             End If
-            Dim ComStr As String = "Provider=SQLOLEDB;Data Source=" & ProductIP & CString & ",1433;Network Library=DBMSSOCN;Initial Catalog=" & InitCat & ";user id=store;password=YOUR_PASSWORD;"
+            Dim ComCSB As New OleDbConnectionStringBuilder
+            ComCSB.Provider = "SQLOLEDB"
+            ComCSB.DataSource = ProductIP & CString & ",1433"
+            ComCSB("Network Library") = "DBMSSOCN"
+            ComCSB("Initial Catalog") = InitCat
+            ComCSB("user id") = "store"
+            ComCSB("password") = "YOUR_PASSWORD"
+            Dim ComStr As String = ComCSB.ConnectionString
 
             Dim scaCon As OleDbConnection = New OleDbConnection(ComStr)
 
@@ -240,7 +250,11 @@ Partial Public Class Online
                 Next
             End If
 
-            Dim TPConnstr As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Pricing.mdb;Jet OLEDB:Database Password=" & dbPwd & ";"
+            Dim TPCSB As New OleDbConnectionStringBuilder
+            TPCSB.Provider = "Microsoft.JET.OLEDB.4.0"
+            TPCSB.DataSource = DBLocation & "Pricing.mdb"
+            TPCSB("Jet OLEDB:Database Password") = dbPwd
+            Dim TPConnstr As String = TPCSB.ConnectionString
             Dim TPCon As OleDbConnection = New OleDbConnection(TPConnstr)
 
             sql = "Select Part,[Desc],Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "

@@ -11,7 +11,7 @@ Partial Public Class Online
     <WebMethod()> _
     Public Function UpdateSQLDS(ByVal ds As String, ByVal strCon As String) As String
         Dim connetionString As String
-        If strCon = "" Then connetionString = "Data Source=sqlhost.example\SQLEXPRESS; Initial Catalog=icatalog; User ID=sa; Password=YOUR_PASSWORD;" Else connetionString = strCon
+        If strCon = "" Then connetionString = ConfigurationManager.ConnectionStrings("UpdateSQLDS").ConnectionString Else connetionString = strCon
         Using cnn As SqlConnection = New SqlConnection(connetionString)
             cnn.Open()
             Dim rowcount As Integer

@@ -169,7 +169,7 @@ Namespace DAO
 
         Friend Sub New(ByVal p As String, ByVal w As Workspace)
             Path = p : Ws = w
-            Cn = New SqliteConnection("Data Source=" & p & ";Version=3")
+            Cn = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = p, .Version = 3}.ConnectionString)
             Cn.Open()
             Exec("PRAGMA busy_timeout=30000")
         End Sub

@@ -44,7 +44,7 @@ Namespace Global.System.Data.OleDb
                 b.TryGetValue("Data Source", src)
                 Dim f = MapPath(src & "")
                 If Not File.Exists(f) Then Throw New FileNotFoundException("Could not find file '" & src & "'.", f)
-                inner = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & f)
+                inner = New Mono.Data.Sqlite.SqliteConnection(New Mono.Data.Sqlite.SqliteConnectionStringBuilder With {.DataSource = f}.ConnectionString)
             End If
             Return inner
         End Function

@@ -37,7 +37,7 @@ Namespace System.Data.SqlServerCe
             If inner Is Nothing Then
                 Dim f = MapPath(source)
                 If Not File.Exists(f) Then Throw New FileNotFoundException("The database file cannot be found. Check the path to the database. [ Data Source = " & source & " ]", f)
-                inner = New SqliteConnection("Data Source=" & f)
+                inner = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = f}.ConnectionString)
             End If
             Return inner
         End Function

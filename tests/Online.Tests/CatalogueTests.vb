@@ -34,7 +34,7 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub GetCDXWithIniCAsksSqlCompact()
-        Dim f = NewDataFolder(), ini = Bin & "PeachWebServer.ini"
+        Dim f = Renamed(NewDataFolder()), ini = Bin & "PeachWebServer.ini"
         Sqlite(f, "velvatix.sdf", RefParts)
         File.WriteAllText(ini, "compact" & vbCrLf)
         Try
@@ -49,7 +49,7 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub GetCDSFillsTheTableAndNamesTheErrorInTheDataSet()
-        Dim f = Products()
+        Dim f = Renamed(Products())
         Dim ds = New Global.Online.Online().GetCDS("Select Part,Price1 from Product order by Part", "Product", Loc(f), "VELVATIX.Mdb")
         Assert.Equal("A1 10|B2 12|C3 20", String.Join("|", ds.Tables("Product").Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & r(1))))
         ds = New Global.Online.Online().GetCDS("Select Nope from Product", "Product", Loc(f), "VELVATIX.Mdb")
@@ -59,7 +59,7 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub UpdateCDXRunsTheUpdate()
-        Dim f = Products()
+        Dim f = Renamed(Products())
         Assert.Equal("Success", New Global.Online.Online().UpdateCDX("Update Product set Location='B1', Descr='Nuts ^ Bolts' where Part='A1'", Loc(f), "VELVATIX.Mdb"))
         Assert.Equal("B1|Nuts & Bolts" & vbLf & "|Crate", Sqlite(f, "VELVATIX.Mdb", "SELECT Location, Descr FROM Product WHERE Part IN ('A1','C3') ORDER BY Part;"))
         Assert.StartsWith("!", New Global.Online.Online().UpdateCDX("Update Nope set X=1", Loc(f), "VELVATIX.Mdb"))
@@ -76,7 +76,7 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub GetCDataBlanksNullsAndPutsTheCountInMake()
-        Dim f = Catalogues()
+        Dim f = Renamed(Catalogues())
         Dim ds = New Global.Online.Online().GetCData("Select Make,Model,Part from Items where Model='FALCON' order by Part", "Select Count(*) from Items", "Items", "Cat1.mdb", Loc(f))
         Assert.Equal(" 3,FALCON, |FORD,FALCON,F1", String.Join("|", ds.Tables("Items").Rows.Cast(Of DataRow).Select(Function(r) String.Join(",", r.ItemArray))))
     End Sub
@@ -90,7 +90,7 @@ Public Class CatalogueTests
 
     <Fact>
     Public Sub GetCatalogsCountsTheMakeAndModelInEachCatalogue()
-        Dim f = Catalogues()
+        Dim f = Renamed(Catalogues())
         ' a catalogue with no .mdb, or a joined one (+), counts 0
         Assert.Equal(Dx("3|Catalog|Lines" & vbLf & "3|Cat1|2" & vbLf & "3|Cat1+Cat2|0" & vbLf & "3|Cat2|0"),
                      New Global.Online.Online().GetCatalogs("Select Catalog,Lines from Catalogs order by Catalog", "", Loc(f), "icat.mdb", "FORD", "FALCON"))
@@ -112,6 +112,10 @@ Public Class CatalogueTests
             Assert.Equal(Dx(head & vbLf & "1" & a1b), New Global.Online.Online().GetRefPartsSQLDX("A", "", "XY", "", 10, ""))
             Assert.Equal(Dx(head & vbLf & "1" & a1 & vbLf & "2|A10|Ten|BR|M1|1.00|1.00|||REF||1.00|1.00|1.00|1.00|"),
                          New Global.Online.Online().GetRefPartsSQLDX("A", "", "ZZ", "", 2, ""))
+            ' a data folder named by the caller, with an apostrophe and a semicolon in its name
+            Dim f = Renamed(NewDataFolder())
+            Sqlite(f, "velvatix.sdf", RefParts)
+            Assert.Equal(Dx(head & vbLf & "1" & a1), New Global.Online.Online().GetRefPartsSQLDX("a1", "", "", Loc(f), 10, ""))
         Finally
             Directory.Delete(appData, True)
         End Try

@@ -30,7 +30,7 @@ Public Class SqlServerTests
 
     <Fact>
     Public Sub ScaPartsSearchPosServerThenPricing()
-        Dim f As String = NewDataFolder()
+        Dim f As String = Renamed(NewDataFolder())
         Sqlite(f, "store.Mdb",
             "INSERT INTO R1POS_PRODUCT_DETAILS VALUES ('100','AB1','Brake pad','BOSCH'),('101','AB12','Brake disc','BOSCH'),('102','AB1X','Brake kit','TRW'),('103','CD1','Clutch','LUK');" &
             "INSERT INTO R1POS_INVENTORY_DETAILS VALUES ('100',5,2),('101',1,0),('102',3,1),('103',9,9);" &

@@ -23,6 +23,12 @@ Public Module TestData
         Return folder
     End Function
 
+    ' The folder moved under a name with an apostrophe and a semicolon, which a connection string must quote
+    Public Function Renamed(folder As String) As String
+        Directory.Move(folder, folder & " O'Neill;Shop")
+        Return folder & " O'Neill;Shop"
+    End Function
+
     ' Runs SQL on one database of the folder and gives the rows back, columns split by "|".
     Public Function Sqlite(folder As String, db As String, sql As String) As String
         Dim p As New ProcessStartInfo("sqlite3", """" & Path.Combine(folder, db) & """")
