@@ -46,12 +46,7 @@ Partial Public Class Online
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            Dim ItemCSB As New OleDb.OleDbConnectionStringBuilder()
-            ItemCSB.Provider = "Microsoft.JET.OLEDB.4.0"
-            ItemCSB.DataSource = DBLocation & db
-            ItemCSB("Jet OLEDB:Database Password") = dbPwd
-            ItemCSB("Mode") = "Share Deny Write"
-            ItemDB = ItemCSB.ConnectionString
+            ItemDB = JetConnString(DBLocation & db, True)
 
             cn = New OleDb.OleDbConnection(ItemDB)
             Dim respList As String = SrchSQL
@@ -64,8 +59,7 @@ Partial Public Class Online
                 myDS.Tables(0).Rows(i).Item("Lines") = 0
                 If InStr(db, "+") = 0 Then
                     If Dir$(DBLocation & db) > "" Then
-                        ItemCSB.DataSource = DBLocation & db
-                        Dim ItemDB2 As String = ItemCSB.ConnectionString
+                        Dim ItemDB2 As String = JetConnString(DBLocation & db, True)
                         Dim cn2 As OleDb.OleDbConnection = New OleDb.OleDbConnection(ItemDB2)
                         Dim respList2 As String = "Select Make,Model from Items where Make=? and Model=?"
                         Dim custDA2 As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(respList2, cn2)

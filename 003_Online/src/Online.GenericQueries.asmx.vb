@@ -245,12 +245,7 @@ Partial Public Class Online
                 Next
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
-            Dim csb As New OleDbConnectionStringBuilder
-            csb.Provider = "Microsoft.JET.OLEDB.4.0"
-            csb.DataSource = DBLocation & db
-            csb("Jet OLEDB:Database Password") = dbPwd
-            csb("Mode") = "Share Deny Write"
-            Dim db_con As String = csb.ConnectionString
+            Dim db_con As String = JetConnString(DBLocation & db, True)
             Dim db_accessConnection As New OleDbConnection(db_con)
             Dim StrSrch As String
             StrSrch = SrchSQL
@@ -291,11 +286,7 @@ Partial Public Class Online
             Next
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
-            Dim csb As New OleDbConnectionStringBuilder
-            csb.Provider = "Microsoft.JET.OLEDB.4.0"
-            csb.DataSource = DBLocation & db
-            csb("Jet OLEDB:Database Password") = dbPwd
-            Dim db_con As String = csb.ConnectionString
+            Dim db_con As String = JetConnString(DBLocation & db, False)
             db_accessConnection = New OleDbConnection(db_con)
             db_accessConnection.Open()
             Dim olecmnd1 As New OleDbCommand(UpdateSQL, db_accessConnection)
@@ -327,12 +318,7 @@ Partial Public Class Online
                 Next
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
-            Dim csb As New OleDbConnectionStringBuilder
-            csb.Provider = "Microsoft.JET.OLEDB.4.0"
-            csb.DataSource = DBLocation & db
-            csb("Jet OLEDB:Database Password") = dbPwd
-            csb("Mode") = "Share Deny Write"
-            Dim db_con As String = csb.ConnectionString
+            Dim db_con As String = JetConnString(DBLocation & db, True)
             Dim db_accessConnection As New OleDbConnection(db_con)
 
             Dim reccount As Integer
@@ -371,6 +357,16 @@ Partial Public Class Online
             GetCData = Dset
             Exit Function
         End Try
+    End Function
+
+    ' The Jet connection string for a database file: the builder quotes a path that holds ' or ;
+    Private Function JetConnString(ByVal file As String, ByVal shareDenyWrite As Boolean) As String
+        Dim csb As New OleDbConnectionStringBuilder
+        csb.Provider = "Microsoft.JET.OLEDB.4.0"
+        csb.DataSource = file
+        csb("Jet OLEDB:Database Password") = dbPwd
+        If shareDenyWrite Then csb("Mode") = "Share Deny Write"
+        Return csb.ConnectionString
     End Function
 
 End Class

@@ -250,11 +250,7 @@ Partial Public Class Online
                 Next
             End If
 
-            Dim TPCSB As New OleDbConnectionStringBuilder
-            TPCSB.Provider = "Microsoft.JET.OLEDB.4.0"
-            TPCSB.DataSource = DBLocation & "Pricing.mdb"
-            TPCSB("Jet OLEDB:Database Password") = dbPwd
-            Dim TPConnstr As String = TPCSB.ConnectionString
+            Dim TPConnstr As String = JetConnString(DBLocation & "Pricing.mdb", False)
             Dim TPCon As OleDbConnection = New OleDbConnection(TPConnstr)
 
             sql = "Select Part,[Desc],Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "

@@ -438,12 +438,7 @@ ex:
             Next
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            Dim csb As New OleDb.OleDbConnectionStringBuilder
-            csb.Provider = "Microsoft.JET.OLEDB.4.0"
-            csb.DataSource = DBLocation & db
-            csb("Jet OLEDB:Database Password") = dbPwd
-            csb("Mode") = "Share Deny Write"
-            db_conn = csb.ConnectionString
+            db_conn = JetConnString(DBLocation & db, True)
 
             Dim conn As New OleDb.OleDbConnection(db_conn)
             Dim Records As Integer
