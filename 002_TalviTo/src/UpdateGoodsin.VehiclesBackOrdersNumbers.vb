@@ -326,8 +326,7 @@ Partial Public Class UpdateGoodsin
             If Recall = "R" And Val(VELVATIX.getO(velvatixO, 1, "DelDkt")) = 2 Then 'Recall Receipt
                 Dim SQL = "SELECT * FROM stktrans WHERE ID = " & "'GI" & Replace(Trim(VELVATIX.getO(velvatixO, 1, "RecBatchNo")), "'", "''") & "'" & " order by lne asc"
                 TransSet = Pbsdb.OpenRecordset(SQL)
-            End If
-            If Recall = "E" Then  'Recall Order 
+            ElseIf Recall = "E" Then  'Recall Order 
                 Dim SQL = "SELECT * FROM stktrans WHERE ID = " & "'SO" & Replace(Trim(VELVATIX.getO(velvatixO, 1, "OrderNo")), "'", "''") & "'" & " order by lne asc"
                 TransSet = Pbodb.OpenRecordset(SQL)
             Else 'First Delivery Invoice to link to Order on New DI

@@ -210,10 +210,10 @@ Partial Public Class UpdateGoodsin
                         SelStr = "Select Part,Location,InStkQty,InStkVal,CustOrdQty,CustOrdVal,JCOrdQty,JCOrdVal,BkOrdQty,BkOrdVal,LastCost,AveCost"
                         SelStr = SelStr & ",CurrCost,FPurDate,LPurDate from ProdCsgn where Part ='" & EscapeSql(Part) & "' and Area ='" & EscapeSql(csg) & "'"
                         TempDS1 = VELVATIX.getD(SelStr)
-                        ' The area row is created on demand and read again, so row 0 exists for
-                        ' the reads below.
+                        ' The area row is created on demand, at once rather than in the script,
+                        ' and read again, so row 0 exists for the reads below.
                         If TempDS1.Tables(0).Rows.Count = 0 Then
-                            VELVATIX.putD("Insert Into ProdCsgn (Part, Area) Values ('" & EscapeSql(Part) & "','" & EscapeSql(csg) & "')")
+                            VELVATIX.UpdateD("Insert Into ProdCsgn (Part, Area) Values ('" & EscapeSql(Part) & "','" & EscapeSql(csg) & "')")
                             TempDS1 = VELVATIX.getD(SelStr)
                         End If
 
@@ -273,10 +273,11 @@ Partial Public Class UpdateGoodsin
                             End If
                         End If
                         CmdStr = CmdStr & " where Part ='" & EscapeSql(Part) & "' and Area ='" & EscapeSql(csg) & "'"
-                        ' The area row is written before the Product update that follows.
+                        ' The area row is written before the Product update that follows. Both
+                        ' wait in the script, so the areas' total read now gets this line's move.
                         VELVATIX.putD(CmdStr)
-                        If TempDR.Item("ZeroStock") = True Then
-                            UpdStr = UpdStr & ",InStkQty = " & addCsgnSQL(Part)
+                        If TempDR.Item("ZeroStock") = False Then
+                            UpdStr = UpdStr & ",InStkQty = " & addCsgnSQL(Part) + (Supp - ZASQty)
                         Else
                             UpdStr = UpdStr & ",InStkQty = 0"
                         End If

@@ -111,9 +111,9 @@ Public Class UpdateProduct
                                 ps.Fields(f).Value = False
                             End If
                         Else
-                            ' DAO type codes below dbText (10) take Val; for example, "12.5x" is
-                            ' stored as 12.5.
-                            If ps.Fields(f).Type < 10 Then
+                            ' DAO number type codes, below dbDate (8), take Val; for example,
+                            ' "12.5x" is stored as 12.5. A date is stored from its text.
+                            If ps.Fields(f).Type < 8 Then
                                 ps.Fields(f).Value = Val(v)
                             Else
                                 ps.Fields(f).Value = Trim(v)

@@ -35,6 +35,11 @@ Public Class SqlPathTests
         Assert.Equal("GI42|110|110", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
         Assert.Equal("GIS01-INV552|110", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
         Assert.Equal("110", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
+        ' Consignment on, into area WH (A100 has no row there yet): a part's stock is its areas' total, a zero-stock part's 0.
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=1; UPDATE Product SET ZeroStock=1 WHERE Part='B200'; INSERT INTO ProdCsgn (Part, Area, InStkQty) VALUES ('B200','WH',5);")
+        status = Run(New TalviTo.UpdateGoodsin, Dx((GoodsInTests.Header & vbLf & vbLf & GoodsInTests.Lines).Replace("USR|||||0|", "USR|||WH||0|")))
+        Assert.True(status = "Completed...", status)
+        Assert.Equal("10.0|10.0" & vbLf & "0.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT p.InStkQty, c.InStkQty FROM Product p JOIN ProdCsgn c ON c.Part=p.Part ORDER BY p.Part;"))
     End Sub
 
     <Fact>

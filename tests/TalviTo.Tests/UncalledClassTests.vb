@@ -65,9 +65,9 @@ Public Class UncalledClassTests
     Public Sub ProductUpdateWritesProductAndAreaRowsByUid()
         Dim f As String = Folder()
         Dim status As String = Run(New TalviTo.UpdateProduct, f,
-            Dx("UID|Descr|Active|AveCost" & vbLf & "2|New Name|True|7.5" & vbLf & vbLf & "UID|Location" & vbLf & "1|Bin B"))
+            Dx("UID|Descr|Active|AveCost|LPurDate" & vbLf & "2|New Name|True|7.5|15/03/2024" & vbLf & vbLf & "UID|Location" & vbLf & "1|Bin B"))
         Assert.Equal("Completed...", status)
-        Assert.Equal("P1|Widget|0|5" & vbLf & "P2|New Name|-1|7.5", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Descr, Active, AveCost FROM Product ORDER BY UID;"))
+        Assert.Equal("P1|Widget|0|5|" & vbLf & "P2|New Name|-1|7.5|2024-03-15 00:00:00", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Descr, Active, AveCost, LPurDate FROM Product ORDER BY UID;"))
         Assert.Equal("P1|Bin B" & vbLf & "P2|A2", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Location FROM ProdCsgn ORDER BY UID;"))
     End Sub
 
