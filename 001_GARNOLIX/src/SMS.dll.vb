@@ -478,10 +478,12 @@ Public Class SMS
         ' repeat every 1000 messages.
         ExtraId = ExtraId Mod 1000
 
-        If ExtraId = 0 And timestamp = lLastTimeStamp Then
+        If ExtraId = 0 And timecode * 100000 + timestamp = lLastTimeStamp Then
+            lrc = Now
             Do
                 System.Windows.Forms.Application.DoEvents()
             Loop While DateDiff("s", lrc, Now) < 1
+            timestamp = CLng(Now.TimeOfDay.TotalSeconds)
         End If
 
         ' Day of week (0-6) times 100000, plus seconds since midnight, then three digits of
@@ -700,14 +702,14 @@ Public Class SMS
 
     'Used to free space after sending in non-autocheck mode
     Private Sub ClearFirstBatch()
-        ' Removes exactly what SendMessages just sent: the first bBatchSize messages, or all of
-        ' them.
-        If colMessages.Count <= bBatchSize Then
+        ' Removes exactly what SendMessages just sent: the first bBatchSize messages (at least
+        ' one, as SendMessages always sends one), or all of them.
+        If colMessages.Count <= Math.Max(bBatchSize, 1) Then
             ' This also resets the next-message fields, not only the buffer.
             ClearMessages()
         Else
             ' Deleting from the highest index down keeps the lower indexes valid.
-            For i As Long = bBatchSize - 1 To 0 Step -1
+            For i As Long = Math.Max(bBatchSize, 1) - 1 To 0 Step -1
                 colMessages.RemoveAt(CInt(i))
             Next
         End If

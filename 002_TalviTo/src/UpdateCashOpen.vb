@@ -509,9 +509,9 @@ Public Class UpdateCashOpen
                 ' Only -1 writes the incremented counter back. Any other value just returns
                 ' the next number.
                 If UpdateCounter = -1 Then
-                    VELVATIX.EditRec(CsgnAreaset)
+                    If VELVATIX.EditRec(CsgnAreaset) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
                     CsgnAreaset.Fields("Batchno").Value = recBatchNo
-                    VELVATIX.UpdateRec(CsgnAreaset)
+                    If VELVATIX.UpdateRec(CsgnAreaset) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
                 End If
             Else
                 recBatchNo = 0
@@ -520,9 +520,9 @@ Public Class UpdateCashOpen
         Else
             recBatchNo = Val(Infoset.Fields("Recbatchno").Value) + 1
             If UpdateCounter = -1 Then
-                VELVATIX.EditRec(Infoset)
+                If VELVATIX.EditRec(Infoset) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
                 Infoset.Fields("Recbatchno").Value = recBatchNo
-                VELVATIX.UpdateRec(Infoset)
+                If VELVATIX.UpdateRec(Infoset) = False Then Throw New Exception("ErrorUpdate " & VELVATIX.errorMessage)
             End If
         End If
         Return recBatchNo

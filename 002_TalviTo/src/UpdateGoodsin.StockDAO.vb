@@ -605,7 +605,7 @@ Partial Public Class UpdateGoodsin
 
 
                             If Pbsinfoset.Fields("GIJCActiveTracking").Value = True Then
-                                If (Val(VELVATIX.getO(stkO, lneT, "Supp")) >= Val(VELVATIX.getO(stkO, lneT, "Supp"))) And Val(VELVATIX.getO(stkO, lneT, "Supp")) > 0 Then
+                                If (Val(VELVATIX.getO(stkO, lneT, "Supp")) >= Val(VELVATIX.getO(stkO, lneT, "Ord"))) And Val(VELVATIX.getO(stkO, lneT, "Supp")) > 0 Then
                                     ' Matching job-card ("JC") and customer-order ("CO")
                                     ' transactions are keyed by the line's packing slip and marked
                                     ' "R". The customer-order query runs against Pbodb.

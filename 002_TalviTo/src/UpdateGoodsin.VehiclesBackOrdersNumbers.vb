@@ -214,7 +214,7 @@ Partial Public Class UpdateGoodsin
                     PartStkID = Trim(DS.Tables(0).Rows(I)("Part") & "")
                     s = "Update Product Set"
                     s = s + " SuppOrdQty = SuppOrdQty - " & OldSupplied
-                    s = s + ", SuppOrdVal= SuppOrdQty * LastCost"
+                    s = s + ", SuppOrdVal= (SuppOrdQty - " & OldSupplied & ") * LastCost"
                     s = s + " where Part ='" & Replace(PartStkID, "'", "''") & "'"
                     Call VELVATIX.putD(s)
 
@@ -223,7 +223,7 @@ Partial Public Class UpdateGoodsin
                     If CsgnYN Then 'Consignment
                         s = "Update ProdCsgn Set"
                         s = s + " SuppOrdQty = SuppOrdQty - " & OldSupplied
-                        s = s + ", SuppOrdVal= SuppOrdQty * LastCost"
+                        s = s + ", SuppOrdVal= (SuppOrdQty - " & OldSupplied & ") * LastCost"
                         s = s + " where Part ='" & Replace(PartStkID, "'", "''") & "' and Area ='" & Replace(CsgnAreaList, "'", "''") & "'"
                         Call VELVATIX.putD(s)
                     End If '* No Consignment

@@ -354,6 +354,7 @@ Partial Public Class UpdateGoodsin
                     End If
 
                     'Update PartSuppliers
+                    Dim AltPartSet As String = ""
                     If GITfr = 0 And Val(VELVATIX.getO(stkO, i, "Supp")) > 0 And Not DontUpdateSupplier Then
                         If Val(VELVATIX.getO(stkO, i, "Supp")) > 0 Then
                             TempDS3 = New Data.DataSet
@@ -361,7 +362,7 @@ Partial Public Class UpdateGoodsin
                             If TempDS3.Tables(0).Rows.Count = 0 Then
                                 VELVATIX.putD("Insert Into ProdAlt (SuppProd, SuppCode) Values ('" & EscapeSql(Part) & "','" & EscapeSql(SupplierCode) & "')")
                             Else
-                                UpdStr = UpdStr & ",AltPart = '" & EscapeSql(Trim(TempDS3.Tables(0).Rows(0).Item("SuppBCode") & "")) & "'"
+                                AltPartSet = ",AltPart = '" & EscapeSql(Trim(TempDS3.Tables(0).Rows(0).Item("SuppBCode") & "")) & "'"
                             End If
                             CmdStr = "Update ProdAlt Set"
                             CmdStr = CmdStr & " SuppCode ='" & EscapeSql(SupplierCode) & "'"
@@ -443,7 +444,7 @@ Partial Public Class UpdateGoodsin
                         UpdStr = UpdStr & ",LaybyRef ='" & EscapeSql(Trim(VELVATIX.getO(stkO, i, "Reference"))) & "'"
                         UpdStr = UpdStr & ",InStkQty =" & Qty1
                         UpdStr = UpdStr & ",WHQty =" & AvailQty1
-                        UpdStr = UpdStr & ",SuppPart ='" & EscapeSql(Trim(VELVATIX.getO(stkO, i, "SuppPart"))) & "'"
+                        UpdStr = UpdStr & ",SuppPart ='" & EscapeSql(Trim(VELVATIX.getO(stkO, i, "SuppPart"))) & "'" & AltPartSet
                         UpdStr = UpdStr & ",Freight =" & Val(VELVATIX.getO(stkO, i, "Freight"))
                         UpdStr = UpdStr & ",Lne =" & i
                         UpdStr = UpdStr & ",UserID ='" & EscapeSql(VELVATIXUser) & "'"
@@ -508,7 +509,7 @@ Partial Public Class UpdateGoodsin
                         End If
                         VELVATIX.putD(UpdStr)
 
-                        If PbsinfoDS.Tables(0).Rows(0).Item("GIJCActiveTracking") = True AndAlso (Val(VELVATIX.getO(stkO, i, "Supp")) >= Val(VELVATIX.getO(stkO, i, "Supp")) And Val(VELVATIX.getO(stkO, i, "Supp")) > 0) Then
+                        If PbsinfoDS.Tables(0).Rows(0).Item("GIJCActiveTracking") = True AndAlso (Val(VELVATIX.getO(stkO, i, "Supp")) >= Val(VELVATIX.getO(stkO, i, "Ord")) And Val(VELVATIX.getO(stkO, i, "Supp")) > 0) Then
                             VELVATIX.putD("Update Stktrans set Status ='R' where (id = 'JC" & EscapeSql(Trim(VELVATIX.getO(stkO, i, "PackSlip"))) & "' or id = 'CO" & EscapeSql(Trim(VELVATIX.getO(stkO, i, "PackSlip"))) & "') and Part = '" & EscapeSql(Trim(VELVATIX.getO(stkO, i, "Part"))) & "'")
                         End If
 

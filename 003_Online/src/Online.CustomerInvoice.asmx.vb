@@ -359,6 +359,7 @@ Partial Public Class Online
                     StkTrans.Fields("TaxRate").Value = Tax
 
                     BackOrdered = 0
+                    Qty = 0
 
                     If Trim(ProductID) > "0" Then
                         Prod.Seek("=", ProductID)
@@ -399,7 +400,7 @@ Partial Public Class Online
                             Else
                                 StkTrans.Fields("SalesTax").Value = ((StkTrans.Fields("Nett").Value / ((100 + Tax) / 100)) * Tax) / 100
                                 StkTrans.Fields("Profit").Value = StkTrans.Fields("Supp").Value * (StkTrans.Fields("Price").Value - StkTrans.Fields("Cost").Value) - StkTrans.Fields("SalesTax").Value
-                                Qty = StkTrans.Fields("Nett").Value / ((100 + TaxRate) / 100)
+                                Qty = StkTrans.Fields("Nett").Value / ((100 + Tax) / 100)
 
                             End If
 
@@ -703,7 +704,7 @@ Partial Public Class Online
                             If PageHdr.Fields("BOSystem").Value = False Then
                                 EditRec(INVStkTr)
                                 INVStkTr.Fields("Ord").Value = Val(INVStkTr.Fields("Ord").Value & "") - Set01
-                                If INVStkTr.Fields("Ord").Value - Set01 < 0 Then
+                                If INVStkTr.Fields("Ord").Value < 0 Then
                                     INVStkTr.Fields("Ord").Value = 0
                                 End If
 

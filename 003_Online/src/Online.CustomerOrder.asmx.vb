@@ -271,7 +271,7 @@ Partial Public Class Online
                                         CsgnRs.Fields("Part").Value = part1
                                         CsgnRs.Fields("Area").Value = Area
                                     End If
-                                    If EditRec(CsgnRs) = False Then
+                                    If CsgnRs.NoMatch = False AndAlso EditRec(CsgnRs) = False Then
                                         Throw New System.Exception("Error-Edit " & CsgnRs.Name & "-" & errorMessage)
                                     End If
                                     If Val(CsgnRs.Fields("AveCost").Value & "") = 0 And Val(ProdRs.Fields("AveCost").Value & "") > 0 Then
@@ -281,7 +281,7 @@ Partial Public Class Online
                                         CsgnRs.Fields("LastCost").Value = Val(ProdRs.Fields("LastCost").Value & "")
                                     End If
                                     CsgnRs.Fields("CustOrdQty").Value = Val(CsgnRs.Fields("CustOrdQty").Value & "") - Ord
-                                    CsgnRs.Fields("CustOrdVal").Value = Val(ProdRs.Fields("CustOrdVal").Value & "") - (Ord * Val(StkRs1b.Fields("Price").Value & ""))
+                                    CsgnRs.Fields("CustOrdVal").Value = Val(CsgnRs.Fields("CustOrdVal").Value & "") - (Ord * Val(StkRs1b.Fields("Price").Value & ""))
                                     CsgnRs.Fields("LocalQty").Value = Val(CsgnRs.Fields("InStkQty").Value & "") - Val(CsgnRs.Fields("CustOrdQty").Value & "")
                                     CsgnRs.Fields("LocalVal").Value = Val(CsgnRs.Fields("InStkQty").Value & "") * Val(CsgnRs.Fields("AveCost").Value & "")
 
@@ -572,7 +572,7 @@ Partial Public Class Online
                                     CsgnRs.Fields("LastCost").Value = Val(ProdRs.Fields("LastCost").Value & "")
                                 End If
                                 CsgnRs.Fields("CustOrdQty").Value = Val(CsgnRs.Fields("CustOrdQty").Value & "") + Val(StkRs2.Fields("supp").Value & "")
-                                CsgnRs.Fields("CustOrdVal").Value = Val(ProdRs.Fields("CustOrdVal").Value & "") + (Val(StkRs2.Fields("Supp").Value & "") * Val(StkRs2.Fields("Price").Value & ""))
+                                CsgnRs.Fields("CustOrdVal").Value = Val(CsgnRs.Fields("CustOrdVal").Value & "") + (Val(StkRs2.Fields("Supp").Value & "") * Val(StkRs2.Fields("Price").Value & ""))
                                 CsgnRs.Fields("LocalQty").Value = Val(CsgnRs.Fields("InStkQty").Value & "") - Val(CsgnRs.Fields("CustOrdQty").Value & "")
                                 CsgnRs.Fields("LocalVal").Value = Val(CsgnRs.Fields("InStkQty").Value & "") * Val(CsgnRs.Fields("AveCost").Value & "")
 

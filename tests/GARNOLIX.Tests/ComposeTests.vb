@@ -46,4 +46,15 @@ Public Class ComposeTests
         Assert.Equal(42L, sms.Messages(0).MessageId)
     End Sub
 
+    ' A buffer emptied and filled again within one second waits for the next second, so the ID does not repeat.
+    <Fact>
+    Public Sub RefilledBufferGetsANewId()
+        Dim sms As New SMS
+        sms.AddMessageEx("0412345678", "one")
+        Dim first As Long = sms.Messages(0).MessageId
+        sms.ClearMessages()
+        sms.AddMessageEx("0412345678", "two")
+        Assert.NotEqual(first, sms.Messages(0).MessageId)
+    End Sub
+
 End Class

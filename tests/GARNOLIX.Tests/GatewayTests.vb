@@ -103,6 +103,13 @@ Public Class GatewayTests
         Assert.Equal("+61412345678 0 168 0 first", String.Join(" ", rows(0).Skip(2)))
         Assert.Equal("+61412345678 10 168 1 message 5", String.Join(" ", rows(4).Skip(2)))
         Assert.Equal(95L, sms.PrepaidCreditsLeft)
+        ' BatchSize 0: one message a request, each taken out of the buffer once sent.
+        sms.BatchSize = 0
+        sms.AddMessageEx("0412345678", "six")
+        sms.AddMessageEx("0412345678", "seven")
+        Assert.Equal(0L, sms.SendMessages())
+        Assert.Equal(0, sms.Messages.Count)
+        Assert.Equal({"six", "seven"}, fx.Sent("sender").Skip(5).Select(Function(r) r(6)))
     End Sub
 
     <Fact>

@@ -105,6 +105,11 @@ Public Class OrderEntryTests
         Assert.Equal("19.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty FROM Product"))
         Assert.Equal("1001", Sqlite(f, "VELVATIX.Mdb", "SELECT InvoiceNo FROM Info"))
         Assert.True(File.Exists(Path.Combine(f, "Store", "C1.XIE")))
+        ' Prices with GST: a tax-free (F) product's sale is its whole price, and a line with no product adds nothing.
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE VELVATIXInfo SET GSTIncPrice=-1,TaxRateF=0,TaxRateG=10;INSERT INTO Product(Part,Descr,TaxCode) VALUES('B2','Gadget','F');")
+        Assert.Equal("1002", New Online.Online().UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"},
+                                                                               "0|B2| |Gadget|0|1|1|11| |11|11|0", "1| | |Delivery note|0|1|1|5| |5|5|0"), f))
+        Assert.Equal("11|11|0", Sqlite(f, "VELVATIX.Mdb", "SELECT Parts,TaxF,TaxG FROM Pbstrans WHERE ID='IE1002'"))
     End Sub
 
     ' Two orders invoiced one after the other: each invoice finds its own order's COInv row, and the orders leave PBO.
@@ -121,6 +126,12 @@ Public Class OrderEntryTests
         Next
         Assert.Equal("1001|1001" & vbLf & "1002|1002", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,InvoiceNumber FROM COInv ORDER BY PackSlip"))
         Assert.Equal("0|0", Sqlite(f, "PBO.Mdb", "SELECT (SELECT COUNT(*) FROM Pbstrans), (SELECT COUNT(*) FROM Stktrans);"))
+        ' A customer who takes back orders, with no back-order system: two of three supplied leaves one on the order.
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Customer SET BkOrd=-1")
+        Assert.Equal("1003", o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|3|3|10| |9|27|0"), f))
+        Dim uid3 = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans WHERE ID='CO1003'")
+        Assert.Equal("1003", o.UpdateCustomerInvoiceDX(Order("CustCode", {"CustCode=C1", "PackSlip=1003", "DueDate=10/Mar/2024", "PayDate=31/Mar/2024", "Status=F"}, "0|A1| |Widget|0|3|2|10| |9|18|" & uid3), f))
+        Assert.Equal("1.0", Sqlite(f, "PBO.Mdb", "SELECT Ord FROM Stktrans WHERE ID='CO1003'"))
     End Sub
 
     <Fact>
@@ -186,6 +197,19 @@ Public Class OrderEntryTests
         Assert.Equal("1001|5.0", Sqlite(f, "VELVATIX.Mdb", "SELECT PackSlip,QtyOrdered FROM COInv"))
         ds.Tables(0).Rows(0)("PackSlip") = "1009"
         Assert.Equal("!Error - No Matching Packing Slip - 1009", o.UpdateCustomerOrderDS(ds, f))
+    End Sub
+
+    ' An order entered before consignment was on, then edited: the reversal makes the area row, which keeps its own value.
+    <Fact>
+    Public Sub CustomerOrderWithConsignmentValuesTheAreaRowByItself()
+        Dim f = Folder()
+        Dim o As New Online.Online()
+        o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=0", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|2|2|10| |9|18|0"), f)
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Info SET CsgnYN=-1,CsgnWH='WH1'")
+        Dim uid = Sqlite(f, "PBO.Mdb", "SELECT UID FROM Stktrans")
+        Assert.Equal("1001", o.UpdateCustomerOrderDX(Order("CustCode", {"CustCode=C1", "PackSlip=1001", "DueDate=10/Mar/2024", "Status=Final"}, "0|A1| |Widget|ORD|5|5|10| |9|45|" & uid), f))
+        Assert.Equal("5.0|45", Sqlite(f, "VELVATIX.Mdb", "SELECT CustOrdQty,CustOrdVal FROM Product"))
+        Assert.Equal("WH1|3.0|27", Sqlite(f, "VELVATIX.Mdb", "SELECT Area,CustOrdQty,CustOrdVal FROM ProdCsgn"))
     End Sub
 
     <Fact>

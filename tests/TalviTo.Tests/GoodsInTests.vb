@@ -10,6 +10,13 @@ Public Class GoodsInTests
         "A100|Widget|0|10|5.00|50.00|5.00|0|9.95|8.95|7.95|0|0|0||W-1||||||A100" & vbLf &
         "B200|Gadget^Co|0|5|10.00|50.00|5.00|0|19.95|17.95|15.95|0|0|0||G-2||||||B200"
 
+    ' A receipt against supplier order 77 with back orders on: A100 (10 on order, 4 of them open on SO77) comes in whole,
+    ' B200 short (5 of 8); both lines are for job card 5, which job tracking marks received only where fully supplied.
+    Friend Const OnOrder As String = "UPDATE VELVATIXInfo SET GIJCActiveTracking=-1; UPDATE Product SET SuppOrdQty=10 WHERE Part='A100';" &
+        "INSERT INTO Stktrans (ID, Part, Ord, Supp, Price) VALUES ('SO77','A100',4,4,5),('JC5','A100',10,0,0),('JC5','B200',8,0,0);"
+    Friend Shared ReadOnly AgainstOrder As String = Dx(Header.Replace("INV552||", "INV552|77|").Replace("|0|0|1|0|0|0|USR", "|0|0|0|0|0|0|USR") & vbLf & vbLf &
+        Lines.Replace("Widget|0|10|", "Widget|10|10|").Replace("Gadget^Co|0|5|", "Gadget^Co|8|5|").Replace("-1||", "-1|5|").Replace("-2||", "-2|5|"))
+
     Friend Shared Function Folder() As String
         Dim f As String = NewDataFolder()
         Sqlite(f, "VELVATIX.Mdb",
@@ -47,6 +54,14 @@ Public Class GoodsInTests
         Dim posting As String = Sqlite(f, "VELVATIXPost.Mdb", "SELECT UID, TransactionType FROM PostData;")
         Assert.EndsWith("|GI", posting)
         Assert.Equal(posting.Split("|"c)(0), Sqlite(f, "VELVATIX.Mdb", "SELECT LastPostingUID FROM BusInfo;"))
+    End Sub
+
+    <Fact>
+    Public Sub JobCardLineIsReceivedOnlyWhenFullySupplied()
+        Dim f As String = Folder()
+        Sqlite(f, "VELVATIX.Mdb", OnOrder)
+        Assert.False(Post(f, AgainstOrder, 0).StartsWith("!"))
+        Assert.Equal("A100|R" & vbLf & "B200|", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Status FROM Stktrans WHERE ID='JC5' ORDER BY Part;"))
     End Sub
 
     <Fact>

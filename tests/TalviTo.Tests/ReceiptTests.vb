@@ -51,6 +51,10 @@ Public Class ReceiptTests
         Assert.Equal("!Error-InfoUpdate ID - IE999 Not Found.", status)
         Assert.Equal("41", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
         Assert.Equal("0", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM InvPmt;"))
+        ' The batch counter cannot be written (locked by another user): the receipt is refused, not posted under the old number.
+        Sqlite(f, "VELVATIX.Mdb", "CREATE TRIGGER busy BEFORE UPDATE OF Recbatchno ON Info BEGIN SELECT RAISE(ABORT, 'locked'); END;")
+        Assert.StartsWith("!Error-InfoUpdate ErrorUpdate", Run(New TalviTo.UpdateCashOpen, f, Dx(CrHeader & "ID|Apply" & vbLf & "IE101|100")))
+        Assert.Equal("0", Sqlite(f, "VELVATIX.Mdb", "SELECT COUNT(*) FROM InvPmt;"))
     End Sub
 
     <Fact>

@@ -25,13 +25,13 @@ Public Class SqlPathTests
     <Fact>
     Public Sub GoodsInPostsThroughSqlServer()
         Dim f As String = Serve(GoodsInTests.Folder())
-        Sqlite(f, "VELVATIX.Mdb", "UPDATE Product SET PurQtyMtd=7 WHERE Part='A100'; INSERT INTO ProdAlt (SuppProd, SuppCode) VALUES ('A100','S01');")
+        Sqlite(f, "VELVATIX.Mdb", "UPDATE Product SET PurQtyMtd=7 WHERE Part='A100'; INSERT INTO ProdAlt (SuppProd, SuppCode, SuppBCode) VALUES ('A100','S01','BC-1');")
         Dim status As String = Run(New TalviTo.UpdateGoodsin, Dx(GoodsInTests.Header & vbLf & vbLf & GoodsInTests.Lines))
         Assert.True(status = "Completed...", status)
         Assert.Equal("42", Sqlite(f, "VELVATIX.Mdb", "SELECT Recbatchno FROM Info;"))
         Assert.Equal("30.0|5|17.0", Sqlite(f, "VELVATIX.Mdb", "SELECT InStkQty, LastCost, PurQtyMtd FROM Product WHERE Part='A100';"))
-        Assert.Equal("GI42|GI|A100|10.0" & vbLf & "GI42|GI|B200|5.0",
-                     Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, Part, Supp FROM Stktrans ORDER BY Lne;"))
+        Assert.Equal("GI42|GI|A100|10.0|BC-1" & vbLf & "GI42|GI|B200|5.0|",
+                     Sqlite(f, "VELVATIX.Mdb", "SELECT ID, TrnType, Part, Supp, AltPart FROM Stktrans ORDER BY Lne;"))
         Assert.Equal("GI42|110|110", Sqlite(f, "VELVATIX.Mdb", "SELECT ID, Total, Unpaid FROM Pbstrans;"))
         Assert.Equal("GIS01-INV552|110", Sqlite(f, "VELVATIX.Mdb", "SELECT Reference, Amount FROM InvPmt;"))
         Assert.Equal("110", Sqlite(f, "VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode='S01' AND Year=2024 AND Month=3;"))
@@ -40,6 +40,17 @@ Public Class SqlPathTests
         status = Run(New TalviTo.UpdateGoodsin, Dx((GoodsInTests.Header & vbLf & vbLf & GoodsInTests.Lines).Replace("USR|||||0|", "USR|||WH||0|")))
         Assert.True(status = "Completed...", status)
         Assert.Equal("10.0|10.0" & vbLf & "0.0|0.0", Sqlite(f, "VELVATIX.Mdb", "SELECT p.InStkQty, c.InStkQty FROM Product p JOIN ProdCsgn c ON c.Part=p.Part ORDER BY p.Part;"))
+    End Sub
+
+    ' The open SO77 line leaves A100's order figures valued at the reduced quantity; job tracking as on the DAO path.
+    <Fact>
+    Public Sub GoodsInAgainstAnOrderThroughSqlServer()
+        Dim f As String = Serve(GoodsInTests.Folder())
+        Sqlite(f, "VELVATIX.Mdb", GoodsInTests.OnOrder)
+        Dim status As String = Run(New TalviTo.UpdateGoodsin, GoodsInTests.AgainstOrder)
+        Assert.True(status = "Completed...", status)
+        Assert.Equal("6.0|30", Sqlite(f, "VELVATIX.Mdb", "SELECT SuppOrdQty, SuppOrdVal FROM Product WHERE Part='A100';"))
+        Assert.Equal("A100|R" & vbLf & "B200|", Sqlite(f, "VELVATIX.Mdb", "SELECT Part, Status FROM Stktrans WHERE ID='JC5' ORDER BY Part;"))
     End Sub
 
     <Fact>
