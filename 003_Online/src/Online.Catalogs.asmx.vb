@@ -119,7 +119,7 @@ Partial Public Class Online
         Dim StatCNStr, DBLocation, StatSQL As String
 
         DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
-        StatCNStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "pbsstats.mdb" & ";Jet OLEDB:Database Password=" & dbPwd & ";"
+        StatCNStr = JetConnString(DBLocation & "pbsstats.mdb", False)
 
         StatDB = New OleDb.OleDbConnection(StatCNStr)
         Try
